@@ -1,0 +1,55 @@
+Partial Class frmMain
+    Inherits System.Windows.Forms.Form
+
+    Friend WithEvents tbVolume As System.Windows.Forms.TrackBar
+    Friend WithEvents dtSearchEnd As System.Windows.Forms.DateTimePicker
+    Friend WithEvents dtSearchStart As System.Windows.Forms.DateTimePicker
+    Friend WithEvents PlaybackSelectionBindingSource As System.Windows.Forms.BindingSource
+    Friend WithEvents pnlLoadingLogs As System.Windows.Forms.Panel
+    Friend WithEvents pnlLoadingLogsInner As System.Windows.Forms.Panel
+    Friend WithEvents imgMetadata As System.Windows.Forms.ImageList
+    Friend WithEvents ColumnHeader7 As System.Windows.Forms.ColumnHeader
+    Friend WithEvents cmdAddSelectionToCompilation As System.Windows.Forms.Button
+    Friend WithEvents chkBetween As System.Windows.Forms.CheckBox
+    Friend WithEvents chkAnd As System.Windows.Forms.CheckBox
+    Friend WithEvents Button1 As System.Windows.Forms.Button
+    Friend WithEvents Button3 As System.Windows.Forms.Button
+    Friend WithEvents Button4 As System.Windows.Forms.Button
+    Friend WithEvents ColumnHeader8 As System.Windows.Forms.ColumnHeader
+    Friend WithEvents ColumnHeader9 As System.Windows.Forms.ColumnHeader
+    Friend WithEvents ColumnHeader10 As System.Windows.Forms.ColumnHeader
+    Friend WithEvents cmsMetadataItem As System.Windows.Forms.ContextMenuStrip
+    Friend WithEvents mnuMetadataAddToCompilation As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuMetadataAddToCompilationRoll As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuMetadataAddToCompilationRoll5 As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuMetadataAddToCompilationRoll10 As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuMetadataAddToCompilationRoll15 As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuMetadataAddToCompilationRoll30 As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents imgEventList As System.Windows.Forms.ImageList
+    Friend WithEvents mnuMetadataOpenLink As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuMetadataSeparatorOpenLink As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents mnuMetadataCopyDescription As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents cmdMetadataFind As System.Windows.Forms.Button
+    Friend WithEvents txtMetadataFind As System.Windows.Forms.TextBox
+    Friend WithEvents lblMetadataNotFound As System.Windows.Forms.Label
+    Friend WithEvents mnuMetadataSelect As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents ToolStripSeparator3 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents cmdStopSearch As System.Windows.Forms.Button
+    Friend WithEvents colStartTime As System.Windows.Forms.ColumnHeader
+    Friend WithEvents colEndTime As System.Windows.Forms.ColumnHeader
+    Friend WithEvents colSource As System.Windows.Forms.ColumnHeader
+    Friend WithEvents colLength As System.Windows.Forms.ColumnHeader
+    Friend WithEvents lblTotalLength As System.Windows.Forms.Label
+    Friend WithEvents pnlCustomLogo As System.Windows.Forms.Panel
+    Friend WithEvents chkMetadataFilter As System.Windows.Forms.CheckBox
+    Friend WithEvents tabMetadata As System.Windows.Forms.TabControl
+    Friend WithEvents tabPageCurrent As System.Windows.Forms.TabPage
+    Friend WithEvents TabPage3 As System.Windows.Forms.TabPage
+    Friend WithEvents TabPage4 As System.Windows.Forms.TabPage
+    Friend WithEvents tabCompilation As System.Windows.Forms.TabControl
+    Friend WithEvents tabPageCompilation As System.Windows.Forms.TabPage
+    Friend WithEvents cmdRemoveFromCompilation As System.Windows.Forms.Button
+    Friend WithEvents cmdClearCompilation As System.Windows.Forms.Button
+    Friend WithEvents chkMetadataFilter2Days As System.Windows.Forms.CheckBox
+    Friend WithEvents lblMetadataNotFound2Days As System.Windows.Forms.Label
+End Class

@@ -1,0 +1,52 @@
+Partial Class frmMain
+    Inherits System.Windows.Forms.Form
+
+    Friend WithEvents lvwMetadata2Days As ListView
+    Friend WithEvents ColumnHeader15 As ColumnHeader
+    Friend WithEvents ColumnHeader16 As ColumnHeader
+    Friend WithEvents ColumnHeader17 As ColumnHeader
+    Friend WithEvents cmdMetadataFind2Days As Button
+    Friend WithEvents txtMetadataFind2Days As TextBox
+    Friend WithEvents ColumnHeader18 As ColumnHeader
+    Friend WithEvents ColumnHeader19 As ColumnHeader
+    Friend WithEvents tmrOpenLogChooserWindow As Timer
+    Friend WithEvents splitMain As SplitContainer
+    Friend WithEvents splitMetadataCompilation As SplitContainer
+    Friend WithEvents tlpPlayControls As TableLayoutPanel
+    Friend WithEvents Panel2 As Panel
+    Friend WithEvents cmdSetEnd As Button
+    Friend WithEvents cmdSetStart As Button
+    Friend WithEvents lblCurrentTime As Label
+    Friend WithEvents lblCursorDate As Label
+    Friend WithEvents cmdPlay As Button
+    Friend WithEvents Panel1 As Panel
+    Friend WithEvents cmdSeekForward2 As Button
+    Friend WithEvents cmdSeekBack2 As Button
+    Friend WithEvents cmdSeekForward1 As Button
+    Friend WithEvents cmdSeekBack1 As Button
+    Friend WithEvents cmdExportSelection As Button
+    Friend WithEvents mnuMetadataPlay As ToolStripMenuItem
+    Friend WithEvents tvwMetadataFilterViewport As TreeView
+    Friend WithEvents tvwMetadataFilter2Days As TreeView
+    Friend WithEvents lblEventCountCurrentView As Label
+    Friend WithEvents lblEventCount2Days As Label
+    Friend WithEvents webMetadata As WebBrowser
+    Friend WithEvents pnlBrowserContainer As Panel
+    Friend WithEvents cmdCompilationItemDown As Button
+    Friend WithEvents cmdCompilationItemUp As Button
+    Friend WithEvents mnuMetadataExport As ToolStripMenuItem
+    Friend WithEvents ToolStripSeparator1 As ToolStripSeparator
+    Friend WithEvents pnlEpgOuter As Panel
+    Friend WithEvents Label5 As Label
+    Friend WithEvents dtEPGSearchEndDate As DateTimePicker
+    Friend WithEvents dtEPGSearchStartDate As DateTimePicker
+    Friend WithEvents lvwEPGEvents As ListView
+    Friend WithEvents colEpgStartTime As ColumnHeader
+    Friend WithEvents colEpgEndTime As ColumnHeader
+    Friend WithEvents colEpgDesc As ColumnHeader
+    Friend WithEvents lblEpgCount As Label
+    Friend WithEvents cmsEpgEvent As ContextMenuStrip
+    Friend WithEvents mnuEpgPlay As ToolStripMenuItem
+    Friend WithEvents mnuEpgSelect As ToolStripMenuItem
+    Friend WithEvents ToolStripSeparator2 As ToolStripSeparator
+End Class

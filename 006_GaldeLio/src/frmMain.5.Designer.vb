@@ -1,0 +1,51 @@
+Partial Class frmMain
+    Inherits System.Windows.Forms.Form
+
+    Friend WithEvents mnuEpgExport As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents ToolStripSeparator4 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents mnuEpgAddToCompilation As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuEpgAddToCompilationRoll As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuEpgComp5sec As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuEpgComp10sec As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuEpgComp15sec As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuEpgComp30sec As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents lblEpgDescription As System.Windows.Forms.Label
+    Friend WithEvents lblEpgSubtitle As System.Windows.Forms.Label
+    Friend WithEvents lblEpgTitle As System.Windows.Forms.Label
+    Friend WithEvents tvwEpgItems As System.Windows.Forms.TreeView
+    Friend WithEvents txtEpgSearch As System.Windows.Forms.TextBox
+    Friend WithEvents cmdEPGSearch As System.Windows.Forms.Button
+    Friend WithEvents lblEpgEvents As System.Windows.Forms.Label
+    Friend WithEvents pnlEpgInner As System.Windows.Forms.Panel
+    Friend WithEvents cmdGoToEpgProgramme As System.Windows.Forms.Button
+    Friend WithEvents cmdGoToEpgEvent As System.Windows.Forms.Button
+    Friend WithEvents cmdAddEpgEventToCompilation As System.Windows.Forms.Button
+    Friend WithEvents colEpgType As System.Windows.Forms.ColumnHeader
+    Friend WithEvents cmsEpgNode As ContextMenuStrip
+    Friend WithEvents cmsEpgNodeExpandAll As ToolStripMenuItem
+    Friend WithEvents cmsEpgNodeCollapseAll As ToolStripMenuItem
+    Friend WithEvents cmsEpgNodeAddToCompilation As ToolStripMenuItem
+    Friend WithEvents cmsEpgNodePlay As ToolStripMenuItem
+    Friend WithEvents cmsEpgNodeSelect As ToolStripMenuItem
+    Friend WithEvents ToolStripSeparator5 As ToolStripSeparator
+    Friend WithEvents ToolStripSeparator6 As ToolStripSeparator
+    Friend WithEvents cmsEpgNodeAddToCompilationWithRoll As ToolStripMenuItem
+    Friend WithEvents cmsEpgNodeAddToCompilationWithRoll5 As ToolStripMenuItem
+    Friend WithEvents cmsEpgNodeAddToCompilationWithRoll10 As ToolStripMenuItem
+    Friend WithEvents cmsEpgNodeAddToCompilationWithRoll15 As ToolStripMenuItem
+    Friend WithEvents cmsEpgNodeAddToCompilationWithRoll30 As ToolStripMenuItem
+    Friend WithEvents GroupBox1 As GroupBox
+    Friend WithEvents Label8 As Label
+    Friend WithEvents lblEpgSubtitleDesc As Label
+    Friend WithEvents lblEpgTitleDesc As Label
+    Friend WithEvents lblEpgEndTime As Label
+    Friend WithEvents lblEpgStartTime As Label
+    Friend WithEvents lblEpgEndTimeDesc As Label
+    Friend WithEvents lblEpgStartTimeDesc As Label
+    Friend WithEvents ToolStripSeparator7 As ToolStripSeparator
+    Friend WithEvents mnuEpgCopyDescription As ToolStripMenuItem
+    Friend WithEvents ToolStripSeparator8 As ToolStripSeparator
+    Friend WithEvents mnuEpgLinks As ToolStripMenuItem
+    Friend WithEvents chkEpgFrom As CheckBox
+    Friend WithEvents chkEpgUntil As CheckBox
+End Class
