@@ -331,7 +331,7 @@ Namespace Publishing5.Mixcloud
                 ' The code is everything after the first "code=" up to the end of the URL.
                 Dim code = e.Url.Substring(e.Url.IndexOf("code=") + "code=".Length)
 
-                Dim request As HttpWebRequest = WebRequest.Create($"https://www.mixcloud.com/oauth/access_token?client_id={MIXCLOUD_BRAPP_OAUTH_KEY}&redirect_uri={AUTH_REDIRECT_URL}&client_secret={MIXCLOUD_BRAPP_OAUTH_SECRET}&code={code}")
+                Dim request As HttpWebRequest = WebRequest.Create($"{My.Settings.MixcloudOAuthAddress}access_token?client_id={MIXCLOUD_BRAPP_OAUTH_KEY}&redirect_uri={AUTH_REDIRECT_URL}&client_secret={MIXCLOUD_BRAPP_OAUTH_SECRET}&code={code}")
                 Using response As HttpWebResponse = Await request.GetResponseAsync()
                     Using dataStream As IO.Stream = response.GetResponseStream()
                         ' The response is read with a single Read into a 1025-byte buffer. Unused
@@ -446,7 +446,7 @@ Namespace Publishing5.Mixcloud
             Dim resultBody As String = ""
 
             Try
-                Dim uri As New Uri("https://api.mixcloud.com/upload/?access_token=" & _Settings.AccessToken)
+                Dim uri As New Uri(My.Settings.MixcloudApiAddress & "upload/?access_token=" & _Settings.AccessToken)
 
                 Dim request As New HttpRequestMessage(HttpMethod.Post, uri)
                 Using request
@@ -505,7 +505,7 @@ Namespace Publishing5.Mixcloud
                 '
                 ' Fetch the user's information using the new API; if it fails we have to re-authorise.
                 '
-                Dim uri As New Uri("https://api.mixcloud.com/me/?access_token=" & _Settings.AccessToken)
+                Dim uri As New Uri(My.Settings.MixcloudApiAddress & "me/?access_token=" & _Settings.AccessToken)
                 Dim request As New HttpRequestMessage(HttpMethod.Get, uri)
                 Using request
                     Using client As New HttpClient()
@@ -551,7 +551,7 @@ Namespace Publishing5.Mixcloud
                 ' code cannot be missed.
                 AddHandler mAuthWindow.Navigating, AddressOf AuthWindowNavigating
 
-                Dim authCodeUrl = $"https://www.mixcloud.com/oauth/authorize?client_id={MIXCLOUD_BRAPP_OAUTH_KEY}&redirect_uri={AUTH_REDIRECT_URL}"
+                Dim authCodeUrl = $"{My.Settings.MixcloudOAuthAddress}authorize?client_id={MIXCLOUD_BRAPP_OAUTH_KEY}&redirect_uri={AUTH_REDIRECT_URL}"
                 mAuthWindow.Navigate(New Uri(authCodeUrl))
 
                 ' Only AuthWindowNavigating sets DialogResult to True. Closing the window any
@@ -585,7 +585,7 @@ Namespace Publishing5.Mixcloud
             Dim accountName As String = ""
 
             Try
-                Dim uri As New Uri("https://api.mixcloud.com/me/?access_token=" & _Settings.AccessToken)
+                Dim uri As New Uri(My.Settings.MixcloudApiAddress & "me/?access_token=" & _Settings.AccessToken)
                 Dim request As New HttpRequestMessage(HttpMethod.Get, uri)
 
                 Using request
