@@ -1,3 +1,4 @@
+' Part of the stand-in for Mixcloud's web API (see MixcloudServer.vb): reads the parts of an upload.
 Imports System.Text
 Imports System.Text.RegularExpressions
 

@@ -1,3 +1,4 @@
+' Part of the stand-in for Mixcloud's web API (see MixcloudServer.vb): the program that serves it.
 ''' <summary>
 ''' Runs the Mixcloud API stand-in: MixcloudApiStandIn.exe [/PORT=n] [/ACCOUNT=name] [/PRO] [/STORAGE=folder]
 ''' </summary>
