@@ -386,7 +386,7 @@ Public Class TSqlSession
             columns.Add(New ResultColumn(If(hints(i).Name, names(i)), type))
         Next
         ResultColumn.Write(w, columns, rows)
-        w.Done(&H11, rows.Count)
+        w.Done(&H11, rows.Count, &HC1)
     End Sub
 
     ' ---- catalogue helpers used by the translator ----

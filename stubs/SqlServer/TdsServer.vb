@@ -483,8 +483,8 @@ Public Class TokenWriter
         Message(&HAA, number, cls, text)
     End Sub
 
-    ''' <summary>DONE (or DONEINPROC inside an RPC); 0x10 marks a valid row count.</summary>
-    Public Sub Done(status As Integer, count As Long)
-        U8(If(InProc, &HFF, &HFD)) : U16(status) : U16(0) : I64(count)
+    ''' <summary>DONE (or DONEINPROC inside an RPC); 0x10 marks a valid row count. The client counts rows affected only where the command is no SELECT (0xC1).</summary>
+    Public Sub Done(status As Integer, count As Long, Optional command As Integer = 0)
+        U8(If(InProc, &HFF, &HFD)) : U16(status) : U16(command) : I64(count)
     End Sub
 End Class
