@@ -32,6 +32,7 @@ Public Class TSqlSession
     ' SQLSTANDIN_TRACE=1 writes each SQLite statement to standard error.
     Private Shared ReadOnly sTrace As Boolean = Environment.GetEnvironmentVariable("SQLSTANDIN_TRACE") = "1"
     Public Property Database As String
+    Public Shared ReadOnly NotSupplied As New Object
 
     Public Sub New(dataFolder As String)
         mData = dataFolder
@@ -324,6 +325,7 @@ Public Class TSqlSession
             If mParams Is Nothing OrElse Not mParams.TryGetValue(name, value) Then
                 If Not mVars.TryGetValue(name, value) Then Throw New TSqlException(137, $"Must declare the scalar variable ""{name}"".", 15)
             End If
+            If value Is NotSupplied Then Throw New TSqlException(8178, $"The parameterized query expects the parameter '{name}', which was not supplied.")
             cmd.Parameters.AddWithValue(name, SqliteFunctions.ToSqlite(value))
         Next
         Return cmd

@@ -247,8 +247,11 @@ Friend Class TdsConnection
         Dim values As New List(Of KeyValuePair(Of String, Object))
         While r.Position < p.Length
             Dim pname = r.Chars(r.U8())
-            r.U8()
-            values.Add(New KeyValuePair(Of String, Object)(pname, r.Value()))
+            Dim flags = r.U8()
+            Dim value = r.Value()
+            ' A parameter whose value is Nothing is sent as "default": sp_executesql has none to give.
+            If (flags And 2) <> 0 Then value = TSqlSession.NotSupplied
+            values.Add(New KeyValuePair(Of String, Object)(pname, value))
         End While
         Dim w As New TokenWriter() With {.InProc = True}
         If String.Equals(procName, "sp_executesql", StringComparison.OrdinalIgnoreCase) AndAlso values.Count > 0 Then
