@@ -10,7 +10,7 @@ Public Module SqliteFunctions
     Public Sub Register()
         If sRegistered Then Return
         sRegistered = True
-        For Each t In {GetType(Dt2Function), GetType(DateFunction), GetType(TimeFunction), GetType(DateAddFunction), GetType(DateDiffFunction), GetType(DatePartFunction)}
+        For Each t In {GetType(Dt2Function), GetType(DateFunction), GetType(TimeFunction), GetType(DateAddFunction), GetType(DateDiffFunction), GetType(DatePartFunction), GetType(ObjectNameFunction)}
             SqliteFunction.RegisterFunction(t)
         Next
     End Sub
@@ -99,6 +99,16 @@ Public Module SqliteFunctions
         If d Is Nothing Then Return DBNull.Value
         Return d.Value.ToString(DateFormat, CultureInfo.InvariantCulture)
     End Function
+
+    ' The table part of a name such as [dbo].[Description], for OBJECT_ID.
+    <SqliteFunction(Name:="t_objname", Arguments:=1, FuncType:=FunctionType.Scalar)>
+    Public Class ObjectNameFunction
+        Inherits SqliteFunction
+        Public Overrides Function Invoke(args() As Object) As Object
+            If IsDBNull(args(0)) Then Return DBNull.Value
+            Return CStr(args(0)).Split("."c).Last().Trim("["c, "]"c, ChrW(34))
+        End Function
+    End Class
 
     <SqliteFunction(Name:="t_dt2", Arguments:=1, FuncType:=FunctionType.Scalar)>
     Public Class Dt2Function

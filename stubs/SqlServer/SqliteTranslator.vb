@@ -120,6 +120,7 @@ Public Class SqliteTranslator
             Case "LEN" : Return "length(rtrim(" & args(0) & "))"
             Case "DB_ID" : Return If(args.Count = 0, mSession.CurrentDatabaseId.ToString(), $"(SELECT database_id FROM sys_databases WHERE name = {args(0)})")
             Case "SUSER_SNAME", "SUSER_NAME" : Return If(args.Count = 0, "'sa'", $"(SELECT name FROM sys_server_principals WHERE sid = {args(0)})")
+            Case "OBJECT_ID" : Return $"(SELECT object_id FROM sys_tables WHERE name = t_objname({args(0)}))"
             Case "COUNT_BIG" : Return "count(" & If(args.Count = 0, "*", String.Join(", ", args)) & ")"
             Case Else : Return RenderRange(f.FirstTokenIndex, f.LastTokenIndex)
         End Select
@@ -188,7 +189,7 @@ Public Class SqliteTranslator
                 Dim f = DirectCast(e, FunctionCall)
                 Select Case f.FunctionName.Value.ToUpperInvariant()
                     Case "MIN", "MAX", "ISNULL", "SUM" : Return TypeOfExpression(TryCast(f.Parameters.FirstOrDefault(), ScalarExpression))
-                    Case "COUNT", "DATEDIFF", "DATEPART", "LEN", "DB_ID", "YEAR", "MONTH", "DAY" : Return "int"
+                    Case "COUNT", "DATEDIFF", "DATEPART", "LEN", "DB_ID", "OBJECT_ID", "YEAR", "MONTH", "DAY" : Return "int"
                     Case "COUNT_BIG" : Return "bigint"
                     Case "SCOPE_IDENTITY" : Return "numeric"
                     Case "SYSUTCDATETIME", "SYSDATETIME" : Return "datetime2"
