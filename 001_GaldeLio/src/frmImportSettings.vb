@@ -1,5 +1,5 @@
-Imports GaldeLio.Common
-Imports GaldeLio.Common.BRGeneral
+Imports GaldeLio.Common5
+Imports GaldeLio.Common5.ModGeneral
 
 Public Class frmImportSettings
     ''' <summary>
@@ -19,7 +19,7 @@ Public Class frmImportSettings
             With (o)
                 Try
                     .InitialDirectory = My.Computer.FileSystem.GetParentPath(Me.txtFile.Text)
-                    If BRGeneral.CheckFileExists(Me.txtFile.Text) Then
+                    If ModGeneral.CheckFileExists(Me.txtFile.Text) Then
                         Dim fi As System.IO.FileInfo = My.Computer.FileSystem.GetFileInfo(Me.txtFile.Text)
                         ' InitialDirectory already holds the folder, so only the bare name is
                         ' given.
@@ -57,7 +57,7 @@ Public Class frmImportSettings
 
     Private Sub cmdOK_Click(sender As Object, e As EventArgs) Handles cmdOK.Click
         If Not CheckFileExists(Me.txtFile.Text) Then
-            BRDebug.ReportError("opening the specified configuration file", "File not found", False)
+            ___BRDebug.ReportError("opening the specified configuration file", "File not found", False)
             ' Leaving DialogResult unset keeps the dialog open so the path can be corrected.
             Return
         End If

@@ -1,4 +1,4 @@
-Enum DebugIndent
+Public Enum DebugIndent
     ''' <summary>
     ''' None is 0, the value of an unset DebugIndent.
     ''' </summary>

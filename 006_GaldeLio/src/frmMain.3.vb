@@ -102,13 +102,13 @@ Partial Public Class frmMain
         ctlPeakRight.VUImage = imgVUMeter.Images(0)
         ___BRDebug.Append("Populating date range", DebugMode.Normal, DebugIndent.None)
         With cboDateRange.Items
-            .Add(New Tuple(Of GaldeLio.Common5.DateSearchTypeEnum, String)(GaldeLio.Common5.DateSearchTypeEnum.Today, "Today"))
-            .Add(New Tuple(Of GaldeLio.Common5.DateSearchTypeEnum, String)(GaldeLio.Common5.DateSearchTypeEnum.Yesterday, "Yesterday"))
-            .Add(New Tuple(Of GaldeLio.Common5.DateSearchTypeEnum, String)(GaldeLio.Common5.DateSearchTypeEnum.ThisWeek, "This Week"))
-            .Add(New Tuple(Of GaldeLio.Common5.DateSearchTypeEnum, String)(GaldeLio.Common5.DateSearchTypeEnum.LastWeek, "Last Week"))
-            .Add(New Tuple(Of GaldeLio.Common5.DateSearchTypeEnum, String)(GaldeLio.Common5.DateSearchTypeEnum.ThisMonth, "This Month"))
-            .Add(New Tuple(Of GaldeLio.Common5.DateSearchTypeEnum, String)(GaldeLio.Common5.DateSearchTypeEnum.LastMonth, "Last Month"))
-            .Add(New Tuple(Of GaldeLio.Common5.DateSearchTypeEnum, String)(GaldeLio.Common5.DateSearchTypeEnum.Custom, "Custom..."))
+            .Add(New Tuple(Of DateSearchTypeEnum, String)(DateSearchTypeEnum.Today, "Today"))
+            .Add(New Tuple(Of DateSearchTypeEnum, String)(DateSearchTypeEnum.Yesterday, "Yesterday"))
+            .Add(New Tuple(Of DateSearchTypeEnum, String)(DateSearchTypeEnum.ThisWeek, "This Week"))
+            .Add(New Tuple(Of DateSearchTypeEnum, String)(DateSearchTypeEnum.LastWeek, "Last Week"))
+            .Add(New Tuple(Of DateSearchTypeEnum, String)(DateSearchTypeEnum.ThisMonth, "This Month"))
+            .Add(New Tuple(Of DateSearchTypeEnum, String)(DateSearchTypeEnum.LastMonth, "Last Month"))
+            .Add(New Tuple(Of DateSearchTypeEnum, String)(DateSearchTypeEnum.Custom, "Custom..."))
         End With
         ' Item1 and Item2 are the Tuple's enum value and its display text.
         cboDateRange.ValueMember = "Item1"

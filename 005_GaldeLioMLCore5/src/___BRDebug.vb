@@ -11,7 +11,7 @@ Imports System.Runtime.CompilerServices
 ''' Debug trace utility class for writing debug information
 ''' </summary>
 ''' <remarks></remarks>
-Friend Class ___BRDebug
+Public Class ___BRDebug
     Friend Const ENTER_PREFIX = "=> " : Friend Const EXIT_PREFIX = "<= "
 
     Private Const INDENT_SIZE As Integer = 4 ' Number of spaces to indent per indent level
@@ -648,6 +648,12 @@ Friend Class ___BRDebug
         Append(msg)
 
         If Not silentMode Then
+            Dim owner = TryCast(ownerWindow, IWin32Window)
+            If owner IsNot Nothing Then
+                MessageBox.Show(owner, msg, GetApplicationTitle, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+            Else
+                MessageBox.Show(msg, GetApplicationTitle, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+            End If
         End If
 
         Return msg
