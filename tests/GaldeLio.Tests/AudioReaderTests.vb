@@ -38,10 +38,37 @@ Public Class AudioReaderTests
   End Sub
 
   <Theory>
+  <InlineData("opus48s.opus")>
+  <InlineData("opus44m.opus")>
+  Public Sub OpusAudioReaderGives48kStereoOfTheExactLengthAndLevel(name As String)
+    Dim reader As New OpusAudioReader
+    Assert.Equal(0, reader.OpenFile(AudioFile(name)))
+    Assert.Equal(SineSeconds, reader.Duration.TotalSeconds)
+    Dim samples = ReadAll(reader)
+    Assert.Equal(SineSeconds * 48000 * 2, samples.Length)
+    Dim middle = samples.Skip(48000).Take(96000).ToArray()
+    Assert.InRange(Rms(middle), SineRms * 0.93, SineRms * 1.07)
+    Assert.InRange(Rms(middle.Where(Function(s, i) i Mod 2 = 1)), SineRms * 0.93, SineRms * 1.07)
+
+    ' After a seek the audio matches the same place of the full read.
+    Assert.Equal(0, reader.SeekFile(60000))
+    Dim rest = ReadAll(reader)
+    Assert.Equal((SineSeconds * 48000 - 60000) * 2, rest.Length)
+    Assert.InRange(Enumerable.Range(0, 2000).Max(Function(i) Math.Abs(CInt(rest(i)) - samples(120000 + i))), 0, 1500)
+    reader.CloseFile()
+    reader.Close()
+  End Sub
+
+  <Theory>
   <InlineData("missing.wav")>
   <InlineData("corrupt.wav")>
-  Public Sub NctAudioReaderFailsOnAMissingOrCorruptFile(name As String)
-    Dim reader As New NctAudioReader
-    Assert.Equal(-1, reader.OpenFile(AudioFile(name)))
+  <InlineData("missing.opus")>
+  <InlineData("corrupt.opus")>
+  Public Sub ReadersFailOnAMissingOrCorruptFile(name As String)
+    Dim reader As ILoggingAudioReader = If(name.EndsWith(".opus"), New OpusAudioReader, DirectCast(New NctAudioReader, ILoggingAudioReader))
+    ' LoggingCompiler skips any item whose OpenFile is not 0.
+    Assert.NotEqual(0, reader.OpenFile(AudioFile(name)))
+    Dim samples(99) As Short
+    Assert.True(reader.ReadFile(samples, 0) <= 0)
   End Sub
 End Class
