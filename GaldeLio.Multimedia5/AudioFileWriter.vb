@@ -157,10 +157,11 @@ Namespace Multimedia5
         nibble = 8
         diff = -diff
       End If
-      Dim delta = [step] >> 3
-      If diff >= [step] Then nibble = nibble Or 4 : diff -= [step] : delta += [step]
-      If diff >= [step] >> 1 Then nibble = nibble Or 2 : diff -= [step] >> 1 : delta += [step] >> 1
-      If diff >= [step] >> 2 Then nibble = nibble Or 1 : delta += [step] >> 2
+      If diff >= [step] Then nibble = nibble Or 4 : diff -= [step]
+      If diff >= [step] >> 1 Then nibble = nibble Or 2 : diff -= [step] >> 1
+      If diff >= [step] >> 2 Then nibble = nibble Or 1
+      ' The predictor follows the decoders (sox, ffmpeg): (2 × magnitude + 1) × step / 8.
+      Dim delta = ((2 * (nibble And 7) + 1) * [step]) >> 3
       mPredictor(ch) = Math.Max(-32768, Math.Min(32767, If((nibble And 8) <> 0, mPredictor(ch) - delta, mPredictor(ch) + delta)))
       mIndex(ch) = Math.Max(0, Math.Min(88, mIndex(ch) + ImaIndexTable(nibble)))
       Return nibble

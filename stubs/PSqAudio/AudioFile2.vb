@@ -236,10 +236,7 @@ Namespace PSqAUDIOFILE2Lib
           Dim b = block(4 * mChannels + (k \ 8) * 4 * mChannels + ch * 4 + (k Mod 8) \ 2)
           Dim nibble = If(k Mod 2 = 0, b And &HF, b >> 4)
           Dim [step] = ImaStepTable(index)
-          Dim diff = [step] >> 3
-          If (nibble And 4) <> 0 Then diff += [step]
-          If (nibble And 2) <> 0 Then diff += [step] >> 1
-          If (nibble And 1) <> 0 Then diff += [step] >> 2
+          Dim diff = ((2 * (nibble And 7) + 1) * [step]) >> 3
           predictor = If((nibble And 8) <> 0, predictor - diff, predictor + diff)
           predictor = Math.Max(-32768, Math.Min(32767, predictor))
           index = Math.Max(0, Math.Min(88, index + ImaIndexTable(nibble)))

@@ -58,10 +58,14 @@ Public Class Multimedia5Tests
     Try
       Assert.Equal(CopyAudioFile.CopyResultEnum.Success, caf.CopyAudioFile(AudioFile("mp3_44m.mp3"), dest, New CopyAudioFile.CopyAudioFileParams With {.DestinationFormat = format}, True))
       Assert.Equal("adpcm_ima_wav,22050,2", Probe(dest, "stream=codec_name,sample_rate,channels"))
-      ' sox decodes it back to PCM with the same length and level.
-      AudioTestFiles.Run(Path.GetTempPath(), $"sox -t wav {dest} -t wav {dest}.pcm.wav")
+      ' sox decodes it to the samples 005's reader gives (up to rounding), of the right length and level.
+      AudioTestFiles.Run(Path.GetTempPath(), $"sox -t wav {dest} -t wav -e signed-integer -b 16 {dest}.pcm.wav")
       Dim samples = ReadThroughNct(dest & ".pcm.wav")
       File.Delete(dest & ".pcm.wav")
+      Dim direct = ReadThroughNct(dest)
+      ' sox also decodes the silence that fills the last block; the reader stops at the fact chunk's length.
+      Assert.InRange(direct.Length, samples.Length - 2 * 1017 * 96000 \ 22050, samples.Length)
+      Assert.InRange(Enumerable.Range(0, direct.Length).Max(Function(i) Math.Abs(CInt(samples(i)) - direct(i))), 0, 64)
       Assert.InRange(samples.Length, SineSeconds * 96000 * 0.99, SineSeconds * 96000 * 1.05)
       Assert.InRange(Rms(samples.Skip(48000).Take(96000)), SineRms * 0.9, SineRms * 1.1)
     Finally
