@@ -46,22 +46,28 @@ Namespace OpusAudio
     End Function
 
     Public Shared Function OpenFile(api As Integer, path As String) As Integer
-      If Not mFiles.ContainsKey(api) Then Return OpusErrorCodeEnum.InvalidHandle
-      CloseFile(api)
+      Dim result = CloseFile(api)
+      If result <> OpusErrorCodeEnum.NoError Then Return result
       If Not File.Exists(path) Then Return OpusErrorCodeEnum.FileNotFound
+      Dim reader As OggOpusReader
       Try
-        mFiles(api) = New OggOpusReader(path)
+        reader = New OggOpusReader(path)
       Catch ex As InvalidDataException
         Return OpusErrorCodeEnum.InvalidFile
       End Try
+      SyncLock mFiles
+        mFiles(api) = reader
+      End SyncLock
       Return OpusErrorCodeEnum.NoError
     End Function
 
     Public Shared Function CloseFile(api As Integer) As Integer
       Dim reader As OggOpusReader = Nothing
-      If Not mFiles.TryGetValue(api, reader) Then Return OpusErrorCodeEnum.InvalidHandle
+      SyncLock mFiles
+        If Not mFiles.TryGetValue(api, reader) Then Return OpusErrorCodeEnum.InvalidHandle
+        mFiles(api) = Nothing
+      End SyncLock
       reader?.Dispose()
-      mFiles(api) = Nothing
       Return OpusErrorCodeEnum.NoError
     End Function
 
@@ -112,7 +118,9 @@ Namespace OpusAudio
     End Function
 
     Private Shared Function GetReader(api As Integer, ByRef reader As OggOpusReader) As OpusErrorCodeEnum
-      If Not mFiles.TryGetValue(api, reader) Then Return OpusErrorCodeEnum.InvalidHandle
+      SyncLock mFiles
+        If Not mFiles.TryGetValue(api, reader) Then Return OpusErrorCodeEnum.InvalidHandle
+      End SyncLock
       Return If(reader Is Nothing, OpusErrorCodeEnum.NotOpen, OpusErrorCodeEnum.NoError)
     End Function
   End Class
@@ -169,8 +177,11 @@ Namespace OpusAudio
           ReadExactly(header, 27)
           If header(0) <> AscW("O"c) OrElse header(1) <> AscW("g"c) OrElse header(2) <> AscW("g"c) OrElse header(3) <> AscW("S"c) Then Exit Do
           Dim segments(header(26) - 1) As Byte
+          If pos + 27 + segments.Length > mStream.Length Then Exit Do
           ReadExactly(segments, segments.Length)
           Dim bodySize = segments.Sum(Function(b) CInt(b))
+          ' A page still being written is left out.
+          If pos + 27 + segments.Length + bodySize > mStream.Length Then Exit Do
           mPages.Add(New PageInfo With {.Offset = pos, .Granule = BitConverter.ToInt64(header, 6), .Continued = (header(5) And 1) <> 0})
           If mPages.Count > 2 Then audioBytes += bodySize
           pos += 27 + segments.Length + bodySize
