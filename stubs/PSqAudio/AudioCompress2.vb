@@ -2,7 +2,6 @@
 ' component, which is not to be had here, with its type library's own copies of the enums that its
 ' callers name. It converts 16-bit PCM arrays to another rate (NAudio's managed WDL resampler, which
 ' keeps its state from one call to the next) and between mono and stereo.
-Imports NAudio.Dsp
 
 Namespace PSqAUDIOCOMPRESS2Lib
 

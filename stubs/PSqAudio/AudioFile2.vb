@@ -2,9 +2,6 @@
 ' not to be had here. It reads 16-bit PCM WAV, IMA ADPCM WAV (its own block decoder) and MPEG audio
 ' (NLayer), gives durations of Ogg Vorbis (NVorbis) and of AAC/MP4 (Debian's ffprobe), and writes
 ' 16-bit PCM WAV (NAudio).
-Imports System.IO
-Imports System.Runtime.InteropServices
-Imports NAudio.Wave
 
 Namespace PSqAUDIOFILE2Lib
 
