@@ -21,6 +21,8 @@ Public Class AudioReaderTests
     Assert.InRange(Rms(middle), SineRms * 0.93, SineRms * 1.07)
     ' Both channels carry the sine.
     Assert.InRange(Rms(middle.Where(Function(s, i) i Mod 2 = 1)), SineRms * 0.93, SineRms * 1.07)
+    ' The reads of one second join with no jump: the rate converter keeps its state between them.
+    Assert.InRange(Enumerable.Range(0, middle.Length - 2).Max(Function(i) Math.Abs(CInt(middle(i + 2)) - middle(i))), 0, 2500)
   End Sub
 
   <Theory>
