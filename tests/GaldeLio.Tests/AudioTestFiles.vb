@@ -23,6 +23,7 @@ Public Module AudioTestFiles
     Run(folder, $"sox -n -r 48000 -c 2 -b 16 pcm48s.wav {sine}")
     Run(folder, $"sox -n -r 44100 -c 1 -e ima-adpcm adpcm44m.wav {sine}")
     Run(folder, "lame --quiet -b 128 pcm44m.wav mp3_44m.mp3")
+    Run(folder, "ffmpeg -v error -i pcm48s.wav -c:a wmav2 -b:a 128k wma48s.wma")
     Run(folder, "opusenc --quiet --bitrate 64 pcm48s.wav opus48s.opus")
     Run(folder, "opusenc --quiet --bitrate 32 pcm44m.wav opus44m.opus")
     File.WriteAllBytes(Path.Combine(folder, "corrupt.wav"), Enumerable.Range(0, 4000).Select(Function(i) CByte((i * 7919) Mod 251)).ToArray())

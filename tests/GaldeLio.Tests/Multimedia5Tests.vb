@@ -74,6 +74,23 @@ Public Class Multimedia5Tests
   End Sub
 
   <Fact>
+  Public Sub CopiesWmaToPcmWavThroughFfmpeg()
+    Dim caf As New CopyAudioFile
+    Dim format As New AudioFormat With {.Channels = 1, .SampleRate = 32000}
+    Dim dest = TempPath()
+    Try
+      Assert.Equal(CopyAudioFile.CopyResultEnum.Success, caf.CopyAudioFile(AudioFile("wma48s.wma"), dest, New CopyAudioFile.CopyAudioFileParams With {.DestinationFormat = format}, True))
+      Assert.Equal("pcm_s16le,32000,1", Probe(dest, "stream=codec_name,sample_rate,channels"))
+      Dim samples = ReadThroughNct(dest)
+      ' WMA's decoder leaves off part of its last 2048-sample frame.
+      Assert.InRange(samples.Length, SineSeconds * 96000 * 0.97, SineSeconds * 96000 * 1.05)
+      Assert.InRange(Rms(samples.Skip(48000).Take(96000)), SineRms * 0.9, SineRms * 1.1)
+    Finally
+      File.Delete(dest)
+    End Try
+  End Sub
+
+  <Fact>
   Public Sub CancellingStopsTheCopyAndRemovesTheDestination()
     Dim caf As New CopyAudioFile
     AddHandler caf.AddAudioProgressEvent, Sub(percent As Single, ByRef cancel As Boolean) cancel = True
