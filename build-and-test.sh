@@ -3,6 +3,7 @@
 set -uo pipefail
 cd "$(dirname "$0")"
 export MONO_IOMAP=all
+export WINDIR="${WINDIR:-./}"
 dotnet build GaldeLio.sln -nologo -v q || exit 1
 run=()
 [ -n "${DISPLAY:-}" ] || run=(xvfb-run -a)

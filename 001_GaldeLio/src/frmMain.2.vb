@@ -663,10 +663,10 @@ Partial Public Class frmMain
                 ' Only these four formats add their own filter entry. For any other format, the
                 ' filter holds only All Files.
                 Select Case Configuration.AudioFormat.Format
-                    Case LoggingAudioFormat.FileFormat.IMA_ADPCM : sb.Append("|IMA ADPCM Wave (*.wav)|*.wav")
-                    Case LoggingAudioFormat.FileFormat.MPEG_Layer3 : sb.Append("|MPEG Layer 3 (*.mp3)|*.mp3")
+                    Case LoggingAudioFormat.FileFormat.IMAADPCM : sb.Append("|IMA ADPCM Wave (*.wav)|*.wav")
+                    Case LoggingAudioFormat.FileFormat.MP3 : sb.Append("|MPEG Layer 3 (*.mp3)|*.mp3")
                     Case LoggingAudioFormat.FileFormat.Opus : sb.Append("|Opus (*.opus)|*.opus")
-                    Case LoggingAudioFormat.FileFormat.Uncomp_PCM : sb.Append("|Linear PCM Wave (*.wav)|*.wav")
+                    Case LoggingAudioFormat.FileFormat.WAV : sb.Append("|Linear PCM Wave (*.wav)|*.wav")
                 End Select
 
                 .Filter = sb.ToString

@@ -169,10 +169,10 @@ Partial Public Class frmMain
             Await UpdateMixcloudPanelAsync()
 
             'Audio format and Cue file creation is not supported for Mixcloud upload at present...
-            If Configuration.AudioFormat.Format <> LoggingAudioFormat.FileFormat.M4A Then
+            If Configuration.AudioFormat.Format <> LoggingAudioFormat.FileFormat.AAC Then
                 ' Mixcloud always gets M4A, stereo, 44.1 kHz, 16-bit, 128 kbps. The label is
                 ' refreshed only when the format actually changes.
-                Configuration.AudioFormat = New LoggingAudioFormat(LoggingAudioFormat.FileFormat.M4A, LoggingAudioFormat.AudioChannels.Stereo, LoggingAudioFormat.AudioFrequency.Audio44_1, LoggingAudioFormat.AudioBitsPerSample.Audio16, LoggingAudioFormat.AudioBitRate.Audio128)
+                Configuration.AudioFormat = New LoggingAudioFormat(LoggingAudioFormat.FileFormat.AAC, LoggingAudioFormat.AudioChannels.Stereo, LoggingAudioFormat.AudioFrequency.Audio44_1, LoggingAudioFormat.AudioBitsPerSample.Audio16, LoggingAudioFormat.AudioBitRate.Audio128)
                 lblAudioFormat.Text = Configuration.AudioFormat.ToNiceString
             End If
             lblAudioFormat.Enabled = False

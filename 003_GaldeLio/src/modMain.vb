@@ -193,13 +193,13 @@ Module modMain
         ' Any OUTFORMAT outside these six, including a missing or non-numeric one, ends with
         ' InvalidFormat.
         Select Case mParams.OutFormat
-            Case LoggingAudioFormat.FileFormat.Adpcm
+            Case LoggingAudioFormat.FileFormat.IMAADPCM
                 localFormat = "IMAADPCM"
             Case LoggingAudioFormat.FileFormat.Aac
                 localFormat = "AAC"
             Case LoggingAudioFormat.FileFormat.Mp3
                 localFormat = "MP3"
-            Case LoggingAudioFormat.FileFormat.Pcm
+            Case LoggingAudioFormat.FileFormat.WAV
                 localFormat = "WAV"
             Case LoggingAudioFormat.FileFormat.Wma
                 localFormat = "WMA"
@@ -265,14 +265,14 @@ Module modMain
             ' Use new code if supported on new format
             Select Case mParams.InFormat
                 Case LoggingAudioFormat.FileFormat.Mp3,
-                LoggingAudioFormat.FileFormat.Adpcm,
-                LoggingAudioFormat.FileFormat.Pcm
+                LoggingAudioFormat.FileFormat.IMAADPCM,
+                LoggingAudioFormat.FileFormat.WAV
                     wantsMediaCopy = True
             End Select
             Select Case mParams.OutFormat
                 Case LoggingAudioFormat.FileFormat.Mp3,
-                LoggingAudioFormat.FileFormat.Adpcm,
-                LoggingAudioFormat.FileFormat.Pcm
+                LoggingAudioFormat.FileFormat.IMAADPCM,
+                LoggingAudioFormat.FileFormat.WAV
                     wantsMediaCopy = True
                 Case Else
                     wantsMediaCopy = False
@@ -306,14 +306,14 @@ Module modMain
                 Dim format As New AudioFormat
                 With format
                     Select Case mParams.OutFormat
-                        Case LoggingAudioFormat.FileFormat.Pcm
+                        Case LoggingAudioFormat.FileFormat.WAV
                             .FormatType = AudioFormat.FormatTypeEnum.Wfx
 
                         Case LoggingAudioFormat.FileFormat.Mp3
                             .FormatType = AudioFormat.FormatTypeEnum.Mpeg
                             .BitRate = mParams.Kbps
 
-                        Case LoggingAudioFormat.FileFormat.Adpcm
+                        Case LoggingAudioFormat.FileFormat.IMAADPCM
                             .FormatType = AudioFormat.FormatTypeEnum.Wfx
                             .WavFormatTag = AudioFormat.WavFormatTagsEnum.WAVE_FORMAT_IMA_ADPCM
 
@@ -650,12 +650,12 @@ ExitConverter:
             ' Any output format not listed, such as AAC or WMA, keeps the defaults and decodes to
             ' PCM WAV.
             Select Case CType(mParams.OutFormat, MLCore5.LoggingAudioFormat.FileFormat)
-                Case LoggingAudioFormat.FileFormat.Adpcm
+                Case LoggingAudioFormat.FileFormat.IMAADPCM
                     dstFormat = AudioFormat.FormatTypeEnum.Wfx
                     wavFmtTag = AudioFormat.WavFormatTagsEnum.WAVE_FORMAT_IMA_ADPCM
                 Case LoggingAudioFormat.FileFormat.Mp3
                     dstFormat = AudioFormat.FormatTypeEnum.Mpeg
-                Case LoggingAudioFormat.FileFormat.Pcm
+                Case LoggingAudioFormat.FileFormat.WAV
                     dstFormat = AudioFormat.FormatTypeEnum.Wfx
             End Select
             ' OUTFREQUENCY and OUTKBPS are cast to the enums by number, with no check that the

@@ -12,7 +12,7 @@ Imports Microsoft.Win32
 ''' Settings are kept one row per Item in SettingsV5, or in the older Settings table when
 ''' useLegacySettings is True. A setting equal to its default is stored as no row at all.
 ''' </summary>
-Module DatabaseFn
+Public Module DatabaseFn
     ''' <summary>
     ''' This is the wait between deadlock retries used by CheckSQLDatabaseOptions.
     ''' </summary>
@@ -20,7 +20,7 @@ Module DatabaseFn
 
     ''' <summary>Read description from a database as a particular type of object</summary>
     ''' <exception cref="InvalidCastException">If the column cannot be cast to type T</exception>
-    Friend Function SafeItem(reader As SqlDataReader, colField As String, defaultValue As Object) As Object
+    Friend Function SafeItem(reader As DbDataReader, colField As String, defaultValue As Object) As Object
         ' Any failure reading the column, such as an unknown name, gives defaultValue instead
         ' of throwing, just as a NULL does.
         Try
@@ -653,9 +653,7 @@ Module DatabaseFn
                             ' rows come from the list read before the transaction began. Two
                             ' rows with the same Type and SubType break PK_DescriptionV5,
                             ' which rolls back the whole conversion.
-                            Using descriptionEnumerator As List(Of DatabaseDescription).Enumerator = existingdescriptions.GetEnumerator
-                                Do While descriptionEnumerator.MoveNext
-                                    Dim existingDescription As DatabaseDescription = descriptionEnumerator.Current
+                            For Each existingDescription As DatabaseDescription In existingdescriptions
                                     Using cmdInsertItem As New SqlCommand("INSERT INTO DescriptionV5 ([Type],[SubType],[Description],[Version],[LastAccessedDateUtc],[LastAccessedSoftware]) " &
                                           " VALUES (@Type,@SubType,@Description,@Version,@LastAccessedDateUtc,@LastAccessedSoftware)", databaseConnection, transaction)
                                         With cmdInsertItem.Parameters
@@ -678,8 +676,7 @@ Module DatabaseFn
                                             cmdInsertItem.ExecuteNonQuery()
                                         End With
                                     End Using
-                                Loop
-                            End Using
+                            Next
                         Else
                             Dim newDescriptionInfo As String = newDescription
                             ' When no description is given, the default text is used as it is

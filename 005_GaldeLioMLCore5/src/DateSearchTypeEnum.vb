@@ -9,5 +9,12 @@ Public Enum DateSearchTypeEnum
     ThisMonth
     LastMonth
     Custom
+    ''' <summary>
+    ''' Other names of ThisWeek, LastWeek, ThisMonth and LastMonth.
+    ''' </summary>
+    CurrentWeek = ThisWeek
+    PreviousWeek = LastWeek
+    CurrentMonth = ThisMonth
+    PreviousMonth = LastMonth
 
 End Enum

@@ -62,6 +62,22 @@ Public Module EnumFunctions
         Public Property Order() As Integer
     End Class
     ''' <summary>
+    ''' The first attribute of type T on an enum constant, or Nothing when it has none.
+    ''' </summary>
+    Public Function GetFirstAttribute(Of T As Attribute)(ByVal enumConstant As [Enum]) As T
+        Dim field As Reflection.FieldInfo = enumConstant.GetType().GetField(enumConstant.ToString())
+        If field Is Nothing Then Return Nothing
+        Dim attributes As Object() = field.GetCustomAttributes(GetType(T), False)
+        If attributes.Length > 0 Then Return DirectCast(attributes(0), T)
+        Return Nothing
+    End Function
+
+    ' Short form for EnumFunctions.GetFirstAttribute(Enum)
+    Public Function FirstAttribute(Of T As Attribute)(ByVal value As [Enum]) As T
+        Return GetFirstAttribute(Of T)(value)
+    End Function
+
+    ''' <summary>
     ''' Retrieves the EnumDescription attribute for a given enumeration constant.
     ''' </summary>
     ''' <param name="value">The enumeration constant whose description is required.</param>

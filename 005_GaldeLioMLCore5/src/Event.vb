@@ -2,19 +2,63 @@ Imports GaldeLio.Common5
 
 Public Class [Event]
   ' Description:   Represents Myriad events
+  ''' <summary>
+  ''' Stored in [Events].[Type] and seeded by name into [EventType]: values are fixed, and each
+  ''' value has one name (callers use these names, not aliases).
+  ''' </summary>
   Public Enum EventTypeEnum
     None = 0
     Metadata = 1
     Silence = 2
     Hardware = 4
+    ''' <summary>
+    ''' An event from a hardware server line (InsertHardwareEvents).
+    ''' </summary>
+    Network = 8
+    ''' <summary>
+    ''' The TypeId of the [EventSubType] rows.
+    ''' </summary>
+    EventSubType = 16
+    DeviceStatus = 32
+    MajorEvent = 64
+    ReadText = 128
+    Automation = 256
+    Stopped = 512
+    Local = 1024
+    VoiceTrack = 2048
   End Enum
 
+  ''' <summary>
+  ''' Stored in [Events].[SubType] and seeded by name into [EventSubType]. All (-1) stands for
+  ''' every sub-type in the playback filters.
+  ''' </summary>
   Public Enum EventSubTypeEnum
+    All = -1
     None = 0
     DAB = 1
     Twitter = 2
     AudioStream = 4
     NowPlaying = 5
+    ApplicationStartup = 6
+    DLLDependencies = 7
+    SourceSwitch = 8
+    MyriadLaunch = 9
+    Weather = 10
+    ShowSting = 11
+    estStreaming = 12
+    estPromo = 13
+    estTestTone = 14
+    estClip = 15
+  End Enum
+
+  ''' <summary>
+  ''' The sub-types of Automation events.
+  ''' </summary>
+  Public Enum SubTypeEnum
+    STFunction = 0
+    STGaldeLioGSC = 1
+    STExtRelay = 2
+    STMIDITrigger = 3
   End Enum
 
   Private mConnStr As String = ""
@@ -27,6 +71,11 @@ Public Class [Event]
   Public Property EndTimeUTC As Date?
   Public Property Source As Integer
   Property Description As String
+  ''' <summary>
+  ''' The title and artist of a now-playing event ([Events].[Title], [Events].[Artist]).
+  ''' </summary>
+  Public Property Title As String = ""
+  Public Property Artist As String = ""
 
   Sub New(ByVal connStr As String)
     mConnStr = connStr

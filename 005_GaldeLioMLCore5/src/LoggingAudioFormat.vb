@@ -25,6 +25,10 @@ Public Class LoggingAudioFormat
     Public Enum AudioChannels
         Mono = 1
         Stereo = 2
+        ''' <summary>
+        ''' Another name of Stereo.
+        ''' </summary>
+        _Stereo = 2
     End Enum
 
     ''' <summary>
@@ -35,10 +39,20 @@ Public Class LoggingAudioFormat
         Hz32000 = 32000
         Hz44100 = 44100
         Hz48000 = 48000
+        ''' <summary>
+        ''' Other names of Hz44100 (values are written as numbers, so names never reach the text).
+        ''' </summary>
+        Freq_44100 = 44100
+        Audio44_1 = 44100
     End Enum
 
     Public Enum AudioBitsPerSample
         br16Bit = 16
+        ''' <summary>
+        ''' Other names of br16Bit.
+        ''' </summary>
+        Audio16 = 16
+        _16b = 16
     End Enum
     ''' <summary>
     ''' Values are kbit/s and feed GetAudioFormatByteCount as value × 1000 / 8. Unused (0) is what
@@ -60,10 +74,24 @@ Public Class LoggingAudioFormat
         Kbps_224 = 224
         Kbps_256 = 256
         Kbps_320 = 320
+        ''' <summary>
+        ''' Other names: Uncompressed is Unused, the rest the Kbps_ member of the same rate.
+        ''' </summary>
+        Uncompressed = 0
+        b_128 = 128
+        Audio128 = 128
+        b_192 = 192
     End Enum
+    ''' <summary>
+    ''' Stored as a number in [Log].[StreamType]. Studio and Stream are other names of Soundcard
+    ''' and URL; File is a log fed with files.
+    ''' </summary>
     Public Enum StreamType
         Soundcard = 1
         URL = 2
+        Studio = 1
+        Stream = 2
+        File = 3
     End Enum
 
     Public Enum AACBitRate

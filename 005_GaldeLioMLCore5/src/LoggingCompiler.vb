@@ -56,6 +56,89 @@ Public Class LoggingCompiler
     Property LogInfo As LogConnectionInfo
     Property UsePreviewAudio As Boolean
 
+    ''' <summary>
+    ''' Raised for each item that can't be compiled; Info tells why.
+    ''' </summary>
+    Public Event OnError(sender As Object, e As ProgressEventArgs)
+
+    ''' <summary>
+    ''' The time range being compiled (UTC). GetNowPlayingItems and the cue file use it.
+    ''' </summary>
+    Property StartTimeUtc As Date
+    Property EndTimeUtc As Date
+    ''' <summary>
+    ''' When set, Run also writes a cue sheet of the range's now-playing items beside TempFilename,
+    ''' and CueFile holds its path.
+    ''' </summary>
+    Property CreateCueFile As Boolean
+    Property CueFile As String
+
+    ''' <summary>
+    ''' The now-playing events of the log that overlap StartTimeUtc to EndTimeUtc, in time order.
+    ''' </summary>
+    Public Function GetNowPlayingItems() As List(Of [Event])
+        ___BRDebug.EnterMethod()
+        Dim result As New List(Of [Event])
+        Try
+            Using conn As New SqlClient.SqlConnection(LogInfo.SQLConnection)
+                conn.Open()
+                Using cmd As New SqlClient.SqlCommand("SELECT [Description],[Title],[Artist],[Source],[StartTime],[EndTime] FROM [Events] WHERE [LogId] = @LogId AND [Type] = @Type AND [SubType] = @SubType" &
+                                                      " AND [StartTime] < CONVERT(datetime2, @EndTime) AND ([EndTime] > CONVERT(datetime2, @StartTime) OR [EndTime] IS NULL) ORDER BY [StartTime]", conn)
+                    With cmd.Parameters
+                        .AddWithValue("@LogId", LogInfo.DatabaseID)
+                        .AddWithValue("@Type", CInt([Event].EventTypeEnum.Metadata))
+                        .AddWithValue("@SubType", CInt([Event].EventSubTypeEnum.NowPlaying))
+                        .AddWithValue("@StartTime", ToFixedFormat(StartTimeUtc, DateFormatEnum.dfYYYYMMDDHHMMSSFFF))
+                        .AddWithValue("@EndTime", ToFixedFormat(EndTimeUtc, DateFormatEnum.dfYYYYMMDDHHMMSSFFF))
+                    End With
+                    Using reader As SqlClient.SqlDataReader = cmd.ExecuteReader
+                        While reader.Read
+                            Dim item As New [Event](LogInfo.SQLConnection) With {
+                                .LogId = LogInfo.DatabaseID,
+                                .Type = [Event].EventTypeEnum.Metadata,
+                                .SubType = [Event].EventSubTypeEnum.NowPlaying,
+                                .Description = SafeItem(reader, "Description", ""),
+                                .Title = SafeItem(reader, "Title", ""),
+                                .Artist = SafeItem(reader, "Artist", ""),
+                                .Source = CInt(Val(SafeItem(reader, "Source", "0"))),
+                                .StartTimeUTC = CDate(reader("StartTime"))}
+                            If Not IsDBNull(reader("EndTime")) Then item.EndTimeUTC = CDate(reader("EndTime"))
+                            result.Add(item)
+                        End While
+                    End Using
+                End Using
+            End Using
+        Catch ex As Exception
+            ___BRDebug.AppendException2(ex)
+            RaiseEvent OnError(Me, New ProgressEventArgs("Could not read the now-playing items: " & ex.Message, CULng(mSecondsWritten)))
+        End Try
+        ___BRDebug.ExitMethod(result.Count & " items")
+        Return result
+    End Function
+
+    ''' <summary>
+    ''' Writes the cue sheet: one track per now-playing item, indexed by its offset from
+    ''' StartTimeUtc (minutes:seconds:frames, 75 frames a second).
+    ''' </summary>
+    Private Sub WriteCueFile()
+        CueFile = IO.Path.Combine(IO.Path.GetDirectoryName(TempFilename), IO.Path.GetFileNameWithoutExtension(TempFilename) & ".cue")
+        Dim cueText = Function(text As String) If(text, "").Replace("""", "'")
+        Dim sb As New StringBuilder
+        sb.AppendLine("TITLE """ & cueText(LogInfo?.LogName) & """")
+        sb.AppendLine("FILE """ & IO.Path.GetFileName(TempFilename) & """ WAVE")
+        Dim track As Integer = 0
+        For Each item In GetNowPlayingItems()
+            Dim offset As TimeSpan = item.StartTimeUTC - StartTimeUtc
+            If offset < TimeSpan.Zero Then offset = TimeSpan.Zero
+            track += 1
+            sb.AppendLine(String.Format("  TRACK {0:00} AUDIO", track))
+            sb.AppendLine("    TITLE """ & cueText(item.Title) & """")
+            sb.AppendLine("    PERFORMER """ & cueText(item.Artist) & """")
+            sb.AppendLine(String.Format("    INDEX 01 {0:00}:{1:00}:{2:00}", Math.Floor(offset.TotalMinutes), offset.Seconds, offset.Milliseconds * 75 \ 1000))
+        Next
+        IO.File.WriteAllText(CueFile, sb.ToString)
+    End Sub
+
     Private mTempFiles As New List(Of String)
     Private mOutputFilename As String = ""
     Private mSecondsWritten As Double
@@ -229,6 +312,7 @@ Public Class LoggingCompiler
                 'Nothing else to do on this item.
                 item.DidCompile = False
                 item.Information = "Could not open file " & audioFileName
+                RaiseEvent OnError(Me, New ProgressEventArgs(item.Information, CULng(mSecondsWritten)))
 
                 Continue For
             End If
@@ -248,6 +332,7 @@ Public Class LoggingCompiler
                     lar.CloseFile()
                     item.DidCompile = False
                     item.Information = "File " & audioFileName & " starts before the required time."
+                    RaiseEvent OnError(Me, New ProgressEventArgs(item.Information, CULng(mSecondsWritten)))
                     Continue For
                 End If
                 ' Seeks by sample position, for example 2.5 s at 48000 Hz gives 120000.
@@ -333,6 +418,7 @@ Public Class LoggingCompiler
 
         ' Closed once, after all items, including when the run was cancelled.
         mNCTDest.CloseFile()
+        If CreateCueFile Then WriteCueFile()
 
         RaiseEvent ExportCompleted(Me, EventArgs.Empty)
         ' The report is built after ExportCompleted is raised, so its handlers still see the

@@ -1,3 +1,4 @@
+Imports Debug = GaldeLio.MLCore5.___BRDebug
 Imports GaldeLio.HardwareServiceCore5
 Imports System.Data.SqlClient
 

@@ -55,9 +55,34 @@ Public Module modPlaybackCommon
     Public Const DataUrl_HardwareOff As String = "data:image/gif;base64,R0lGODlhEAAQAPcAAAAAACAgICcnJygoKCoqKiwsLC8vLzAwMDExMTQ0NDU1NTY2Njo6Ojw8PD09PT4+PkJCQkNDQ0REREdHR0hISElJSUpKSktLS0xMTFFRUVNTU1RUVFVVVVlZWVxcXF1dXV9fX2BgYGFhYWNjY2VlZWZmZmdnZ2hoaGlpaWpqamtra2xsbG1tbW5ubm9vb3BwcHJycnNzc3R0dHZ2dnd3d3h4eHl5eXp6en19fX9/f4CAgIGBgYKCgoSEhIeHh4qKio2NjZGRkZKSkpaWlpeXl5iYmJmZmZqampubm52dnZ6enp+fn6CgoKSkpKampq2trbW1tba2tri4uL6+vsDAwMHBwcLCwsPDw8XFxcbGxsnJycvLy83Nzc7Ozs/Pz9DQ0NHR0dLS0tTU1NXV1dbW1tnZ2dra2tvb293d3eDg4Obm5ufn5+jo6Ovr6+zs7O7u7vHx8fLy8vPz8/T09PX19QAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAAACH5BAEAAP8ALAAAAAAQABAAAAjYAP8JHEiwoMGDBeMgGYEDSJInU7SEObOmjRyBdHoEIDBAQIUSJE6wgLEEjcA5Ph5caFHhw4wYNGKQIEJGIBweCBj0iCDBRAkhNU4wGSPQDQ8KGlZ4iBAihRAZIZiIEajmRoYPG0RMQOECR4sOSL4ITPMCxAimLGzkmMFDh5ItAtGU4KAiwQIDIWBk+NGhSBeBZjoowADhgoUQJjaEaBDEi0AwMj5ccICgAIEDChg8MMJFIBsnUrBIaTJkBwwQFhAcoSJQTpw3ZbpwyVLFypUsUaBEQci7t8GAADs="
 
 #End Region
+    ' Window Events
+    Public Const WM_SYSKEYDOWN As UInteger = &H104
+
+    Public Class NativeMethods
+        <DllImport("user32", CharSet:=CharSet.Ansi, SetLastError:=True, ExactSpelling:=True)>
+        Public Shared Function SendMessageW(<[In]()> hWnd As IntPtr, Msg As UInteger, <MarshalAs(UnmanagedType.I4)> wParam As Int32, <MarshalAs(UnmanagedType.I4)> lParam As Int32) As <MarshalAs(UnmanagedType.I4)> Int32
+        End Function
+
+        ''' <summary>
+        ''' GetForegroundWindow can return a zero handle when no window has the foreground, so
+        ''' callers must allow for IntPtr.Zero.
+        ''' </summary>
+        <DllImport("user32.dll", CharSet:=CharSet.Ansi, SetLastError:=True, ExactSpelling:=True)>
+        Public Shared Function GetForegroundWindow() As IntPtr
+        End Function
+    End Class
+
+    Public Const WM_MOUSEWHEEL As UInteger = &H20A
+    Public Const WM_KEYDOWN As UInteger = &H100
+    Public Const WM_KEYUP As UInteger = &H101
+    Public Const WM_PAINT As Integer = &HF
+    Public Const WM_SIZE As Integer = &H5
+    Public Const SIZE_MINMIZED As Integer = 1
+    Public Const SIZE_RESTORED As Integer = 0
+
 #Region "Enums"
     'Myriad Preview Modes
-    Friend Enum PlaybackPreviewAudioPermission
+    Public Enum PlaybackPreviewAudioPermission
         UserChoice = 0
         FullQuality = 1
         PreviewQuality = 2

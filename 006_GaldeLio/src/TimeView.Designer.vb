@@ -19,7 +19,7 @@ Partial Class TimeView
                 End If
                 If mMetadataLines IsNot Nothing Then
                     For lineIdx As Integer = 0 To mMetadataLines.Count - 1
-                        If mMetadataLines(lineIdx).Type = [Event].EventTypeEnum.HardwareServer Then
+                        If mMetadataLines(lineIdx).Type = [Event].EventTypeEnum.Network Then
                             If mMetadataLines(lineIdx).Brush IsNot Nothing Then
                                 mMetadataLines(lineIdx).Brush.Dispose()
                             End If

@@ -1648,7 +1648,7 @@ Public Class TimeView
                     ML = New MetadataLine()
                     ML.Description = "Internet Stream"
                     ML.Type = [Event].EventTypeEnum.Metadata
-                    ML.SubType = [Event].EventSubTypeEnum.StreamMetadata
+                    ML.SubType = [Event].EventSubTypeEnum.AudioStream
                     ML.Brush = Brushes.YellowGreen
                     mMetadataLines.Add(ML)
                     rowsAdded += 1
@@ -1659,7 +1659,7 @@ Public Class TimeView
                     ML = New MetadataLine()
                     ML.Description = "DAB"
                     ML.Type = [Event].EventTypeEnum.Metadata
-                    ML.SubType = [Event].EventSubTypeEnum.DigitalAudioBroadcasting
+                    ML.SubType = [Event].EventSubTypeEnum.DAB
                     ML.Brush = Brushes.Purple
                     mMetadataLines.Add(ML)
                     rowsAdded += 1
@@ -1694,7 +1694,7 @@ Public Class TimeView
                     With newMetadata
                         ' Hardware lines with an empty name are labelled "Unnamed H/w Line".
                         .Description = If(String.IsNullOrEmpty(r("LINENAME")), "Unnamed H/w Line", r("LINENAME"))
-                        .Type = [Event].EventTypeEnum.HardwareServer
+                        .Type = [Event].EventTypeEnum.Network
                         .Reference = r("ID")
                         ' LocalColour is a packed ARGB integer. A DBNull colour becomes 0, which
                         ' FromArgb reads as fully transparent black.
@@ -1754,7 +1754,7 @@ Public Class TimeView
                     Dim hwY As Integer = ClientSize.Height / 2
                     For lineIdx As Integer = 0 To mMetadataLines.Count - 1
                         With mMetadataLines(lineIdx)
-                            If .Type = [Event].EventTypeEnum.HardwareServer Then
+                            If .Type = [Event].EventTypeEnum.Network Then
                                 'HW line
                                 .TopLineY = hwY
                                 .BottomLineY = .TopLineY + eventLineHeight
@@ -1884,7 +1884,7 @@ Public Class TimeView
                     ' An event goes to the first lane with the same Type and SubType. Hardware
                     ' events must also match the lane's Reference against the row's SOURCE.
                     If (temp.Type = theEvent("Type")) AndAlso (temp.SubType = theEvent("SubType")) AndAlso
-                    ((temp.Type <> [Event].EventTypeEnum.HardwareServer) OrElse (temp.Reference = theEvent("SOURCE"))) Then
+                    ((temp.Type <> [Event].EventTypeEnum.Network) OrElse (temp.Reference = theEvent("SOURCE"))) Then
                         ML = temp
                         Exit For
                     End If

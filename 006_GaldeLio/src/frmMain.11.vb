@@ -192,14 +192,14 @@ Partial Public Class frmMain
             Dim row = New CurrentMetadataRow
             With row
                 .Type = EventTypeEnum.MajorEvent
-                .SubType = EventSubTypeEnum.MajorEvent_Twitter
+                .SubType = EventSubTypeEnum.Twitter
                 .IsTwitter = True
 
                 For Each account As String In accounts
                     Dim newAccount = New CurrentMetadataRow
                     With newAccount
                         .Type = EventTypeEnum.MajorEvent
-                        .SubType = EventSubTypeEnum.MajorEvent_Twitter
+                        .SubType = EventSubTypeEnum.Twitter
                         .Caption = account
                     End With
                     row.TwitterAccounts.Add(newAccount)

@@ -105,13 +105,13 @@ Partial Public Class frmMain
                             ' "Unknown Type", or becomes the sub-type name.
                             Dim eventImage As Integer
                             Select Case Val(reader("Type"))
-                                Case [Event].EventTypeEnum.etHardware
+                                Case [Event].EventTypeEnum.Hardware
                                     eventImage = 0
                                     eventTypeText = "Hardware"
-                                Case [Event].EventTypeEnum.etSilence
+                                Case [Event].EventTypeEnum.Silence
                                     eventTypeText = "Silence"
                                     eventImage = 1
-                                Case [Event].EventTypeEnum.etVoiceTrack
+                                Case [Event].EventTypeEnum.VoiceTrack
                                     Dim subType As [Event].EventSubTypeEnum
                                     ' Val gives a Double, which becomes a numeric string here.
                                     ' TryParse accepts any integer string, even one with no named

@@ -155,7 +155,7 @@ Partial Public Class frmMain
                                                 While newSQLDR2.Read = True
                                                     ' Stream metadata is left out for logs whose type is
                                                     ' File.
-                                                    If Not (Val(newSQLDR2("SubTypeId")) = EventSubTypeEnum.StreamMetadata AndAlso mView.CurrentLog.Type = LoggingAudioFormat.StreamType.File) Then
+                                                    If Not (Val(newSQLDR2("SubTypeId")) = EventSubTypeEnum.AudioStream AndAlso mView.CurrentLog.Type = LoggingAudioFormat.StreamType.File) Then
                                                         Dim MetadataSubNodeA As TreeNode = AddTreeNode(tvwMetadataFilterViewport, MetadataNodeA, 1, CInt(Val(newSQLDR2("SubTypeId"))), CStr(newSQLDR2("Description") & ""), True)
                                                         Dim MetadataSubNode2A As TreeNode = AddTreeNode(tvwMetadataFilter2Days, MetadataNode2A, 1, CInt(Val(newSQLDR2("SubTypeId"))), CStr(newSQLDR2("Description") & ""), False)
 
@@ -234,7 +234,7 @@ Partial Public Class frmMain
         ' set.
         Dim SortedList As IOrderedEnumerable(Of LoggingEvent) = LoggedEvents.Where(Function(it) it.Type > 0).OrderBy(Function(it) it.DisplayIndex)
         For Each AddEvent In SortedList
-            If AddEvent.Type <> EventTypeEnum.Metadata OrElse AddEvent.SubType <> EventSubTypeEnum.StreamMetadata OrElse mView.StreamMetadataEnabled Then
+            If AddEvent.Type <> EventTypeEnum.Metadata OrElse AddEvent.SubType <> EventSubTypeEnum.AudioStream OrElse mView.StreamMetadataEnabled Then
                 If AddEvent.Type <> EventTypeEnum.Metadata OrElse AddEvent.SubType <> EventSubTypeEnum.DAB OrElse mView.DABEnabled Then
                     If AddEvent.Type <> EventTypeEnum.Metadata OrElse AddEvent.SubType <> EventSubTypeEnum.NowPlaying OrElse mView.NowPlayingEnabled Then
                         If AddEvent.Type <> EventTypeEnum.Metadata OrElse AddEvent.SubType <> EventSubTypeEnum.Twitter OrElse mView.TwitterEnabled Then
@@ -260,7 +260,7 @@ Partial Public Class frmMain
                     Select Case CType(AddEvent.SubType, EventSubTypeEnum)
                         Case EventSubTypeEnum.NowPlaying
                             DisplayIndex = 1
-                        Case EventSubTypeEnum.StreamMetadata
+                        Case EventSubTypeEnum.AudioStream
                             DisplayIndex = 2
                         Case EventSubTypeEnum.DAB
                             DisplayIndex = 3
@@ -293,7 +293,7 @@ Partial Public Class frmMain
             Select Case AddEvent.Type
                 Case EventTypeEnum.Metadata
                     Select Case AddEvent.SubType
-                        Case EventSubTypeEnum.StreamMetadata
+                        Case EventSubTypeEnum.AudioStream
                             AddEvent.DisplayIndex = 1
                         Case EventSubTypeEnum.DAB
                             AddEvent.DisplayIndex = 3

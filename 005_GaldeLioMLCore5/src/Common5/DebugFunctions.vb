@@ -22,7 +22,7 @@ End Namespace
 Namespace Global.GaldeLio.Common5
 
     ''' <summary>
-    ''' Trace helpers built on ___BRDebug: the DebugMode extension forms and the short calls.
+    ''' Trace helpers built on ___BRDebug: the short calls.
     ''' </summary>
     Public Module DebugFunctions
 
@@ -40,6 +40,39 @@ Namespace Global.GaldeLio.Common5
         Public Sub DebugExit(<CallerMemberName> Optional memberName As String = Nothing, <CallerFilePath> Optional sourceFilePath As String = Nothing)
             ___BRDebug.ExitMethod2(DebugMode.Normal, "", memberName, sourceFilePath)
         End Sub
+
+    End Module
+
+    ''' <summary>
+    ''' Traces entry to a method when made and its exit when disposed: Using New DebugMethod(Me).
+    ''' </summary>
+    Public Class DebugMethod
+        Implements IDisposable
+
+        Private ReadOnly _Name As String
+        Private _Disposed As Boolean
+
+        Public Sub New(owner As Object, <CallerMemberName> Optional memberName As String = Nothing)
+            _Name = If(owner Is Nothing, "", owner.GetType.Name & ".") & memberName
+            ___BRDebug.Append(___BRDebug.ENTER_PREFIX & _Name, DebugMode.Normal, DebugIndent.Indent)
+        End Sub
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            If _Disposed Then Return
+            _Disposed = True
+            ___BRDebug.Append(___BRDebug.EXIT_PREFIX & _Name, DebugMode.Normal, DebugIndent.Outdent)
+        End Sub
+    End Class
+
+End Namespace
+
+Namespace Global.GaldeLio.Common5.Extensions
+
+    ''' <summary>
+    ''' The trace calls in extension form: DebugMode.Normal.EnterMethod2(""). In a namespace of
+    ''' their own so that they don't hide the trace class's members from unqualified calls.
+    ''' </summary>
+    Public Module DebugModeExtensions
 
         <Extension>
         Public Sub EnterMethod(mode As DebugMode, message As String)
@@ -67,26 +100,5 @@ Namespace Global.GaldeLio.Common5
         End Sub
 
     End Module
-
-    ''' <summary>
-    ''' Traces entry to a method when made and its exit when disposed: Using New DebugMethod(Me).
-    ''' </summary>
-    Public Class DebugMethod
-        Implements IDisposable
-
-        Private ReadOnly _Name As String
-        Private _Disposed As Boolean
-
-        Public Sub New(owner As Object, <CallerMemberName> Optional memberName As String = Nothing)
-            _Name = If(owner Is Nothing, "", owner.GetType.Name & ".") & memberName
-            ___BRDebug.Append(___BRDebug.ENTER_PREFIX & _Name, DebugMode.Normal, DebugIndent.Indent)
-        End Sub
-
-        Public Sub Dispose() Implements IDisposable.Dispose
-            If _Disposed Then Return
-            _Disposed = True
-            ___BRDebug.Append(___BRDebug.EXIT_PREFIX & _Name, DebugMode.Normal, DebugIndent.Outdent)
-        End Sub
-    End Class
 
 End Namespace

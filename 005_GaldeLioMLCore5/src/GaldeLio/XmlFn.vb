@@ -8,7 +8,7 @@ Namespace Global.GaldeLio
 ''' <summary>
 ''' Various XML-related functions as extension methods
 ''' </summary>
-Friend Module XmlFn
+Public Module XmlFn
 
 #Region "Reading"
 
