@@ -23,6 +23,11 @@ Public Class Catalogue
         Public Property ID As Integer
         Public Property Name As String
         Public Property ConnectionStr As String
+        ''' <summary>
+        ''' A folder the clients read the log's audio from instead of its root directory ("" for
+        ''' none). Written after the three keys, only when set.
+        ''' </summary>
+        Public Property ClientOverridePath As String = ""
 
         ''' <summary>
         ''' Standard instance: Set properties afterwards
@@ -272,6 +277,8 @@ Public Class Catalogue
                     If Not String.IsNullOrWhiteSpace(sName) AndAlso
                        Not String.IsNullOrWhiteSpace(sConn) Then
                         newEntry = New CatalogueEntry(iID, sName, sConn)
+                        Dim overrideLine As String = sSection.Skip(3).FirstOrDefault(Function(l) l.StartsWith("ClientOverridePath=", StringComparison.OrdinalIgnoreCase))
+                        If overrideLine IsNot Nothing Then newEntry.ClientOverridePath = overrideLine.Substring(overrideLine.IndexOf("=") + 1)
                         mItems.Add(newEntry)
                         Append("Read " & newEntry.ToString(), DebugMode.Normal, DebugIndent.None)
                     End If
@@ -334,6 +341,10 @@ Public Class Catalogue
                     Catch ex As Exception
                         .Append("Connection=").Append(item.ConnectionStr).Append(Environment.NewLine).Append(Environment.NewLine)
                     End Try
+                    ' After the three keys that Read takes by position.
+                    If Not String.IsNullOrWhiteSpace(item.ClientOverridePath) Then
+                        .Append("ClientOverridePath=").Append(item.ClientOverridePath).Append(Environment.NewLine)
+                    End If
 
                 End With
                 iItem += 1
