@@ -10,7 +10,7 @@ Public Class Multimedia5Tests
     Return Path.Combine(Path.GetTempPath(), Guid.NewGuid.ToString)
   End Function
 
-  Private Shared Function Probe(file As String, entries As String) As String
+  Friend Shared Function Probe(file As String, entries As String) As String
     Dim psi As New ProcessStartInfo("ffprobe", $"-v error -show_entries {entries} -of default=noprint_wrappers=1:nokey=1 ""{file}""") With {.UseShellExecute = False, .RedirectStandardOutput = True}
     Using p = Process.Start(psi)
       Dim text = p.StandardOutput.ReadToEnd().Trim()
