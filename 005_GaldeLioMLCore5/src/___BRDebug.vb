@@ -211,7 +211,7 @@ Public Class ___BRDebug
             Dim applicationName As String = String.Empty
             If String.IsNullOrWhiteSpace(applicationName) Then
                 Try
-                    applicationName = Assembly.GetExecutingAssembly.GetName.Name
+                    applicationName = Assembly.GetEntryAssembly.GetName.Name
                 Catch ex As Exception
                     ' Do nothing
 
