@@ -1565,6 +1565,10 @@ EXEC sp_addsrvrolemember 'NT AUTHORITY\SYSTEM', 'sysadmin';
                     Exit Try
                 End If
 
+                If Not ValidateNotificationTable(conn) Then
+                    Exit Try
+                End If
+
                 'It is important to create user after the database is created.
                 CreateDatabaseUser(conn, "MyriadLoggingUser")
 
@@ -2429,7 +2433,7 @@ EXEC sp_addsrvrolemember 'NT AUTHORITY\SYSTEM', 'sysadmin';
         Dim cmd As XElement = <Command>
             USE MyriadLogging;
             IF NOT EXISTS(SELECT t.name FROM sys.tables t WHERE t.name = 'Events')
-                CREATE TABLE [Events] ([ID] BIGINT IDENTITY(1,1) PRIMARY KEY NOT NULL,LogID INT NOT NULL,Description NVARCHAR(255) NULL,Type INT NULL,SubType INT NULL,Source INT NULL,StartTime DATETIME2 NULL,EndTime DATETIME2 NULL)
+                CREATE TABLE [Events] ([ID] BIGINT IDENTITY(1,1) PRIMARY KEY NOT NULL,LogID INT NOT NULL,Description NVARCHAR(255) NULL,Type INT NULL,SubType INT NULL,Source INT NULL,StartTime DATETIME2 NULL,EndTime DATETIME2 NULL,Title NVARCHAR(255) NULL,Artist NVARCHAR(255) NULL)
             ELSE
                 IF EXISTS(SELECT c.name FROM sys.tables t LEFT JOIN sys.columns c ON t.object_id = c.object_id WHERE t.name = 'Events' and c.name = 'ID')
                     ALTER TABLE Events
@@ -2487,6 +2491,20 @@ EXEC sp_addsrvrolemember 'NT AUTHORITY\SYSTEM', 'sysadmin';
                     ALTER TABLE Events
                     ADD [EndTime] DATETIME2 NULL
 
+                IF EXISTS(SELECT c.name FROM sys.tables t LEFT JOIN sys.columns c ON t.object_id = c.object_id WHERE t.name = 'Events' and c.name = 'Title')
+                    ALTER TABLE Events
+                    ALTER COLUMN [Title] NVARCHAR(255) NULL
+                ELSE
+                    ALTER TABLE Events
+                    ADD [Title] NVARCHAR(255) NULL
+
+                IF EXISTS(SELECT c.name FROM sys.tables t LEFT JOIN sys.columns c ON t.object_id = c.object_id WHERE t.name = 'Events' and c.name = 'Artist')
+                    ALTER TABLE Events
+                    ALTER COLUMN [Artist] NVARCHAR(255) NULL
+                ELSE
+                    ALTER TABLE Events
+                    ADD [Artist] NVARCHAR(255) NULL
+
                            </Command>
 
         Dim sql As String = cmd.Value
@@ -2503,6 +2521,72 @@ EXEC sp_addsrvrolemember 'NT AUTHORITY\SYSTEM', 'sysadmin';
 
             'Creating Index
             CreateTableIndex("ML5_Events", "dbo.Events", {"LogId", "Type", "SubType", "StartTime", "EndTime"}.ToList, Nothing, Unique:=False, Clustered:=False)
+
+        Catch ex As Exception
+            mstrLastError = ex.Message
+            Call ___BRDebug.Append(ex.Message)
+            bOk = False
+        End Try
+
+        functionReturnValue = bOk
+
+        Call ___BRDebug.ExitMethod(DebugMode.Normal)
+        Return functionReturnValue
+
+    End Function
+
+    Private Function ValidateNotificationTable(ByRef conn As SqlClient.SqlConnection) As Boolean
+        Call ___BRDebug.EnterMethod(DebugMode.Normal)
+        Dim functionReturnValue As Boolean
+
+        Dim bOk As Boolean = False
+        ' InsertNotification writes one row per notification.
+        Dim cmd As XElement = <Command>
+            USE MyriadLogging;
+            IF NOT EXISTS(SELECT t.name FROM sys.tables t WHERE t.name = 'Notification')
+                CREATE TABLE [Notification] (Type INT NOT NULL,LogID INT NULL,Timestamp DATETIME2 NOT NULL,Data NVARCHAR(2000) NULL)
+            ELSE
+                IF EXISTS(SELECT c.name FROM sys.tables t LEFT JOIN sys.columns c ON t.object_id = c.object_id WHERE t.name = 'Notification' and c.name = 'Type')
+                    ALTER TABLE Notification
+                    ALTER COLUMN [Type] INT NOT NULL
+                ELSE
+                    ALTER TABLE Notification
+                    ADD [Type] INT NULL
+
+                IF EXISTS(SELECT c.name FROM sys.tables t LEFT JOIN sys.columns c ON t.object_id = c.object_id WHERE t.name = 'Notification' and c.name = 'LogID')
+                    ALTER TABLE Notification
+                    ALTER COLUMN [LogID] INT NULL
+                ELSE
+                    ALTER TABLE Notification
+                    ADD [LogID] INT NULL
+
+                IF EXISTS(SELECT c.name FROM sys.tables t LEFT JOIN sys.columns c ON t.object_id = c.object_id WHERE t.name = 'Notification' and c.name = 'Timestamp')
+                    ALTER TABLE Notification
+                    ALTER COLUMN [Timestamp] DATETIME2 NOT NULL
+                ELSE
+                    ALTER TABLE Notification
+                    ADD [Timestamp] DATETIME2 NULL
+
+                IF EXISTS(SELECT c.name FROM sys.tables t LEFT JOIN sys.columns c ON t.object_id = c.object_id WHERE t.name = 'Notification' and c.name = 'Data')
+                    ALTER TABLE Notification
+                    ALTER COLUMN [Data] NVARCHAR(2000) NULL
+                ELSE
+                    ALTER TABLE Notification
+                    ADD [Data] NVARCHAR(2000) NULL
+
+                           </Command>
+
+        Dim sql As String = cmd.Value
+
+        mstrLastError = ""
+
+        Try
+
+            Using cmdQuery As New SqlClient.SqlCommand(sql, conn)
+                cmdQuery.ExecuteNonQuery()
+            End Using
+
+            bOk = True
 
         Catch ex As Exception
             mstrLastError = ex.Message

@@ -30,15 +30,26 @@ Public Class TdsServer
         Dim t As New Thread(AddressOf AcceptLoop) With {.IsBackground = True}
         t.Start()
         If withBrowser Then
+            ' Bound exclusively: where another server answers the Browser already, this one does not.
+            Dim udp As New UdpClient(AddressFamily.InterNetwork) With {.ExclusiveAddressUse = True}
             Try
-                mBrowser = New UdpClient(New IPEndPoint(IPAddress.Loopback, 1434))
+                udp.Client.Bind(New IPEndPoint(IPAddress.Loopback, 1434))
+                mBrowser = udp
                 Dim b As New Thread(AddressOf BrowserLoop) With {.IsBackground = True}
                 b.Start()
             Catch ex As SocketException
+                udp.Close()
                 Console.Error.WriteLine("SQL Browser port 1434 is in use: " & ex.Message)
             End Try
         End If
     End Sub
+
+    ''' <summary>True when this server answers the SQL Browser.</summary>
+    Public ReadOnly Property BrowserRunning As Boolean
+        Get
+            Return mBrowser IsNot Nothing
+        End Get
+    End Property
 
     Public Sub [Stop]()
         mStopped = True

@@ -22,6 +22,11 @@ Public Class StandInServer
         End SyncLock
     End Sub
 
+    ''' <summary>The server name a user types: the instance name where this server answers the SQL Browser (another may hold its port).</summary>
+    Public Shared Function ServerName() As String
+        Return If(sServer.BrowserRunning, "localhost\SQLEXPRESS", $"127.0.0.1,{sServer.Port}")
+    End Function
+
     Public Shared Function ConnectionString(Optional database As String = "master") As String
         Return $"Data Source=127.0.0.1,{sServer.Port};Initial Catalog={database};User ID=LogUser;Password=secret;Persist Security Info=False;Connect Timeout=5;ConnectRetryCount=0"
     End Function
@@ -47,7 +52,7 @@ Public Class ProgramStatementTests
 
     <Fact>
     Public Sub ProgramsReachTheServerByInstanceNameAndGetTheirDatabaseBack()
-        Dim cs As New SqlConnectionStringBuilder(mConnection) With {.DataSource = "localhost\SQLEXPRESS"}
+        Dim cs As New SqlConnectionStringBuilder(mConnection) With {.DataSource = StandInServer.ServerName()}
         Using conn As New SqlConnection(cs.ToString())
             conn.Open()
             Exec(conn, "IF NOT EXISTS(SELECT name FROM sys.databases WHERE name = 'PoolDb') CREATE DATABASE PoolDb")
