@@ -246,7 +246,8 @@ Public Class TSqlSession
             Case TypeOf s Is UseStatement
                 Dim name = DatabaseName(DirectCast(s, UseStatement).DatabaseName.Value)
                 If name Is Nothing Then Throw New TSqlException(911, $"Database '{DirectCast(s, UseStatement).DatabaseName.Value}' does not exist. Make sure that the name is entered correctly.")
-                If mTransaction <> 0 Then Throw New TSqlException(50000, "USE inside a transaction is not supported by this stand-in.")
+                If name.Equals(Database) Then Return
+                If mTransaction <> 0 Then Throw New TSqlException(50000, "USE of another database inside a transaction is not supported by this stand-in.")
                 SwitchTo(name, w)
             Case TypeOf s Is DeclareVariableStatement
                 For Each d In DirectCast(s, DeclareVariableStatement).Declarations
