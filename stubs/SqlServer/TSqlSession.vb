@@ -183,7 +183,7 @@ Public Class TSqlSession
         Dim errors As IList(Of ParseError) = Nothing
         Dim script = TryCast(New TSql160Parser(True).Parse(New StringReader(sql), errors), TSqlScript)
         If errors.Count > 0 Then
-            w.ErrorToken(102, 15, $"Incorrect syntax near '{errors(0).Message}'.")
+            w.ErrorToken(102, 15, $"Incorrect syntax near line {errors(0).Line}: {errors(0).Message}")
             w.Done(&H3, 0)
             Return
         End If
