@@ -388,7 +388,9 @@ Public Class ListenAgainConfiguration
       Return Me._FtpPassiveMode
     End Get
     Set(value As Boolean)
-
+      If value = Me._FtpPassiveMode Then Return
+      Me._FtpPassiveMode = value
+      Me.BeenEdited = True
     End Set
   End Property
 
@@ -524,7 +526,7 @@ Public Class ListenAgainConfiguration
         End Select
         Me.FtpUsername = l.ReadString("Destination", "FTPUsername", "")
         Me.FtpPassword = l.ReadString("Destination", "FTPPassword", "")
-        strData = l.ReadString("Destination", "FTPPassword", "")
+        strData = l.ReadString("Destination", "FTPPassive", "")
         If Not String.IsNullOrWhiteSpace(strData) Then Me.FtpPassiveMode = CBool(Val(strData))
         strData = l.ReadString("Destination", "FTPPort", "")
         If Not String.IsNullOrWhiteSpace(strData) Then
@@ -667,7 +669,7 @@ Public Class ListenAgainConfiguration
   ''' unchanged.
   ''' </summary>
   Private Function GetLegacyAudioFormat(ByVal str As String) As LoggingAudioFormat
-    Dim fmt As AudioFormat = New AudioFormat()
+    Dim fmt As Multimedia5.AudioFormat = New Multimedia5.AudioFormat()
     fmt.LegacySerialisation = str
 
     Dim laf As LoggingAudioFormat = New LoggingAudioFormat
@@ -681,8 +683,8 @@ Public Class ListenAgainConfiguration
     Dim availableFormats As List(Of LoggingAudioFormat)
 
     Select Case fmt.FormatType
-      Case AudioFormat.FormatTypeEnum.Wav
-        If fmt.WavFormatTag = AudioFormat.WavFormatTagsEnum.MPEG_Layer3 Then
+      Case Multimedia5.AudioFormat.FormatTypeEnum.Wav
+        If fmt.WavFormatTag = Multimedia5.AudioFormat.WavFormatTagsEnum.MPEG_Layer3 Then
           'MP3 Content
           laf.Format = LoggingAudioFormat.FileFormat.Mp3
           availableFormats = LoggingAudioFormat.GetAvailableFormats(LoggingAudioFormat.FileFormat.Mp3)
@@ -694,7 +696,7 @@ Public Class ListenAgainConfiguration
           laf.Format = LoggingAudioFormat.FileFormat.Wav
           laf.BitRate = 0
         End If
-      Case AudioFormat.FormatTypeEnum.Encoded
+      Case Multimedia5.AudioFormat.FormatTypeEnum.Encoded
         availableFormats = LoggingAudioFormat.GetAvailableFormats(LoggingAudioFormat.FileFormat.Aac)
         Dim bitRates As List(Of Double) = availableFormats.Select(Function(f) Val(f.BitRate)).Distinct.ToList
         ' The legacy bit rate is kept only if AAC offers it; otherwise 192 stays.

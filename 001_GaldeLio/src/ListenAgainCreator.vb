@@ -530,7 +530,7 @@ Public Class ListenAgainCreator
                     ' Publish to FTP server
                     Dim destPath As String = Me.QuickAndDirtyFormatDateTag(Me.Configuration.FtpDestination, Me.Configuration.ActualStartTimeUtc)
                     Dim u As New Uri("ftp://" & destPath)
-                    Dim sServer As String = u.Host
+                    Dim sServer As String = u.Host & ":" & Me.Configuration.FtpPort
                     Dim sDir As String = Join(u.Segments.ToArray(), "")
                     Dim sFile As String = u.Segments(u.Segments.Count - 1)
                     sDir = sDir.Replace(sFile, "")
@@ -578,15 +578,15 @@ Public Class ListenAgainCreator
                             Dim sec As New Mixcloud.MixcloudUploadSection
                             sec.TrackTitle = e.Title
                             sec.ArtistName = e.Artist
-                            sec.StartDate = e.StartTimeUTC
+                            ' Mixcloud wants the time from the start of the mix: the section's
+                            ' time of day carries that offset. An item that began before the
+                            ' mix starts it.
+                            Dim offset As TimeSpan = e.StartTimeUTC - Me.mCompiler.StartTimeUtc
+                            sec.StartDate = Date.MinValue.Add(If(offset > TimeSpan.Zero, offset, TimeSpan.Zero))
                             If String.IsNullOrWhiteSpace(sec.TrackTitle) Then sec.TrackTitle = "Unknown Title"
                             If String.IsNullOrWhiteSpace(sec.ArtistName) Then sec.ArtistName = "Unknown Artist"
                             p.Sections.Add(sec)
                         Next
-
-                        If p.Sections.First.StartDate.TimeOfDay > TimeSpan.Zero Then
-
-                        End If
                     End If
 
                     ' Publish it
@@ -647,7 +647,7 @@ Public Class ListenAgainCreator
                 .KeepAlive = False
                 .UseBinary = True
                 .EnableSsl = False
-                .UsePassive = True
+                .UsePassive = Me.Configuration.FtpPassiveMode
                 .Method = WebRequestMethods.Ftp.UploadFile
             End With
 
@@ -655,7 +655,7 @@ Public Class ListenAgainCreator
             Using fs As New FileStream(localFile, FileMode.Open)
                 Dim L As Long = fs.Length
 
-                Using reqStrm As Stream = Await reqFtp.GetRequestStreamAsync()
+                Using reqStrm As IO.Stream = Await reqFtp.GetRequestStreamAsync()
 
                     Dim buf(2048) As Byte
                     Dim ct As Integer

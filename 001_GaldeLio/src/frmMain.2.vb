@@ -279,6 +279,7 @@ Partial Public Class frmMain
             txtMixcloudTitle.Text = config.PublisherTitle
             txtFtpUsername.Text = config.FtpUsername
             txtFtpPassword.Text = config.FtpPassword
+            txtFtpPort.Text = CStr(config.FtpPort)
             chkFtpPassiveMode.Checked = config.FtpPassiveMode
             ' The combo items must be in the same order as the PublishDestinationEnum values,
             ' because the enum value is used directly as the index.
@@ -577,13 +578,13 @@ Partial Public Class frmMain
 
     End Sub
 
-    Public Sub InvokeProgress(progressNormal As Single, message As String)
+    Public Sub InvokeProgress(progressNormal As Single, message As String) Implements IProgressCallback.InvokeProgress
 
         Invoke(New Action(Sub()
-                              ' progressNormal is a fraction from 0 to 1. For example, 0.25 with
-                              ' Maximum 100 gives 25. A result outside the bar's range makes
-                              ' ProgressBar.Value throw.
-                              pbProgress.Value = CInt(progressNormal * pbProgress.Maximum)
+                              ' progressNormal is a percentage from 0 to 100, as ListenAgainCreator
+                              ' sends it. For example, 25 with Maximum 100 gives 25. A result
+                              ' outside the bar's range makes ProgressBar.Value throw.
+                              pbProgress.Value = CInt(progressNormal * pbProgress.Maximum / 100)
                               lblInfo.Text = message
                               lblInfo.Visible = True
                           End Sub))

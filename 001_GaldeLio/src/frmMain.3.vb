@@ -10,10 +10,6 @@ Partial Public Class frmMain
 
     'Required by the Windows Form Designer
 
-#Region "Properties"
-    Public Property Configuration As ListenAgainConfiguration
-#End Region
-
 #Region "Event Handlers"
     Private Sub frmMain_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
         ' Only a configuration that has a path and has been edited triggers the prompt. One

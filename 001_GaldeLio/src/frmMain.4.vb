@@ -156,7 +156,7 @@ Partial Public Class frmMain
                 Configuration.PublishableItem = _upload
             End If
             '...the authorisation token is correct...
-            _mixCloudPublisher.Settings.AccessToken = Configuration.MixcloudAuthToken
+            DirectCast(_mixCloudPublisher.Settings, MixcloudSettings).AccessToken = Configuration.MixcloudAuthToken
             '...we don't auto-create an Audio.Filename editor, 
             _upload.ShowAudioFilenameEditor = False
             '...and we don't validate the audio file.
@@ -224,6 +224,21 @@ Partial Public Class frmMain
                     Dim _destination As Boolean = _dialog(frmImportSettings.SettingIndexEnum.DestinationSettings)
                     Dim _trace As Boolean = _dialog(frmImportSettings.SettingIndexEnum.TraceSettings)
                     ApplyConfigToUi(_configFromFile, _logSource, _startEnd, _audio, _destination, _trace)
+                    ' The screen's handlers take most values into Configuration; these have no
+                    ' handler that does.
+                    If _logSource Then
+                        Configuration.LogSourceType = _configFromFile.LogSourceType
+                        Configuration.LogSource = _configFromFile.LogSource
+                        Configuration.LogId = _configFromFile.LogId
+                        Configuration.LogName = _configFromFile.LogName
+                        Configuration.ClientOverridePath = _configFromFile.ClientOverridePath
+                    End If
+                    If _startEnd Then
+                        Configuration.StartTime = _configFromFile.StartTime
+                        Configuration.EndTime = _configFromFile.EndTime
+                    End If
+                    If _audio Then Configuration.AudioFormat = _configFromFile.AudioFormat
+                    UpdateWindowText(Configuration)
                 End If
             End With
         End Using

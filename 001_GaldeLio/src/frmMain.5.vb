@@ -99,6 +99,9 @@ Partial Public Class frmMain
 
                     ' 28/6/2020 - now using the Mixcloud UI and OAuth - This will allow a login to occur where not previously authorised.
                     Await _mixCloudPublisher.CheckIsAuthorisedAsync(False)
+                    ' A new sign-in gives the publisher a new token; the creator reads it from the
+                    ' configuration.
+                    Configuration.MixcloudAuthToken = DirectCast(_mixCloudPublisher.Settings, MixcloudSettings).AccessToken
 
                     ' Sections are emptied before Validate, so validation runs on an upload with
                     ' no sections.

@@ -94,7 +94,7 @@ Partial Public Class SocialAuthWindow
 	Private Sub ThisSocialAuthWindow_Loaded(sender As Object, e As RoutedEventArgs) Handles ThisSocialAuthWindow.Loaded
 		' WPF defaults binding formatting to en-US. Taking the thread culture makes dates and
 		' numbers match the user's settings.
-		Me.Language = System.Windows.Markup.XmlLanguage.GetLanguage(Threading.Thread.CurrentThread.CurrentCulture.Name)
+		Me.Language = System.Windows.Markup.XmlLanguage.GetLanguage(System.Threading.Thread.CurrentThread.CurrentCulture.Name)
 
 		If Me.Owner IsNot Nothing Then
 			Me.Icon = Me.Owner.Icon

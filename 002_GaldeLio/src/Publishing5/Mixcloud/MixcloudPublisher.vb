@@ -433,6 +433,9 @@ Namespace Publishing5.Mixcloud
                     formData.Dispose()
                 End If
 
+                ' Deletes the temp MP3 made by the conversion.
+                If upload IsNot Nothing Then upload.Close()
+
                 ___BRDebug.ExitMethod2()
             End Try
 
