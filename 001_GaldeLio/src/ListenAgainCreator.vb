@@ -79,7 +79,7 @@ Public Class ListenAgainCreator
                 If tt.ToUpper.StartsWith("<OCP_CURRENTDATE") Then
                     If Not tt.IndexOf(":") < 0 Then
                         Dim tf() As String
-                        tf = Split(tt.Substring(0, tt.Length - 2), ":")
+                        tf = Split(tt.Substring(0, tt.Length - 1), ":")
                         If tf.GetUpperBound(0) = 1 Then
                             Try
                                 sResult = sResult & Now.ToString(tf(1))
@@ -96,7 +96,7 @@ Public Class ListenAgainCreator
                 ElseIf tt.ToUpper.StartsWith("<OCP_AIRDATE") Then
                     If Not tt.IndexOf(":") < 0 Then
                         Dim tf() As String
-                        tf = Split(tt.Substring(0, tt.Length - 2), ":")
+                        tf = Split(tt.Substring(0, tt.Length - 1), ":")
                         If tf.GetUpperBound(0) = 1 Then
                             Try
                                 sResult = sResult & airDateUtc.ToLocalTime().ToString(tf(1))

@@ -283,7 +283,7 @@ Namespace Publishing5.Mixcloud
 
                             ' Only a split into exactly two parts is used as a format string. Any
                             ' other shape falls back to the current UI culture's short date.
-                            Dim v = Split(str2.Substring(0, str2.Length - 2), ":")
+                            Dim v = Split(str2.Substring(0, str2.Length - 1), ":")
 
                             If v.GetUpperBound(0) = 1 Then
                                 Try
