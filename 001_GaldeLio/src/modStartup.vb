@@ -20,7 +20,7 @@ Public Module modStartup
     ''' <summary>/PB: started by Playback with a scratch configuration file.</summary>
     Public LaunchedFromPlayback As Boolean
 
-    Public AppMetrics As New ApplicationWatcher
+    Public AppMetrics As New Metrics.ObjectWatcher(My.Application)
 
     ''' <summary>
     ''' Reads the switches (case-insensitive) and starts the trace, which reads /DEBUG itself.
