@@ -118,7 +118,7 @@ Public Class MixcloudUploadWindow
             Try
                 Await MixcloudPublisher.CheckIsAuthorisedAsync(False)
             Catch ex As Exception
-                Append(ex.Message)
+                ___BRDebug.Append(ex.Message)
             End Try
         End If
     End Sub

@@ -9,6 +9,18 @@ End Class
 
 Public Class Window
     Inherits FrameworkElement
+
+    ' Members that 002's MixcloudPublisher.CheckIsAuthorisedAsync names: Mono compiles a method
+    ' whole, so they must exist for its token check to run. Showing a window fails.
+    Public Property Owner As Window
+
+    Public Shared Function GetWindow(dependencyObject As DependencyObject) As Window
+        Return Nothing
+    End Function
+
+    Public Function ShowDialog() As Boolean?
+        Throw New PlatformNotSupportedException("WPF windows don't run under Mono.")
+    End Function
 End Class
 
 Namespace Controls
