@@ -512,7 +512,7 @@ Public Class frmServer
                 Else
 
                     ' Make base command
-                    Using cmdDiscover As New SqlClient.SqlCommand("SELECT [Log].[ID],[Log].[Name],[LogSettings].[Value] AS [Description] FROM [Log] LEFT JOIN [LogSettings] ON [Log].[ID]  = [logSettings].[LogID] WHERE [LogSettings].[Name] = 'General.Description' AND [RequestedState] <> " & Log.eRequestedState.TrimArchiveAndSelfDestruct & " ORDER BY [Name]", visdataConn)
+                    Using cmdDiscover As New SqlClient.SqlCommand("SELECT [Log].[ID],[Log].[Name],[LogSettings].[Value] AS [Description] FROM [Log] LEFT JOIN [LogSettings] ON [Log].[ID]  = [logSettings].[LogID] WHERE [LogSettings].[Name] = 'General.Description' AND [RequestedState] <> " & LogDbState.TrimArchiveAndSelfDestruct & " ORDER BY [Name]", visdataConn)
 
                         ' List Logs
                         Using rsOptions As SqlClient.SqlDataReader = cmdDiscover.ExecuteReader()
