@@ -57,10 +57,9 @@ Public Class frmAudioFormat
 			f.Format = CType(cboFormat.SelectedValue, LoggingAudioFormat.FileFormat)
 			f.Frequency = CType(cboFrequency.SelectedValue, LoggingAudioFormat.AudioFrequency)
 
-			' MP3 and WMA carry no bitrate, and their bitrate combo is hidden.
-			If f.Format = LoggingAudioFormat.FileFormat.MP3 Or _
-							f.Format = LoggingAudioFormat.FileFormat.WMA Then
-				f.BitRate = Nothing
+			' WAV and IMA ADPCM carry no bitrate, and their bitrate list is empty.
+			If cboBitRate.Items.Count = 0 Then
+				f.BitRate = LoggingAudioFormat.AudioBitRate.Unused
 			Else
 				f.BitRate = CType(cboBitRate.SelectedValue, LoggingAudioFormat.AudioBitRate)
 			End If
@@ -89,18 +88,11 @@ Public Class frmAudioFormat
 				cboFrequency.SelectedValue = CInt(Val(value.Frequency))
 				cboBitRate.SelectedValue = CInt(Val(value.BitRate))
 
-				If value.Format = LoggingAudioFormat.FileFormat.MP3 Or value.Format = LoggingAudioFormat.FileFormat.WMA Then
-					cboBitRate.Visible = False
-					lblBitRate.Visible = False
-				Else
-					cboBitRate.Visible = True
-					lblBitRate.Visible = True
-				End If
-
 				lblBitRate.Invalidate()
 
-				' Cart is always stereo, matching the rule in cboFormat_SelectedIndexChanged.
-				If value.Format = LoggingAudioFormat.FileFormat.Cart Then
+				' A format offered in stereo only is locked to stereo, matching the rule in
+				' cboFormat_SelectedIndexChanged.
+				If Not OffersMono(value.Format) Then
 					optStereo.Checked = True
 					optStereo.Enabled = False
 					optMono.Enabled = False
@@ -120,7 +112,7 @@ Public Class frmAudioFormat
 		EnterMethod2(DebugMode.Normal, "")
 
 		' This cast relies on FileFormat having Integer as its underlying type.
-		Dim formats As Integer() = CType([Enum].GetValues(GetType(LoggingAudioFormat.FileFormat)), Integer())
+		Dim formats As Integer() = CType([Enum].GetValues(GetType(LoggingAudioFormat.FileFormat)), Integer()).Distinct.Where(Function(v) GetAvailableFormats(CType(v, FileFormat)).Count > 0).ToArray
 		Dim displayFormats As New List(Of Tuple(Of Integer, String))
 		Dim isDisabled As Boolean
 
@@ -174,46 +166,13 @@ Public Class frmAudioFormat
 		Dim ratesListed As Boolean = False
 		If optStereo.Checked Then channels = 2 Else channels = 1
 
-		If cboFormat.SelectedValue = FileFormat.MP3 OrElse cboFormat.SelectedValue = FileFormat.WMA Then
-			cboBitRate.Visible = False
-			lblBitRate.Visible = False
-			cboFrequency.Visible = True
-			lblFrequency.Visible = True
-			optStereo.Visible = True
-			optMono.Visible = True
-			lblSampleSizeCap.Visible = True
-			lblSampleSize.Visible = True
-
-		ElseIf cboFormat.SelectedValue = FileFormat.MP2 Then
+		If GetAvailableFormats(CType(Val(cboFormat.SelectedValue), FileFormat)).Count > 0 Then
 			' Only rates that exist for this format at the chosen frequency and channel count are
-			' listed. Distinct drops repeats.
-			Dim formats As List(Of LoggingAudioFormat) = GetAvailableFormats(GaldeLio.MLCore5.LoggingAudioFormat.FileFormat.MP2)
+			' listed. Distinct drops repeats. WAV and IMA ADPCM have none, and their list stays
+			' empty and hidden.
+			Dim formats As List(Of LoggingAudioFormat) = GetAvailableFormats(CType(Val(cboFormat.SelectedValue), FileFormat))
 			displayFormats.AddRange((From f1 In formats _
-				Where f1.Frequency = frequency AndAlso f1.Channels = CType(channels, AudioChannels)
-				Order By f1.BitRate
-				Select New Tuple(Of Integer, String)(CType(f1.BitRate, Int32), CType(f1.BitRate, Int32) & " Kbps")).Distinct)
-			ratesListed = True
-
-		ElseIf cboFormat.SelectedValue = FileFormat.Cart Then
-			Dim formats As List(Of LoggingAudioFormat) = GetAvailableFormats(FileFormat.Cart)
-			displayFormats.AddRange((From f1 In formats _
-				Where f1.Frequency = frequency AndAlso f1.Channels = CType(channels, AudioChannels)
-				Order By f1.BitRate
-				Select New Tuple(Of Integer, String)(CType(f1.BitRate, Int32), CType(f1.BitRate, Int32) & " Kbps")).Distinct)
-			ratesListed = True
-
-		ElseIf cboFormat.SelectedValue = FileFormat.PCM Then
-			Dim formats As List(Of LoggingAudioFormat) = GetAvailableFormats(FileFormat.PCM)
-			displayFormats.AddRange((From f1 In formats _
-				Where f1.Frequency = frequency AndAlso f1.Channels = CType(channels, AudioChannels)
-				Order By f1.BitRate
-				Select New Tuple(Of Integer, String)(CType(f1.BitRate, Int32), CType(f1.BitRate, Int32) & " Kbps")).Distinct)
-			ratesListed = True
-
-		ElseIf cboFormat.SelectedValue = FileFormat.Wav Then
-			Dim formats As List(Of LoggingAudioFormat) = GetAvailableFormats(FileFormat.Wav)
-			displayFormats.AddRange((From f1 In formats _
-				Where f1.Frequency = frequency AndAlso f1.Channels = CType(channels, AudioChannels)
+				Where f1.Frequency = frequency AndAlso f1.Channels = CType(channels, AudioChannels) AndAlso f1.BitRate > 0
 				Order By f1.BitRate
 				Select New Tuple(Of Integer, String)(CType(f1.BitRate, Int32), CType(f1.BitRate, Int32) & " Kbps")).Distinct)
 			ratesListed = True
@@ -238,8 +197,8 @@ Public Class frmAudioFormat
 				.SelectedValue = savedRate
 			End With
 
-			cboBitRate.Visible = True
-			lblBitRate.Visible = True
+			cboBitRate.Visible = (displayFormats.Count > 0)
+			lblBitRate.Visible = (displayFormats.Count > 0)
 			cboFrequency.Visible = True
 			lblFrequency.Visible = True
 			optStereo.Visible = True
@@ -260,12 +219,11 @@ Public Class frmAudioFormat
 		EnterMethod2(DebugMode.Normal, "")
 		Dim frequencies As New List(Of Tuple(Of Integer, String))
 
-		With frequencies
-			' Wav is offered only at 48 KHz. With one entry, the combo is disabled below.
-			If cboFormat.SelectedValue <> LoggingAudioFormat.FileFormat.Wav Then _
-				.Add(New Tuple(Of Integer, String)(44100, "44.1 KHz"))
-			.Add(New Tuple(Of Integer, String)(48000, "48 KHz"))
-		End With
+		' The rates the format offers, for example 44100 as "44.1 KHz". With one entry, the combo is
+		' disabled below.
+		For Each hz As Integer In GetAvailableFormats(CType(Val(cboFormat.SelectedValue), FileFormat)).Select(Function(a) CInt(a.Frequency)).Distinct.OrderBy(Function(a) a)
+			frequencies.Add(New Tuple(Of Integer, String)(hz, (hz / 1000).ToString("0.#") & " KHz"))
+		Next
 
 		With cboFrequency
 			.DisplayMember = "Item2"
@@ -273,17 +231,16 @@ Public Class frmAudioFormat
 			.DataSource = frequencies
 		End With
 
-		' SPecial case for MSD. 48 is the only applicable frequency. The
-		' combo will be disabled.
+		' Opus is offered at 48 KHz only, so its combo is disabled.
 		cboFrequency.Enabled = (cboFrequency.Items.Count > 1)
 		ExitMethod2(DebugMode.Normal, "")
 	End Sub
 
 	Private Sub cboFormat_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cboFormat.SelectedIndexChanged
 		EnterMethod2(DebugMode.Normal, "")
-		' With no format or with Cart, stereo is forced and locked. Checking optStereo also fires
-		' its CheckedChanged handler.
-		If cboFormat.SelectedValue <= 0 OrElse cboFormat.SelectedValue = LoggingAudioFormat.FileFormat.Cart Then
+		' With no format or a format offered in stereo only, stereo is forced and locked. Checking
+		' optStereo also fires its CheckedChanged handler.
+		If cboFormat.SelectedValue <= 0 OrElse Not OffersMono(CType(Val(cboFormat.SelectedValue), FileFormat)) Then
 			optStereo.Checked = True
 			optMono.Enabled = False
 			optStereo.Enabled = False
@@ -309,9 +266,8 @@ Public Class frmAudioFormat
 	End Sub
 
 	Private Sub cmdOK_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdOK.Click
-		' A bitrate is required for every selected format except MP3, WMA and Wav.
-		If Val(cboFormat.SelectedValue > 0 AndAlso cboFormat.SelectedValue <> LoggingAudioFormat.FileFormat.MP3 AndAlso _
-				cboFormat.SelectedValue <> LoggingAudioFormat.FileFormat.WMA) AndAlso cboFormat.SelectedValue <> LoggingAudioFormat.FileFormat.Wav Then
+		' A bitrate is required for every selected format that offers bitrates.
+		If Val(cboFormat.SelectedValue) > 0 AndAlso cboBitRate.Items.Count > 0 Then
 			If Val(cboBitRate.SelectedValue) <= 0 Then
 				' A TopMost owner keeps the warning above other windows.
 				Using frm As New Form With {.TopMost = True}
@@ -344,6 +300,10 @@ Public Class frmAudioFormat
 	Private Sub optMono_CheckedChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles optMono.CheckedChanged
 		OnFormatChanged(False, False, True)
 	End Sub
+
+	Private Shared Function OffersMono(format As FileFormat) As Boolean
+		Return GetAvailableFormats(format).Any(Function(a) a.Channels = AudioChannels.Mono)
+	End Function
 
 	Private Sub frmAudioFormat_Shown(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Shown
 		' Applies the default format or the last value given to Format once the controls are on
