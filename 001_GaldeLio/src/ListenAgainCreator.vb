@@ -520,7 +520,7 @@ Public Class ListenAgainCreator
                     Me.Configuration.AddToLogFile(String.Format("Listen Again audio file written to {0}.", destPath), False)
 
                     ' Copy the CUE file
-                    Dim destCue As String = Path.Combine(My.Computer.FileSystem.GetParentPath(destPath), Path.GetFileNameWithoutExtension(Me.Configuration.FileDestination) & ".cue")
+                    Dim destCue As String = Path.Combine(My.Computer.FileSystem.GetParentPath(destPath), Path.GetFileNameWithoutExtension(destPath) & ".cue")
                     If Not String.IsNullOrWhiteSpace(cueFile) Then
                         My.Computer.FileSystem.CopyFile(cueFile, destCue, True)
                         Me.Configuration.AddToLogFile(String.Format("Listen Again CUE file written to {0}.", destCue), False)

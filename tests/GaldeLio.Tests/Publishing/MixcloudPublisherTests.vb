@@ -8,6 +8,7 @@ Imports MixcloudApi
 ''' <summary>
 ''' MixcloudPublisher against the Mixcloud stand-in, set as 002's API and OAuth addresses.
 ''' </summary>
+<Collection("Mixcloud stand-in")>
 Public Class MixcloudPublisherTests
     Implements IDisposable
 
