@@ -69,6 +69,9 @@ Partial Public Class frmMain
                 Try
                     Await Configuration.ReadAsync()
                     ApplyConfigToUi(Configuration, True, True, True, True, True)
+                    ' As after File > Open: the boxes' TextChanged handlers mark the configuration
+                    ' edited, so /EXIT would stop at the save prompt.
+                    Configuration.BeenEdited = False
                     ' Startup is signalled finished before any auto-create, so creation time does
                     ' not count towards it.
                     AppMetrics.ApplicationStartupFinished()

@@ -103,6 +103,25 @@ Public Class ListenAgainCreatorTests
     End Function
 
     <Fact>
+    Public Sub CreatesFromTheCommandLineAndExits()
+        Dim config = mLog.Configuration(mOut)
+        config.FileDestination = Path.Combine(mOut, "cli.wav")
+        config.Path = Path.Combine(mOut, "cli.la5")
+        config.Write()
+        ' The program where the README starts it: bin/<Configuration>/ListenAgain.
+        Dim testFolder = AppDomain.CurrentDomain.BaseDirectory.TrimEnd(Path.DirectorySeparatorChar)
+        Dim exe = Path.GetFullPath(Path.Combine(testFolder, "..", "..", "..", "..", "..", "bin", Path.GetFileName(Path.GetDirectoryName(testFolder)), "ListenAgain", "MLListenAgain5.exe"))
+
+        Using program = Process.Start(New ProcessStartInfo("mono", $"""{exe}"" /FILENAME=""{config.Path}"" /CREATE /EXIT") With {.UseShellExecute = False})
+            Dim exited = program.WaitForExit(120000)
+            If Not exited Then program.Kill()
+            Assert.True(exited)
+        End Using
+
+        Assert.InRange(ListenAgainLog.DurationMs(config.FileDestination), 5950, 6050)
+    End Sub
+
+    <Fact>
     Public Async Function ARangeWithNoAudioFailsAndIsTraced() As Task
         Dim config = mLog.Configuration(mOut)
         config.StartDate = config.StartDate.AddDays(-1)
