@@ -466,8 +466,9 @@ Public Class ListenAgainCreator
                 End If
 
                 ' Run the compiler
-                If Not .Run() Then
-                    ' This will happen if the compile is quit early
+                If Not .Run() OrElse Me.mbCancelled Then
+                    ' This will happen if the compile is quit early (Run finishes the file when
+                    ' it is stopped, so Cancel's own flag tells)
                     Exit Try
                 End If
 

@@ -121,6 +121,47 @@ Public Class ListenAgainCreatorTests
         Assert.InRange(ListenAgainLog.DurationMs(config.FileDestination), 5950, 6050)
     End Sub
 
+    ''' <summary>Records what a creation reports, and cancels it at its first progress if asked.</summary>
+    Private Class Recorder
+        Implements IProgressCallback
+        Public Creator As ListenAgainCreator
+        Public ReadOnly Completions As New List(Of String)
+        Public Sub Started(message As String) Implements IProgressCallback.Started
+        End Sub
+        Public Sub InvokeProgress(progressNormal As Single, message As String) Implements IProgressCallback.InvokeProgress
+            If Creator IsNot Nothing Then
+                Dim cancelling = Creator.Cancel()
+                Creator = Nothing
+            End If
+        End Sub
+        Public Sub Notify(message As String) Implements IProgressCallback.Notify
+        End Sub
+        Public Sub Completed(message As String) Implements IProgressCallback.Completed
+            SyncLock Completions
+                Completions.Add(message)
+            End SyncLock
+        End Sub
+    End Class
+
+    <Fact>
+    Public Async Function CancelStopsTheCreation() As Task
+        Dim config = mLog.Configuration(mOut)
+        config.FileDestination = Path.Combine(mOut, "cancelled.wav")
+        Dim creator As New ListenAgainCreator With {.Configuration = config}
+        Dim recorder As New Recorder With {.Creator = creator}
+        creator.ProgressCallback = recorder
+
+        Await creator.CreateListenAgainAsync()
+        creator.Close()
+
+        Assert.False(File.Exists(config.FileDestination))
+        For i = 1 To 50
+            If recorder.Completions.Contains("Listen Again creation cancelled.") Then Exit For
+            Await Task.Delay(100)
+        Next
+        Assert.Contains("Listen Again creation cancelled.", recorder.Completions)
+    End Function
+
     <Fact>
     Public Async Function ARangeWithNoAudioFailsAndIsTraced() As Task
         Dim config = mLog.Configuration(mOut)
