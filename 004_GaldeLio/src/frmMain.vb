@@ -546,7 +546,7 @@ Public Class frmMain
                          Await cServer.CheckLogs()
                          For Each cItem As Log In cServer.pnlLogs.Controls.OfType(Of Log)
                            ' Stopped and Deleted logs do not count as errors.
-                           If Not cItem.State = Log.StateEnum.Okay AndAlso
+                           If Not cItem.State = Log.StateEnum.Ok AndAlso
                             Not cItem.State = Log.StateEnum.Stopped AndAlso
                             Not cItem.State = Log.StateEnum.Deleted Then
                              iLogsInError += 1
