@@ -13,15 +13,26 @@ Public Class ListenAgainLog
     Public ReadOnly Start As New Date(2024, 3, 5, 10, 0, 0, DateTimeKind.Local)
     Public ReadOnly ConnectionString As String
 
+    ''' <summary>The SQL Server stand-in, in this process on a free port.</summary>
+    Private Shared ReadOnly sServer As New Lazy(Of SqlServer.TdsServer)(
+        Function()
+            Dim server As New SqlServer.TdsServer(Path.Combine(Path.GetTempPath, "la-sql-" & Guid.NewGuid.ToString("N")), 0)
+            server.Start(False)
+            Return server
+        End Function)
+
+    Private Shared Function Connection(database As String) As String
+        Return $"Data Source=127.0.0.1,{sServer.Value.Port};Initial Catalog={database};User ID=la;Password=la;Connect Timeout=5;ConnectRetryCount=0"
+    End Function
+
     Public Sub New()
         Directory.CreateDirectory(Folder)
-        StandInServer.Start()
         Dim database = "LaLog" & Guid.NewGuid.ToString("N").Substring(0, 8)
-        Using conn As New SqlConnection(StandInServer.ConnectionString("master"))
+        Using conn As New SqlConnection(Connection("master"))
             conn.Open()
             Exec(conn, "CREATE DATABASE " & database)
         End Using
-        ConnectionString = StandInServer.ConnectionString(database)
+        ConnectionString = Connection(database)
         AudioTestFiles.Run(Folder, "sox -n -r 44100 -c 2 -b 16 seg1.wav synth 4 sine 440 vol 0.5")
         AudioTestFiles.Run(Folder, "sox -n -r 44100 -c 2 -b 16 seg2.wav synth 4 sine 660 vol 0.5")
         Using conn As New SqlConnection(ConnectionString)
