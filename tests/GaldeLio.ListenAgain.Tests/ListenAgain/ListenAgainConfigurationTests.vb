@@ -84,7 +84,8 @@ Public Class ListenAgainConfigurationTests
         IO.File.WriteAllText(file, String.Join(Environment.NewLine,
             "[TimeRange]", "Start=NOWDAY-3T06:15:00", "End=NowdayT07:00:30",
             "[Destination]", "Type=FILE", "Location=/srv/la/old.mp3", "FTPUsername=bob", "FTPPassword=pw", "FTPPassive=0", "FTPPort=2121",
-            "[Logging]", "Filename=/tmp/old.txt", "ClearBeforeUse=1", "OnSuccess=1", "OnFail=0"))
+            "[Logging]", "Filename=/tmp/old.txt", "ClearBeforeUse=1", "OnSuccess=1", "OnFail=0",
+            "[AudioFormat]", "Serialisation=1,1,48000,1,16,0"))
         Dim config As New ListenAgainConfiguration(file)
 
         config.Read()
@@ -102,6 +103,9 @@ Public Class ListenAgainConfigurationTests
         Assert.Equal(2121, config.FtpPort)
         Assert.True(config.ClearLogFile)
         Assert.True(config.LogFileOnSuccess)
+        Assert.Equal(LoggingAudioFormat.FileFormat.WAV, config.AudioFormat.Format)
+        Assert.Equal(LoggingAudioFormat.AudioFrequency.Hz48000, config.AudioFormat.Frequency)
+        Assert.Equal(LoggingAudioFormat.AudioChannels.Mono, config.AudioFormat.Channels)
         Assert.Throws(Of ArgumentException)(Sub() config.Write())
     End Sub
 
