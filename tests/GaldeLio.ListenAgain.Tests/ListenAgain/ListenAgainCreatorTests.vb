@@ -114,9 +114,10 @@ Public Class ListenAgainCreatorTests
     End Function
 
     <Fact>
-    Public Sub CreatesFromTheCommandLineAndExits()
+    Public Sub CreatesAnMp3FromTheCommandLineAndExits()
         Dim config = mLog.Configuration(mOut)
-        config.FileDestination = Path.Combine(mOut, "cli.wav")
+        config.FileDestination = Path.Combine(mOut, "cli.mp3")
+        config.AudioFormat = New LoggingAudioFormat(LoggingAudioFormat.FileFormat.MP3, LoggingAudioFormat.AudioChannels.Stereo, LoggingAudioFormat.AudioFrequency.Hz44100, LoggingAudioFormat.AudioBitsPerSample.br16Bit, LoggingAudioFormat.AudioBitRate.Kbps_128)
         config.Path = Path.Combine(mOut, "cli.la5")
         config.Write()
         ' The program where the README starts it: bin/<Configuration>/ListenAgain.
@@ -129,7 +130,9 @@ Public Class ListenAgainCreatorTests
             Assert.True(exited)
         End Using
 
-        Assert.InRange(ListenAgainLog.DurationMs(config.FileDestination), 5950, 6050)
+        ' Converted by the converter program beside it: MP3 at 128 kbit/s.
+        Assert.InRange(ListenAgainLog.DurationMs(config.FileDestination), 5950, 6150)
+        Assert.InRange(New FileInfo(config.FileDestination).Length, 6 * 16000 * 0.95, 6 * 16000 * 1.1)
     End Sub
 
     ''' <summary>Records what a creation reports, and cancels it at its first progress if asked.</summary>
