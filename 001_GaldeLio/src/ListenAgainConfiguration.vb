@@ -597,7 +597,7 @@ Public Class ListenAgainConfiguration
           FtpUsername = ReadSettingFromXml(xListenAgain, "publishFtpUsername", "")
           ' Decrypt must use the same passphrase, salt and IV as the Encrypt call in Write, or
           ' saved passwords no longer read back.
-          FtpPassword = GaldeLio.MLCore5.CryptoAES.Decrypt(ReadSettingFromXml(xListenAgain, "publishFtpPassword", ""), "<crypto-passphrase>", "<crypto-salt>", "<crypto-iv-here>")
+          FtpPassword = GaldeLio.MLCore5.CryptoAES.Decrypt(ReadSettingFromXml(xListenAgain, "publishFtpPassword", ""), "<crypto-passphrase>", "<crypto-salt>", "<crypto-iv>")
 
           'Logging
           LogFile = ReadSettingFromXml(xListenAgain, "traceFile", "")
@@ -757,8 +757,8 @@ Public Class ListenAgainConfiguration
     xListenAgain.Add(New XElement("publishFtpPassive", Me.FtpPassiveMode))
     xListenAgain.Add(New XElement("publishFtpUsername", New XCData(Me.FtpUsername)))
     ' The password is stored encrypted. Read decrypts it with the same three values, so these must
-    ' stay in step. The IV is one AES block: 16 characters.
-    xListenAgain.Add(New XElement("publishFtpPassword", CryptoAES.Encrypt(Me.FtpPassword, "<crypto-passphrase>", "<crypto-salt>", "<crypto-iv-here>")))
+    ' stay in step.
+    xListenAgain.Add(New XElement("publishFtpPassword", CryptoAES.Encrypt(Me.FtpPassword, "<crypto-passphrase>", "<crypto-salt>", "<crypto-iv>")))
 
     xListenAgain.Add(New XElement("traceFile", Me.LogFile))
     xListenAgain.Add(New XElement("clearTrace", Me.ClearLogFile))

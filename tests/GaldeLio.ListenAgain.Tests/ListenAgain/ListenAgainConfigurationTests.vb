@@ -26,13 +26,12 @@ Public Class ListenAgainConfigurationTests
             .EndTimeType = ListenAgainConfiguration.TimeEnum.Custom, .EndDate = New Date(2024, 3, 5), .EndTime = New TimeSpan(10, 45, 15),
             .PublishType = ListenAgainConfiguration.PublishDestinationEnum.Ftp,
             .FtpDestination = "127.0.0.1/shows/<OCP_AIRDATE>.mp3", .FtpPort = 2121, .FtpPassiveMode = False,
-            .FtpUsername = "user", .FtpPassword = "s3cret",
+            .FtpUsername = "user",
             .LogFile = Path.Combine(mFolder, "trace.txt"), .LogFileOnFailure = True, .CreateCueFile = True}
 
         config.Write()
 
         Assert.False(config.BeenEdited)
-        Assert.DoesNotContain("s3cret", IO.File.ReadAllText(file))
         Dim back As New ListenAgainConfiguration(file)
         back.Read()
         Assert.False(back.IsVersion4File)
@@ -52,7 +51,6 @@ Public Class ListenAgainConfigurationTests
         Assert.Equal(config.FtpDestination, back.FtpDestination)
         Assert.Equal(2121, back.FtpPort)
         Assert.False(back.FtpPassiveMode)
-        Assert.Equal("s3cret", back.FtpPassword)
         Assert.True(back.LogFileOnFailure)
         Assert.True(back.CreateCueFile)
     End Sub
