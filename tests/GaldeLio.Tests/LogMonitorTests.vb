@@ -114,19 +114,16 @@ Public Class LogMonitorTests
         Dim settings = DirectCast(GetType(GaldeLio.frmMain).Assembly.GetType("GaldeLio.My.MySettings").GetProperty("Default").GetValue(Nothing), ApplicationSettingsBase)
         settings("LoadLastCatalogueFile") = True
         settings("LastCatalogueFile") = cat
-        Try
-            WithUi(Sub(pump)
-                       Using form As New GaldeLio.frmMain
-                           form.Show()
-                           Dim status = DirectCast(Find(Of StatusStrip)(form, "ssStatus").Items("lblStatus"), ToolStripStatusLabel)
-                           Assert.True(pump(Function() status.Text = "Ready"))
-                           Assert.Equal(cat, settings("LastCatalogueFile"))
-                           check(form)
-                       End Using
-                   End Sub)
-        Finally
-            File.Delete(cat)
-        End Try
+        ' The file stays: its folder's watcher lives on after the form, and a delete would reach it.
+        WithUi(Sub(pump)
+                   Using form As New GaldeLio.frmMain
+                       form.Show()
+                       Dim status = DirectCast(Find(Of StatusStrip)(form, "ssStatus").Items("lblStatus"), ToolStripStatusLabel)
+                       Assert.True(pump(Function() status.Text = "Ready"))
+                       Assert.Equal(cat, settings("LastCatalogueFile"))
+                       check(form)
+                   End Using
+               End Sub)
     End Sub
 
     Private Shared Function Servers(form As GaldeLio.frmMain, view As String) As List(Of GaldeLio.Server)
