@@ -552,7 +552,8 @@ Public Class ListenAgainCreator
                         Throw New InvalidOperationException("There is no Mixcloud item to publish.")
                     End If
 
-                    ' Apply tags to the show name
+                    ' Apply tags to the show name (for this upload: the item keeps its template)
+                    Dim nameTemplate As String = p.Name
                     p.Name = Me.QuickAndDirtyFormatDateTag(p.Name, Me.Configuration.ActualStartTimeUtc)
 
                     ' Set the settings for our publisher & publish
@@ -591,7 +592,11 @@ Public Class ListenAgainCreator
                     End If
 
                     ' Publish it
-                    Await mixPublisher.PublishItemAsync(Me.Configuration.PublishableItem)
+                    Try
+                        Await mixPublisher.PublishItemAsync(Me.Configuration.PublishableItem)
+                    Finally
+                        p.Name = nameTemplate
+                    End Try
                     Me.Configuration.AddToLogFile(String.Format("Listen Again audio file '{0}' published to Mixcloud.", Me.Configuration.PublisherTitle), False)
 
             End Select

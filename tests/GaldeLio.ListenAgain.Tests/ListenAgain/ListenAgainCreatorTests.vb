@@ -250,6 +250,7 @@ Public Class ListenAgainCreatorTests
             Assert.Equal("0", received.Fields("sections-0-start_time"))
             Assert.Equal("Second Band", received.Fields("sections-1-artist"))
             Assert.Equal("2", received.Fields("sections-1-start_time"))
+            Assert.Equal("Show <OCP_AIRDATE:yyyy-MM-dd>", config.PublishableItem.Name)
         End Using
     End Function
 
