@@ -41,3 +41,17 @@ Public Class PrePostRollTime
     Public EventSubType As Integer
     Public TimeTicks As Integer
 End Class
+
+''' <summary>
+''' The [Events].[Type] of a hardware line's on-air span.
+''' </summary>
+Public Enum EventItemType
+    eitNowPlaying = 4 ' [Event].EventTypeEnum.Hardware
+End Enum
+
+''' <summary>
+''' The [Log].[RequestedState] of a log the recorder has deleted.
+''' </summary>
+Public Enum LogProgramStateEnum
+    lpsDeleted = 2
+End Enum

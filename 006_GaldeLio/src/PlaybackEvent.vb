@@ -30,4 +30,24 @@ Imports GaldeLio.MLCore5
         End Get
     End Property
 
+    ''' <summary>
+    ''' The search list's row: Start, End, Length, Type, SubType and Description, with the event as its Tag.
+    ''' </summary>
+    Public Function GetListViewItem() As ListViewItem
+        Dim timeFormat = Globalization.CultureInfo.CurrentCulture.DateTimeFormat.ShortDatePattern & " HH\:mm\:ss"
+        Dim item As New ListViewItem(StartTime.ToString(timeFormat))
+        If EndTime.HasValue Then
+            item.SubItems.Add(EndTime.Value.ToString(timeFormat))
+            item.SubItems.Add((EndTime.Value - StartTime).ToString("hh\:mm\:ss"))
+        Else
+            item.SubItems.Add("")
+            item.SubItems.Add("")
+        End If
+        item.SubItems.Add(If(String.IsNullOrEmpty(TypeText), Type.ToString, TypeText))
+        item.SubItems.Add([Event].DescriptionFromSubType(SubType))
+        item.SubItems.Add(DisplayText)
+        item.Tag = Me
+        Return item
+    End Function
+
 End Class

@@ -2141,7 +2141,7 @@ Public Class TimeView
         Dim del As Integer
         PreFilterMessage = False
         ' mouse wheel message
-        If m.Msg = WindowsMessageCodes.WM_MOUSEWHEEL Then
+        If m.Msg = WM_MOUSEWHEEL Then
             If mView Is Nothing Then Return PreFilterMessage
             Dim pt As Point = PointToClient(MousePosition)
             If Not ClientRectangle.Contains(pt) Then Return PreFilterMessage

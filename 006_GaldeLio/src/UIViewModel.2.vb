@@ -594,6 +594,16 @@ Partial Public Class UIViewModel
     End Function
 
     ''' <summary>
+    ''' The same, on a connection of its own.
+    ''' </summary>
+    Public Sub GetFirstAndLastAvailableTimes()
+        Using conn As New SqlConnection(ConnectionString)
+            conn.Open()
+            GetFirstAndLastAvailableTimes(conn)
+        End Using
+    End Sub
+
+    ''' <summary>
     ''' Gets the first And last available times in the Segments table for the currently open log.
     ''' </summary>
     Public Sub GetFirstAndLastAvailableTimes(ByRef conn As SqlConnection)

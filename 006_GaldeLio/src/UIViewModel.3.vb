@@ -176,6 +176,19 @@ Partial Public Class UIViewModel
 
     End Function
 
+    ''' <summary>
+    ''' The log's audio folder exists and its files can be listed.
+    ''' </summary>
+    Private Function CanAccessCurrentLogDirectory1() As Boolean
+        Try
+            Dim dir = mCurrentLog.LogRootDirectory
+            Return IO.Directory.Exists(dir) AndAlso IO.Directory.GetFiles(dir) IsNot Nothing
+        Catch ex As Exception
+            AppendException(DebugMode.Normal, ex)
+            Return False
+        End Try
+    End Function
+
 #End Region
 
     Public Sub New()

@@ -187,11 +187,17 @@ Partial Public Class UIViewModel
                 End If
         End Select
     End Sub
+    ''' <summary>
+    ''' When the licence was last read, and what was found then: kept for five minutes.
+    ''' </summary>
+    Private mLastLicenseCheck As Date
+    Private mLastLicenseState As PsLicenseEnum = PsLicenseEnum.NoLicense
+
     Public Function GetLicenseState(Optional checkLastDate As Boolean = True) As PsLicenseEnum
         If checkLastDate _
             AndAlso mLastLicenseCheck > Nothing _
             AndAlso Now - mLastLicenseCheck <= TimeSpan.FromMinutes(5) Then
-            Return PsLicenseEnum.Ok
+            Return mLastLicenseState
         End If
 
         GetLicenseState = PsLicenseEnum.NoLicense
@@ -212,6 +218,7 @@ Partial Public Class UIViewModel
                         LicenseStateTextVisibility = Windows.Visibility.Visible
                 End Select
                 mLastLicenseCheck = Now
+                mLastLicenseState = GetLicenseState
             End Using
         Catch ex As Exception
         End Try

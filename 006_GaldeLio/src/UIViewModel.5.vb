@@ -15,15 +15,7 @@ Partial Public Class UIViewModel
 
 #Region " Fields "
 
-    Private _CanZoomToSelection,
-        _CanMoveToPrevDay,
-        _CanMoveToNextDay,
-        _CanSearch,
-        _CanClearSearch,
-        _CanAddEventToCompilation,
-        _HasSelection,
-        _IsLogOpen,
-        _IsExportingSelection As Boolean
+    Private _CanZoomToSelection As Boolean
 
 #End Region
 
@@ -361,11 +353,6 @@ Partial Public Class UIViewModel
         ' and converted implicitly.
         Return New PlaybackSegment(dr("ID"), LogRootDirectory & dr("Filename"), dr("StartTime"), dr("EndTime"))
     End Function
-
-    Private Sub ViewportHasChanged()
-        ' Any viewport change re-centres the view on the cursor position.
-        Me.CentreViewOnCursorPosition()
-    End Sub
 
     Private Sub DayLoaded()
         IsDayLoaded = True

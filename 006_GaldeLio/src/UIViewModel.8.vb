@@ -127,7 +127,7 @@ Partial Public Class UIViewModel
                                 column.ReadOnly = False
                             Next
 
-                            _Segments.AddRange(From row As DataRow In resultsTable.Rows Select CreateSegment(row))
+                            _Segments.AddRange(From row As DataRow In resultsTable.Rows Select GetDataRowToSegment(row))
 
                         End Using ' results table
 
@@ -171,7 +171,7 @@ Partial Public Class UIViewModel
                 If Not IsDayLoaded Then
                     ' Post is asynchronous, so the change event is raised after this method
                     ' continues.
-                    SynchronisationContext.Post(AddressOf RaiseIsDayLoadedChangedEvent, Nothing)
+                    SynchronisationContext.Post(AddressOf DayLoaded, Nothing)
                 End If
 
                 bResult = True
@@ -204,6 +204,12 @@ Partial Public Class UIViewModel
 #End Region
 
 #Region " Search "
+
+    ''' <summary>
+    ''' Called at each search. The program has no idle timer, so there is nothing to restart.
+    ''' </summary>
+    Private Sub RestartApplicationIdleTimer(state As Object)
+    End Sub
 
     ''' <summary>
     ''' Runs the query on a thread-pool thread, so every UI-bound property is set through

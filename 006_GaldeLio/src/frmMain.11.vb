@@ -403,7 +403,7 @@ Partial Public Class frmMain
     Private Sub EpgSearch()
         If mView IsNot Nothing AndAlso mView.IsLogOpen Then
             ___BRDebug.EnterMethod2(DebugMode.Normal, "")
-            Me.Invoke(New MethodInvoker(AddressOf RunEpgSearch))
+            Me.Invoke(New MethodInvoker(AddressOf FillEpgListing))
             ___BRDebug.ExitMethod2(DebugMode.Normal, "")
         End If
     End Sub

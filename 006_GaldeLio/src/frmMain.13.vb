@@ -349,7 +349,7 @@ Partial Public Class frmMain
     Private Sub QuickExportCompleted(sender As Object, e As QuickExportItem.CompletionEventArgs)
         ' BeginInvoke queues the work on the form's thread and returns without waiting for it.
         Me.BeginInvoke(Sub()
-                           Dim oItemSender As QuickExportItem = CType(sender, QuickExportItem)
+                           HandleQuickExportCompleted(sender)
                        End Sub)
 
     End Sub

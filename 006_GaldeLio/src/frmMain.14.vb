@@ -252,6 +252,12 @@ Partial Public Class frmMain
         PerformAction()
     End Sub
 
+    ''' <summary>
+    ''' The action button of another version: this window has none, so there is nothing to perform.
+    ''' </summary>
+    Private Sub PerformAction()
+    End Sub
+
     Private Sub btnConfig_Click(parameter As Object)
         ShowOptions()
     End Sub

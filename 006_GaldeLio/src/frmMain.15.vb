@@ -125,7 +125,7 @@ Partial Public Class frmMain
 
     End Function
 
-    Private Async Sub mnuOpenCatalogue_Click(sender As Object, e As EventArgs) Handles mnuOpenCatalogue.Click
+    Private Async Sub mnuOpenCatalogue_Click(sender As Object, e As EventArgs)
 
         Using vDlg As New OpenFileDialog
 

@@ -383,7 +383,7 @@ Partial Public Class frmMain
 
                 ' Post queues the call to run after this handler returns, instead of running it
                 ' inline.
-                Me.mSyncContext.Post(AddressOf Me.pShowAbout, Nothing)
+                Me.mSyncContext.Post(AddressOf Me.cmdAbout_Click, Nothing)
 
             Case WpfRibbon.RibbonEventEnum.ConnectToServer
 
@@ -413,7 +413,7 @@ Partial Public Class frmMain
                 Me.ctlRibbonHost.Invalidate()
 
                 ' This coerces the event to go into the message queue, rather than being executed immediately, somehow it fixes this
-                Me.mSyncContext.Post(AddressOf Me.pShowOptions, Nothing)
+                Me.mSyncContext.Post(AddressOf Me.btnConfig_Click, Nothing)
 
 
             Case WpfRibbon.RibbonEventEnum.AddSelectionToCompilation

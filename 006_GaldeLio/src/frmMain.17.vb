@@ -22,6 +22,8 @@ Partial Public Class frmMain
         ctlHourBar.Refresh()
     End Sub
 
+    Private ReadOnly LogEvents As New List(Of LoggingEvent)
+
     Private Function AddOptionsQuickAccess(tree As TreeView, parentNode As TreeNode, iType As Integer, iSubType As Integer, Description As String, addToList As Boolean) As TreeNode
         Dim obj As New LoggingEvent With {.Type = iType, .SubType = iSubType, .Description = Description}
         Dim ret As New TreeNode With {.Text = " " & obj.Description, .Tag = obj}
@@ -166,7 +168,7 @@ Partial Public Class frmMain
         End If
 
         ' Do we have a Catalogue file to read?
-        If Not String.IsNullOrWhiteSpace(My.Settings.CatalogueFile) Then
+        If onlyOneLog IsNot Nothing AndAlso Not String.IsNullOrWhiteSpace(My.Settings.CatalogueFile) Then
             ' Yes, is this a Log we already have open from the Catalogue list?
             Dim cat = New MLCore5.Catalogue
             cat.Read(My.Settings.CatalogueFile)

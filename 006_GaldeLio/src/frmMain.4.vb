@@ -70,7 +70,7 @@ Partial Public Class frmMain
     Private Sub LogSelected(sender As Object, e As EventArgs)
         Dim newLog As LogConnectionInfo = CType(TryCast(sender, Button).Tag, LogConnectionInfo)
         If (newLog IsNot Nothing) AndAlso (mView.CurrentLog Is Nothing OrElse Not Object.Equals(mView.CurrentLog.GUID, newLog.GUID)) Then
-            Me.Invoke(Sub() SelectLog(newLog))
+            Me.Invoke(Async Sub() Await mView.LoadLog(newLog))
         End If
     End Sub
 
@@ -571,7 +571,7 @@ Partial Public Class frmMain
         End If
         DebugEnter()
 
-        mSyncContext.Post(AddressOf ew, Nothing)
+        mSyncContext.Post(AddressOf RefreshMetadataFilters, Nothing)
 
         DebugExit()
     End Sub
@@ -743,12 +743,12 @@ Partial Public Class frmMain
 
 
     ''' <summary>
-    ''' Runs on a timer thread; Send runs ff on the UI thread and waits for it. The repeat interval,
+    ''' Runs on a timer thread; Send runs NudgeView on the UI thread and waits for it. The repeat interval,
     ''' in milliseconds, shortens the longer the nudge lasts. Under 2 s it is unchanged. At 2–3 s it
     ''' is 60, at 4 s 40, at 5 s 20, at 6–7 s 10, and beyond 7 s 5.
     ''' </summary>
     Private Sub tmrNudge_Tick(sender As Object, e As Timers.ElapsedEventArgs)
-        mSyncContext.Send(AddressOf ff, Nothing)
+        mSyncContext.Send(AddressOf NudgeView, Nothing)
 
         Dim nudgeSeconds As Integer = CInt(DateDiff(DateInterval.Second,
                                                     mNudgeStartTime,

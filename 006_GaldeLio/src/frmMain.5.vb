@@ -506,6 +506,18 @@ Partial Public Class frmMain
     End Sub
 
 
+    ''' <summary>
+    ''' Hands the link to its default handler (the browser, or mail for mailto).
+    ''' </summary>
+    Private Sub OpenLink(link As String)
+        Using openUrl As New Process
+            openUrl.StartInfo.Verb = "open"
+            openUrl.StartInfo.FileName = link
+            openUrl.StartInfo.UseShellExecute = True
+            openUrl.Start()
+        End Using
+    End Sub
+
     Private Sub MetadataLinkClicked(sender As Object, e As EventArgs)
         Try
             Dim link As ToolStripItem = TryCast(sender, ToolStripItem)

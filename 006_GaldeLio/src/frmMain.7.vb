@@ -454,9 +454,9 @@ Partial Public Class frmMain
                     'Move the remaining code onto the UI thread. This is primarily because of the Playback Schedule
                     If Me.mView IsNot Nothing Then
                         ' Post only queues the call, so the tick returns before
-                        ' ScheduledSegmentQuery runs.
+                        ' the day's segments are read again.
                         mSyncContext.Post(Sub()
-                                              Me.ScheduledSegmentQuery()
+                                              Me.ResetButtonClickAsync()
                                           End Sub, Nothing)
                     End If
                     Me.mSegmentQueryTimer.Tag = Now.Minute
