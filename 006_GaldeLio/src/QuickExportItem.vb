@@ -299,7 +299,7 @@ Public Class QuickExportItem
     ''' Tries the Wow6432Node key, then the native key, then the application folder. The last path
     ''' is returned even if it does not exist; the caller checks.
     ''' </summary>
-    Private Function GetConverterPath() As String
+    Friend Shared Function GetConverterPath() As String
         Dim path As String
         ' Appending "" turns Nothing from a missing key into an empty string.
         path = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\Wow6432Node\GaldeLio\Myriad Logging v5\Server", "ConverterPath", "") & ""
