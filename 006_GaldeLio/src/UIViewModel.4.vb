@@ -188,9 +188,8 @@ Partial Public Class UIViewModel
         End Select
     End Sub
     ''' <summary>
-    ''' When the licence was last read, and what was found then: kept for five minutes.
+    ''' What the licence check at mLastLicenseCheck found: kept for five minutes.
     ''' </summary>
-    Private mLastLicenseCheck As Date
     Private mLastLicenseState As PsLicenseEnum = PsLicenseEnum.NoLicense
 
     Public Function GetLicenseState(Optional checkLastDate As Boolean = True) As PsLicenseEnum
