@@ -173,7 +173,7 @@ Partial Public Class UIViewModel
     End Sub
     Private Sub GetCanLaunchListenAgain()
         Dim ListenAgainDisabled As Boolean
-        EnterMethod2()
+        ___BRDebug.EnterMethod2()
 
         ListenAgainDisabled = False
 
@@ -207,7 +207,7 @@ Partial Public Class UIViewModel
         ListenAgainVisibility = If(ListenAgainDisabled, Visibility.Collapsed, Visibility.Visible)
         ' This pairs with EnterMethod2. It sits after the Try block so that it is reached even
         ' when the registry or file check fails.
-        ExitMethod2()
+        ___BRDebug.ExitMethod2()
     End Sub
 
 #End Region 'Methods
