@@ -265,7 +265,7 @@ Partial Public Class UIViewModel
         ' When the server cannot be changed, stored recent logs are wiped and saved so none
         ' are offered.
         If Not CanChangeLoggingServer Then
-            My.Settings.MruLogs.Clear()
+            My.Settings.MruLogs?.Clear()
             My.Settings.Save()
         Else
             Dim savedLogs As Specialized.StringCollection = My.Settings.MruLogs

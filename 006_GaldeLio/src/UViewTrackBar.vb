@@ -303,7 +303,6 @@ Partial Public Class UViewTrackBar
     ''' New constructor.
     ''' </summary>
     Public Sub New()
-        InitializeComponent()
         ' UserPaint with buffered painting avoids flicker. ResizeRedraw repaints the whole strip
         ' on every size change.
         SetStyle(ControlStyles.AllPaintingInWmPaint Or ControlStyles.OptimizedDoubleBuffer Or ControlStyles.UserPaint Or ControlStyles.ResizeRedraw, True)
@@ -328,6 +327,9 @@ Partial Public Class UViewTrackBar
         My.Application.Disposables.Add(CType(mCreateBitmapEvent, IDisposable))
 
         mHardwareBrushes = New Dictionary(Of Color, SolidBrush)
+        ' Last: where the layout scales the control, InitializeComponent already raises Resize, whose
+        ' CreateBitmap draws with the fonts, pens and event made above.
+        InitializeComponent()
     End Sub
 
     ''' <summary>
