@@ -247,8 +247,11 @@ Friend Class TdsConnection
         Dim values As New List(Of KeyValuePair(Of String, Object))
         While r.Position < p.Length
             Dim pname = r.Chars(r.U8())
-            r.U8()
-            values.Add(New KeyValuePair(Of String, Object)(pname, r.Value()))
+            Dim flags = r.U8()
+            Dim value = r.Value()
+            ' A parameter whose value is Nothing is sent as "default": sp_executesql has none to give.
+            If (flags And 2) <> 0 Then value = TSqlSession.NotSupplied
+            values.Add(New KeyValuePair(Of String, Object)(pname, value))
         End While
         Dim w As New TokenWriter() With {.InProc = True}
         If String.Equals(procName, "sp_executesql", StringComparison.OrdinalIgnoreCase) AndAlso values.Count > 0 Then
@@ -483,8 +486,8 @@ Public Class TokenWriter
         Message(&HAA, number, cls, text)
     End Sub
 
-    ''' <summary>DONE (or DONEINPROC inside an RPC); 0x10 marks a valid row count.</summary>
-    Public Sub Done(status As Integer, count As Long)
-        U8(If(InProc, &HFF, &HFD)) : U16(status) : U16(0) : I64(count)
+    ''' <summary>DONE (or DONEINPROC inside an RPC); 0x10 marks a valid row count. The client counts rows affected only where the command is no SELECT (0xC1).</summary>
+    Public Sub Done(status As Integer, count As Long, Optional command As Integer = 0)
+        U8(If(InProc, &HFF, &HFD)) : U16(status) : U16(command) : I64(count)
     End Sub
 End Class
