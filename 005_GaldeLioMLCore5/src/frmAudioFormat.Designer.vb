@@ -234,5 +234,5 @@ Partial Public Class frmAudioFormat
     Friend WithEvents GroupBox1 As System.Windows.Forms.GroupBox
     Friend WithEvents lblSampleSize As System.Windows.Forms.Label
     Friend WithEvents lblSampleSizeCap As System.Windows.Forms.Label
-    Friend WithEvents lblBannerText As System.Windows.Forms.Label
+    Public WithEvents lblBannerText As System.Windows.Forms.Label
 End Class
