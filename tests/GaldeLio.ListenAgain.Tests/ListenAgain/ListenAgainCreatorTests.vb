@@ -113,6 +113,28 @@ Public Class ListenAgainCreatorTests
         Assert.Contains("written to " & made, File.ReadAllText(config.LogFile))
     End Function
 
+    ''' <summary>Runs the program where the README starts it (bin/Debug/ListenAgain); True when it exits by itself.</summary>
+    Private Shared Function RunProgram(arguments As String) As Boolean
+        Dim testFolder = AppDomain.CurrentDomain.BaseDirectory.TrimEnd(Path.DirectorySeparatorChar)
+        Dim exe = Path.GetFullPath(Path.Combine(testFolder, "..", "..", "..", "..", "..", "bin", Path.GetFileName(Path.GetDirectoryName(testFolder)), "ListenAgain", "MLListenAgain5.exe"))
+        Using program = Process.Start(New ProcessStartInfo("mono", $"""{exe}"" {arguments}") With {.UseShellExecute = False})
+            Dim exited = program.WaitForExit(120000)
+            If Not exited Then program.Kill()
+            Return exited
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub AScratchFileFromPlaybackIsDeletedOnceRead()
+        Dim config = mLog.Configuration(mOut)
+        config.Path = Path.Combine(mOut, "scratch.la5")
+        config.Write()
+
+        Assert.True(RunProgram($"/PB /FILENAME=""{config.Path}"" /EXIT"))
+
+        Assert.False(File.Exists(config.Path))
+    End Sub
+
     <Fact>
     Public Sub CreatesAnMp3FromTheCommandLineAndExits()
         Dim config = mLog.Configuration(mOut)
@@ -120,15 +142,7 @@ Public Class ListenAgainCreatorTests
         config.AudioFormat = New LoggingAudioFormat(LoggingAudioFormat.FileFormat.MP3, LoggingAudioFormat.AudioChannels.Stereo, LoggingAudioFormat.AudioFrequency.Hz44100, LoggingAudioFormat.AudioBitsPerSample.br16Bit, LoggingAudioFormat.AudioBitRate.Kbps_128)
         config.Path = Path.Combine(mOut, "cli.la5")
         config.Write()
-        ' The program where the README starts it: bin/<Configuration>/ListenAgain.
-        Dim testFolder = AppDomain.CurrentDomain.BaseDirectory.TrimEnd(Path.DirectorySeparatorChar)
-        Dim exe = Path.GetFullPath(Path.Combine(testFolder, "..", "..", "..", "..", "..", "bin", Path.GetFileName(Path.GetDirectoryName(testFolder)), "ListenAgain", "MLListenAgain5.exe"))
-
-        Using program = Process.Start(New ProcessStartInfo("mono", $"""{exe}"" /FILENAME=""{config.Path}"" /CREATE /EXIT") With {.UseShellExecute = False})
-            Dim exited = program.WaitForExit(120000)
-            If Not exited Then program.Kill()
-            Assert.True(exited)
-        End Using
+        Assert.True(RunProgram($"/FILENAME=""{config.Path}"" /CREATE /EXIT"))
 
         ' Converted by the converter program beside it: MP3 at 128 kbit/s.
         Assert.InRange(ListenAgainLog.DurationMs(config.FileDestination), 5950, 6150)
