@@ -270,8 +270,9 @@ Public Class Log
                                         Using r As SqlDataReader = c.ExecuteReader
                                             If r.Read Then
                                                 ' "Title by Artist" is used only when both are
-                                                ' non-empty. Otherwise the Description is shown.
-                                                If (r.Item("Title") > "") AndAlso (r.Item("Artist") > "") Then
+                                                ' non-empty (NULL counts as empty). Otherwise the
+                                                ' Description is shown.
+                                                If (r.Item("Title") & "" > "") AndAlso (r.Item("Artist") & "" > "") Then
                                                     lblNowPlaying.Text = String.Format("{0} by {1}", r.Item("Title"), r.Item("Artist"))
                                                 Else
                                                     lblNowPlaying.Text = r.Item("Description") & ""

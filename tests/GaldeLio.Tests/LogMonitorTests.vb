@@ -10,7 +10,7 @@ Public Class LogMonitorTests
     Private Shared sReady As Boolean
     Private Shared sFresh As Date
 
-    ''' <summary>Logs 1 to 5 of MonitorDb; log 6 has a fresh segment but no [Log] row.</summary>
+    ''' <summary>Logs 1 to 5 and 7 of MonitorDb; log 6 has a fresh segment but no [Log] row.</summary>
     Public Sub New()
         StandInServer.Start()
         SyncLock sLock
@@ -23,10 +23,10 @@ Public Class LogMonitorTests
                     CREATE TABLE [LogSettings] (LogId INT NOT NULL, Name NVARCHAR(255) NOT NULL, Value NVARCHAR(255) NULL);
                     CREATE TABLE [Segment] (ID INT IDENTITY(1,1) PRIMARY KEY NOT NULL, LogId INT NULL, StartTime DATETIME2 NOT NULL, EndTime DATETIME2 NOT NULL);
                     CREATE TABLE [Events] (ID INT IDENTITY(1,1) PRIMARY KEY NOT NULL, LogId INT NULL, SubType INT NULL, StartTime DATETIME2 NULL, Description NVARCHAR(255) NULL, Title NVARCHAR(255) NULL, Artist NVARCHAR(255) NULL);
-                    INSERT INTO [Log] (ID, Name, RequestedState) VALUES (1, 'Fresh', 1), (2, 'Late', 1), (3, 'Empty', 1), (4, 'Stopped', 0), (5, 'Deleted', 2);
-                    INSERT INTO [LogSettings] (LogId, Name, Value) VALUES (1, 'NowPlayingMetadata.Enabled', '1'), (1, 'DAB.Enabled', '0');
-                    INSERT INTO [Segment] (LogId, StartTime, EndTime) VALUES (1, @old, @fresh), (2, @old, @old), (4, @old, @fresh), (5, @old, @fresh), (6, @old, @fresh);
-                    INSERT INTO [Events] (LogId, SubType, StartTime, Description, Title, Artist) VALUES (1, 5, @fresh, 'Song', 'Morning Song', 'The Band')", conn)
+                    INSERT INTO [Log] (ID, Name, RequestedState) VALUES (1, 'Fresh', 1), (2, 'Late', 1), (3, 'Empty', 1), (4, 'Stopped', 0), (5, 'Deleted', 2), (7, 'Untitled', 1);
+                    INSERT INTO [LogSettings] (LogId, Name, Value) VALUES (1, 'NowPlayingMetadata.Enabled', '1'), (1, 'DAB.Enabled', '0'), (7, 'NowPlayingMetadata.Enabled', '1');
+                    INSERT INTO [Segment] (LogId, StartTime, EndTime) VALUES (1, @old, @fresh), (2, @old, @old), (4, @old, @fresh), (5, @old, @fresh), (6, @old, @fresh), (7, @old, @fresh);
+                    INSERT INTO [Events] (LogId, SubType, StartTime, Description, Title, Artist) VALUES (1, 5, @fresh, 'Song', 'Morning Song', 'The Band'), (7, 5, @fresh, 'News at one', NULL, NULL)", conn)
                     cmd.Parameters.AddWithValue("@fresh", sFresh)
                     cmd.Parameters.AddWithValue("@old", sFresh.AddHours(-3))
                     cmd.ExecuteNonQuery()
@@ -71,6 +71,7 @@ Public Class LogMonitorTests
     <InlineData(4, Nothing, GaldeLio.Log.StateEnum.Stopped, "Log is stopped")>
     <InlineData(5, Nothing, GaldeLio.Log.StateEnum.Deleted, "OK")>
     <InlineData(6, Nothing, GaldeLio.Log.StateEnum.Deleted, "OK")>
+    <InlineData(7, Nothing, GaldeLio.Log.StateEnum.Ok, "OK")>
     <InlineData(1, "127.0.0.1,1", GaldeLio.Log.StateEnum.Exception, " An exception occurred while attempting to read the Log: ")>
     Public Sub CheckLogTakesTheStateFromSegmentsAndRequestedState(id As Integer, deadServer As String, expected As GaldeLio.Log.StateEnum, message As String)
         Dim cs = Connection()
@@ -92,6 +93,9 @@ Public Class LogMonitorTests
                            Assert.Equal("Morning Song by The Band", Find(Of Label)(row, "lblNowPlaying").Text)
                            Assert.True(Find(Of Label)(row, "lblNowPlaying").Visible)
                            Assert.False(Find(Of Label)(row, "lblDAB").Visible)
+                       ElseIf id = 7 Then
+                           ' A now-playing item with no title or artist shows its description.
+                           Assert.Equal("News at one", Find(Of Label)(row, "lblNowPlaying").Text)
                        ElseIf id = 3 OrElse deadServer IsNot Nothing Then
                            Assert.Equal("--:--", lastFile)
                        End If
