@@ -8,7 +8,8 @@ dotnet build GaldeLio.sln -nologo -v q || exit 1
 run=()
 [ -n "${DISPLAY:-}" ] || run=(xvfb-run -a)
 log=$(mktemp)
-"${run[@]}" dotnet test GaldeLio.sln --no-build -nologo 2>&1 | tee "$log"
+# One test project at a time: Mono's test hosts side by side on one display are not reliable.
+"${run[@]}" bash -c 'rc=0; for p in tests/*/*.vbproj; do dotnet test "$p" --no-build -nologo || rc=1; done; exit $rc' 2>&1 | tee "$log"
 rc=${PIPESTATUS[0]}
 passed=$(grep -oE 'Passed: +[0-9]+' "$log" | awk '{s+=$2} END {print s+0}')
 failed=$(grep -oE 'Failed: +[0-9]+' "$log" | awk '{s+=$2} END {print s+0}')
