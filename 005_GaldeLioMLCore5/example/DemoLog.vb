@@ -41,9 +41,9 @@ Public Module DemoLog
             End Using
         End Using
         SQLDatabase.EnableLog(logConnection, logId)
-        For Each setting In {("General.Description", "Demo studio"), ("SilenceDetector.Enabled", "False"), ("DAB.Enabled", "False"),
-                             ("MetadataCapture.Enabled", "True"), ("MetadataCapture.CaptureTweets", "False"),
-                             ("NowPlayingMetadata.Enabled", "True"), ("EPG.Enabled", "True")}
+        For Each setting In {("General.Description", "Demo studio"), ("SilenceDetector.Enabled", "0"), ("DAB.Enabled", "0"),
+                             ("MetadataCapture.Enabled", "1"), ("MetadataCapture.CaptureTweets", "0"),
+                             ("NowPlayingMetadata.Enabled", "1"), ("EPG.Enabled", "True")}
             database.SetLogSetting(logId, setting.Item1, setting.Item2)
         Next
 
