@@ -10,6 +10,8 @@ Public Class CommsManager
 	Private WithEvents mclsServiceRecorderEndpoint As ServiceRecorderEndpoint
 	Private WithEvents mclsRecorderEndpoint As RecorderEndpoint
 	Private WithEvents mclsServiceEndpoint As ServiceEndpoint
+	Private WithEvents mclsServiceUiEndpoint As ServiceUiEndpoint
+	Private WithEvents mclsUiCallbackEndpoint As UiCallbackEndpoint
 
 	Private mclsHostRuntimeUIServer As ServiceHost
 	Private mclsHostRuntimeRecorderServer As ServiceHost
@@ -195,6 +197,34 @@ Public Class CommsManager
 		End Try
 	End Function
 
+	Public Function OpenRuntimeUIServer(ByRef EndpointName As String) As Boolean
+		Try
+			mclsServiceUiEndpoint = New ServiceUiEndpoint()
+			Dim uriAddress As Uri() = {New Uri(EndpointName)}
+			mclsHostRuntimeUIServer = New ServiceHost(mclsServiceUiEndpoint, uriAddress)
+			mclsHostRuntimeUIServer.AddDefaultEndpoints()
+			mclsHostRuntimeUIServer.Open()
+			mRuntimeUIEndpointName = EndpointName
+			Return True
+		Catch ex As Exception
+			Return False
+		End Try
+	End Function
+
+	Public Function OpenUIServer(ByRef EndpointName As String) As Boolean
+		Try
+			mclsUiCallbackEndpoint = New UiCallbackEndpoint()
+			Dim uriAddress As Uri() = {New Uri(EndpointName)}
+			mclsHostUIServer = New ServiceHost(mclsUiCallbackEndpoint, uriAddress)
+			mclsHostUIServer.AddDefaultEndpoints()
+			mclsHostUIServer.Open()
+			mUIEndpointName = EndpointName
+			Return True
+		Catch ex As Exception
+			Return False
+		End Try
+	End Function
+
 	Public Shadows Event RuntimeRecorder_OnConnect(Sender As Object, e As EventArgs)
 	Private Sub mclsRuntimeRecorderServer_OnConnect() Handles mclsServiceRecorderEndpoint.OnConnect
 		' Each relay replaces the endpoint with Me as sender, so subscribers never see the
@@ -334,6 +364,72 @@ Public Class CommsManager
 
 
 	Public Shadows Event UI_OnServiceStopping(Sender As Object, e As EventArgs)
+
+	Private Sub mclsServiceUiEndpoint_OnStartLog() Handles mclsServiceUiEndpoint.OnStartLog
+		RaiseEvent RuntimeUI_OnStartLog(Me, EventArgs.Empty)
+	End Sub
+
+	Private Sub mclsServiceUiEndpoint_OnStopLog(Username As String) Handles mclsServiceUiEndpoint.OnStopLog
+		RaiseEvent RuntimeUI_OnStopLog(Me, EventArgs.Empty)
+	End Sub
+
+	Private Sub mclsServiceUiEndpoint_OnDisableLog() Handles mclsServiceUiEndpoint.OnDisableLog
+		RaiseEvent RuntimeUI_OnDisableLog(Me, EventArgs.Empty)
+	End Sub
+
+	Private Sub mclsServiceUiEndpoint_OnLogSettingsChanged() Handles mclsServiceUiEndpoint.OnLogSettingsChanged
+		RaiseEvent RuntimeUI_OnLogSettingsChanged(Me, EventArgs.Empty)
+	End Sub
+
+	Private Sub mclsServiceUiEndpoint_OnGetLogState(ByRef e As GenericEventArgs(Of Integer)) Handles mclsServiceUiEndpoint.OnGetLogState
+		RaiseEvent RuntimeUI_OnGetLogState(Me, e)
+	End Sub
+
+	Private Sub mclsServiceUiEndpoint_OnGetMetadata(ByRef e As GenericEventArgs(Of String)) Handles mclsServiceUiEndpoint.OnGetMetadata
+		RaiseEvent RuntimeUI_OnGetMetadata(Me, e)
+	End Sub
+
+	Private Sub mclsServiceUiEndpoint_OnGetMessages(ByRef e As GenericEventArgs(Of List(Of String))) Handles mclsServiceUiEndpoint.OnGetMessages
+		RaiseEvent RuntimeUI_OnGetMessages(Me, e)
+	End Sub
+
+	Private Sub mclsServiceUiEndpoint_OnGetExtendedInfoNames(ByRef e As GenericEventArgs(Of List(Of String))) Handles mclsServiceUiEndpoint.OnGetExtendedInfoNames
+		RaiseEvent RuntimeUI_OnGetExtendedInfoNames(Me, e)
+	End Sub
+
+	Private Sub mclsServiceUiEndpoint_OnGetExtendedInfo(ByRef e As GenericEventArgs(Of List(Of Tuple(Of String, String)))) Handles mclsServiceUiEndpoint.OnGetExtendedInfo
+		RaiseEvent RuntimeUI_OnGetExtendedInfo(Me, e)
+	End Sub
+
+	Private Sub mclsServiceUiEndpoint_OnPing(ByRef e As GenericEventArgs(Of Boolean)) Handles mclsServiceUiEndpoint.OnPing
+		RaiseEvent RuntimeUI_OnPing(Me, e)
+	End Sub
+
+	Private Sub mclsUiCallbackEndpoint_OnLogStateChanged(state As LogState) Handles mclsUiCallbackEndpoint.OnLogStateChanged
+		RaiseEvent UI_LogStateChanged(state)
+		If state = LogState.Running Then RaiseEvent UI_OnLogStarted(Me, EventArgs.Empty)
+		If state = LogState.Stopped Then RaiseEvent UI_OnLogStopped(Me, EventArgs.Empty)
+	End Sub
+
+	Private Sub mclsUiCallbackEndpoint_OnServiceStopping() Handles mclsUiCallbackEndpoint.OnServiceStopping
+		RaiseEvent UI_OnServiceStopping(Me, EventArgs.Empty)
+	End Sub
+
+	Private Sub mclsUiCallbackEndpoint_OnNewMessage(strMessage As String) Handles mclsUiCallbackEndpoint.OnNewMessage
+		RaiseEvent UI_OnNewMessage(Me, New GenericEventArgs(Of String)(strMessage))
+	End Sub
+
+	Private Sub mclsUiCallbackEndpoint_OnMetadataChanged(strMetadata As String) Handles mclsUiCallbackEndpoint.OnMetadataChanged
+		RaiseEvent UI_OnMetadataChanged(Me, New GenericEventArgs(Of String)(strMetadata))
+	End Sub
+
+	Private Sub mclsUiCallbackEndpoint_OnNewSegment(Path As String) Handles mclsUiCallbackEndpoint.OnNewSegment
+		RaiseEvent UI_OnNewSegment(Me, New GenericEventArgs(Of String)(Path))
+	End Sub
+
+	Private Sub mclsUiCallbackEndpoint_OnHardwareEvents(e As GaldeLio.HardwareServiceCore5.HardwareEventArgs) Handles mclsUiCallbackEndpoint.OnHardwareEvents
+		RaiseEvent UI_OnHardwareEvents(e)
+	End Sub
 
 #Region "IDisposable Support"
 	Private disposedValue As Boolean ' To detect redundant calls
