@@ -324,6 +324,9 @@ Public Class Email
                 End If
 
                 mail.AlternateViews.Add(htmlView)
+                ' Mono's SmtpClient sends a lone alternate view without its linked image when the
+                ' body is empty; with the same HTML as the body it sends the view whole.
+                If EmbeddedImage IsNot Nothing Then mail.Body = MessageBody
 
 
                 Using smtp As New SmtpClient(SMTPServer, Port)
@@ -333,7 +336,12 @@ Public Class Email
                         smtp.Credentials = New Net.NetworkCredential(Username, Password)
                     End If
 
-                    smtp.ServicePoint.MaxIdleTime = 2
+                    ' Mono's SmtpClient has no ServicePoint (NotImplementedException); the idle
+                    ' time only tunes the connection, so the mail goes without it there.
+                    Try
+                        smtp.ServicePoint.MaxIdleTime = 2
+                    Catch ex As NotImplementedException
+                    End Try
                     smtp.EnableSsl = UseSSL
                     smtp.DeliveryMethod = SmtpDeliveryMethod.Network
                     Append("Sending email", DebugMode.Normal, DebugIndent.None)
