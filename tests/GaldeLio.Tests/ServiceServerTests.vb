@@ -164,6 +164,7 @@ Public Class DabServerTests
     End Sub
 End Class
 
+<Collection("Timed")>
 Public Class NowPlayingAndEpgTests
     Private Shared Sub SendTo(port As Integer, text As String)
         Using client As New TcpClient("127.0.0.1", port)

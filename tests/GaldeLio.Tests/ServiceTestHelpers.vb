@@ -32,6 +32,24 @@ Public Class LoggingDb
         End Using
     End Function
 
+    Public Shared Function Rows(sql As String, ParamArray values() As Object) As List(Of Object())
+        Dim result As New List(Of Object())
+        Using conn As New SqlConnection(ConnectionString()), cmd As New SqlCommand(sql, conn)
+            conn.Open()
+            For i = 0 To values.Length - 1 Step 2
+                cmd.Parameters.AddWithValue(CStr(values(i)), values(i + 1))
+            Next
+            Using rdr = cmd.ExecuteReader()
+                While rdr.Read()
+                    Dim row(rdr.FieldCount - 1) As Object
+                    rdr.GetValues(row)
+                    result.Add(row)
+                End While
+            End Using
+        End Using
+        Return result
+    End Function
+
     ''' <summary>Sets (or adds) an application setting in SettingsV5.</summary>
     Public Shared Sub SetAppSetting(item As String, value As String)
         Exec("DELETE FROM [SettingsV5] WHERE [Item]=@Item; INSERT INTO [SettingsV5] ([Item],[Value]) VALUES (@Item,@Value)", "@Item", item, "@Value", value)
