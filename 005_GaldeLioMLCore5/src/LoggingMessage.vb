@@ -180,9 +180,10 @@ Imports System.Runtime.Serialization.Formatters.Binary
             Using objStream As New MemoryStream
                 Dim objFormatter As New BinaryFormatter()
                 objFormatter.Serialize(objStream, Me)
-                ' Deserialise must read this string back with the same Encoding.Default code page,
-                ' or the bytes change.
-                Return System.Text.ASCIIEncoding.Default.GetString(objStream.GetBuffer)
+                ' Deserialise must read this string back with the same single-byte code page, or
+                ' the bytes change. Latin-1 maps every byte to one character and back; Encoding.Default
+                ' does so only where it is an ANSI code page, and is UTF-8 under Mono.
+                Return System.Text.Encoding.GetEncoding(28591).GetString(objStream.GetBuffer)
             End Using
         Catch ex As Exception
             Return String.Empty
@@ -194,7 +195,7 @@ Imports System.Runtime.Serialization.Formatters.Binary
     ''' </summary>
     Public Shared Function Deserialise(ByRef str As String) As LoggingMessage
         Try
-            Using objStream As New MemoryStream(System.Text.ASCIIEncoding.Default.GetBytes(str), False)
+            Using objStream As New MemoryStream(System.Text.Encoding.GetEncoding(28591).GetBytes(str), False)
                 Dim objFormatter As New Runtime.Serialization.Formatters.Binary.BinaryFormatter()
                 ' Any type outside the binder's list raises SerializationException, which ends in
                 ' Nothing.

@@ -763,8 +763,9 @@ Public Class SQLDatabase
                     ' error.
                     If ev.Server.Reference > 0 Then
                         ' Description is the local line name found by the lookup, and Source is
-                        ' the server Reference. StartTime and EndTime both take the event
-                        ' timestamp, so each network event has zero length.
+                        ' the line's [HardwareSubs] ID that the lookup put in DatabaseID (006 and
+                        ' HardwareLineHasEvents match Source to it). StartTime and EndTime both take
+                        ' the event timestamp, so each network event has zero length.
                         Using db2Query As New SqlCommand("USE MyriadLogging;INSERT INTO [Events] (LogId, Description, Type, SubType, Source, StartTime, EndTime) VALUES (@LogId, " _
                                                          & "@Description, @Type, @SubType, @Source, @StartTime, @EndTime)", connDatabase)
                             With db2Query.Parameters
@@ -772,7 +773,7 @@ Public Class SQLDatabase
                                 .Add(New SqlClient.SqlParameter("@Description", objDbEvent.LocalLineName))
                                 .Add(New SqlClient.SqlParameter("@Type", CInt([Event].EventTypeEnum.Network)))
                                 .Add(New SqlClient.SqlParameter("@SubType", CInt([Event].EventSubTypeEnum.None)))
-                                .Add(New SqlClient.SqlParameter("@Source", objDbEvent.Event.Server.Reference))
+                                .Add(New SqlClient.SqlParameter("@Source", objDbEvent.Event.Server.DatabaseID))
                                 .Add(New SqlClient.SqlParameter("@StartTime", objDbEvent.Event.Timestamp))
                                 .Add(New SqlClient.SqlParameter("@EndTime", objDbEvent.Event.Timestamp))
                             End With
