@@ -80,6 +80,19 @@ Public Class ServiceDatabaseTests
     End Sub
 
     <Fact>
+    Public Sub CatalogueFilterKeepsOnlyLogsItCanReach()
+        Dim cs = LoggingDb.ConnectionString()
+        Dim logId = LoggingDb.NewLog("Reachable", "/tmp/r/")
+        Dim unreachable As New SqlConnectionStringBuilder(cs) With {.DataSource = "127.0.0.1," & SmtpSink.FreePort()}
+        Dim cat As New Catalogue()
+        cat.Items.Add(New Catalogue.CatalogueEntry(logId, "Reachable", cs))
+        cat.Items.Add(New Catalogue.CatalogueEntry(logId + 1000, "No such log", cs))
+        cat.Items.Add(New Catalogue.CatalogueEntry(logId, "No server", unreachable.ToString()))
+        cat.Filter()
+        Assert.Equal({"Reachable"}, cat.Items.Select(Function(e) e.Name))
+    End Sub
+
+    <Fact>
     Public Sub ConnectionSettingsWrittenToTheRegistryReadBackAndConnect()
         Dim key = "SOFTWARE\GaldeLioTests\" & Guid.NewGuid().ToString("N")
         Dim server = New SqlConnectionStringBuilder(StandInServer.ConnectionString()).DataSource
