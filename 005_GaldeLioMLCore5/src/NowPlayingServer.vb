@@ -214,7 +214,7 @@ Public Class NowPlayingServer
                         Catch ex As Exception
                             ___BRDebug.Append(String.Format("Exception in OnClientConnection : {0}", ex.Message))
                         End Try
-                    ElseIf data.EndsWith(StrDup(2, Environment.NewLine)) Then
+                    ElseIf data.EndsWith(Environment.NewLine & Environment.NewLine) Then
                         Dim description As String = WebUtility.HtmlDecode(data)
                         description = description.Substring(0, description.Length - Environment.NewLine.Length * 2)
                         ' Text carries no times, so both start and end are the current UTC time.
