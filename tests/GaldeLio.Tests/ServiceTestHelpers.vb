@@ -11,8 +11,8 @@ Public Class LoggingDb
     Public Shared Function ConnectionString() As String
         SyncLock sLock
             If sConnection Is Nothing Then
-                ' LoggingDatabaseTests makes the same database under its own lock: made twice at once, one
-                ' CREATE DATABASE would start it afresh under the other.
+                ' LoggingDatabaseTests makes the same database under its own lock; made twice at once, the
+                ' two Create/Validate runs on the stand-in lose the settings written in between.
                 Dim sameDatabase As New LoggingDatabaseTests()
                 Dim db As New SQLDatabase(StandInServer.ConnectionString())
                 If Not db.Create() OrElse Not db.Validate() Then Throw New InvalidOperationException(db.LastError)
