@@ -2429,7 +2429,7 @@ EXEC sp_addsrvrolemember 'NT AUTHORITY\SYSTEM', 'sysadmin';
         Dim cmd As XElement = <Command>
             USE MyriadLogging;
             IF NOT EXISTS(SELECT t.name FROM sys.tables t WHERE t.name = 'Events')
-                CREATE TABLE [Events] ([ID] BIGINT IDENTITY(1,1) PRIMARY KEY NOT NULL,LogID INT NOT NULL,Description NVARCHAR(255) NULL,Type INT NULL,SubType INT NULL,Source INT NULL,StartTime DATETIME2 NULL,EndTime DATETIME2 NULL)
+                CREATE TABLE [Events] ([ID] BIGINT IDENTITY(1,1) PRIMARY KEY NOT NULL,LogID INT NOT NULL,Description NVARCHAR(255) NULL,Title NVARCHAR(255) NULL,Artist NVARCHAR(255) NULL,Type INT NULL,SubType INT NULL,Source INT NULL,StartTime DATETIME2 NULL,EndTime DATETIME2 NULL)
             ELSE
                 IF EXISTS(SELECT c.name FROM sys.tables t LEFT JOIN sys.columns c ON t.object_id = c.object_id WHERE t.name = 'Events' and c.name = 'ID')
                     ALTER TABLE Events
@@ -2451,6 +2451,20 @@ EXEC sp_addsrvrolemember 'NT AUTHORITY\SYSTEM', 'sysadmin';
                 ELSE
                     ALTER TABLE Events
                     ADD Description NVARCHAR(255) NULL
+
+                IF EXISTS(SELECT c.name FROM sys.tables t LEFT JOIN sys.columns c ON t.object_id = c.object_id WHERE t.name = 'Events' and c.name = 'Title')
+                    ALTER TABLE Events
+                    ALTER COLUMN Title NVARCHAR(255) NULL
+                ELSE
+                    ALTER TABLE Events
+                    ADD Title NVARCHAR(255) NULL
+
+                IF EXISTS(SELECT c.name FROM sys.tables t LEFT JOIN sys.columns c ON t.object_id = c.object_id WHERE t.name = 'Events' and c.name = 'Artist')
+                    ALTER TABLE Events
+                    ALTER COLUMN Artist NVARCHAR(255) NULL
+                ELSE
+                    ALTER TABLE Events
+                    ADD Artist NVARCHAR(255) NULL
 
                 IF EXISTS(SELECT c.name FROM sys.tables t LEFT JOIN sys.columns c ON t.object_id = c.object_id WHERE t.name = 'Events' and c.name = 'SubType')
                     ALTER TABLE Events
