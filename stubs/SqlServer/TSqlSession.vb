@@ -183,7 +183,7 @@ Public Class TSqlSession
         Dim errors As IList(Of ParseError) = Nothing
         Dim script = TryCast(New TSql160Parser(True).Parse(New StringReader(sql), errors), TSqlScript)
         If errors.Count > 0 Then
-            w.ErrorToken(102, 15, $"Incorrect syntax near '{errors(0).Message}'.")
+            w.ErrorToken(102, 15, $"Incorrect syntax near line {errors(0).Line}: {errors(0).Message}")
             w.Done(&H3, 0)
             Return
         End If
@@ -246,7 +246,8 @@ Public Class TSqlSession
             Case TypeOf s Is UseStatement
                 Dim name = DatabaseName(DirectCast(s, UseStatement).DatabaseName.Value)
                 If name Is Nothing Then Throw New TSqlException(911, $"Database '{DirectCast(s, UseStatement).DatabaseName.Value}' does not exist. Make sure that the name is entered correctly.")
-                If mTransaction <> 0 Then Throw New TSqlException(50000, "USE inside a transaction is not supported by this stand-in.")
+                If name.Equals(Database) Then Return
+                If mTransaction <> 0 Then Throw New TSqlException(50000, "USE of another database inside a transaction is not supported by this stand-in.")
                 SwitchTo(name, w)
             Case TypeOf s Is DeclareVariableStatement
                 For Each d In DirectCast(s, DeclareVariableStatement).Declarations
