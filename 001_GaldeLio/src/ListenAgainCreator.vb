@@ -466,8 +466,9 @@ Public Class ListenAgainCreator
                 End If
 
                 ' Run the compiler
-                If Not .Run() Then
-                    ' This will happen if the compile is quit early
+                If Not .Run() OrElse Me.mbCancelled Then
+                    ' This will happen if the compile is quit early (Run finishes the file when
+                    ' it is stopped, so Cancel's own flag tells)
                     Exit Try
                 End If
 
@@ -551,7 +552,8 @@ Public Class ListenAgainCreator
                         Throw New InvalidOperationException("There is no Mixcloud item to publish.")
                     End If
 
-                    ' Apply tags to the show name
+                    ' Apply tags to the show name (for this upload: the item keeps its template)
+                    Dim nameTemplate As String = p.Name
                     p.Name = Me.QuickAndDirtyFormatDateTag(p.Name, Me.Configuration.ActualStartTimeUtc)
 
                     ' Set the settings for our publisher & publish
@@ -590,7 +592,11 @@ Public Class ListenAgainCreator
                     End If
 
                     ' Publish it
-                    Await mixPublisher.PublishItemAsync(Me.Configuration.PublishableItem)
+                    Try
+                        Await mixPublisher.PublishItemAsync(Me.Configuration.PublishableItem)
+                    Finally
+                        p.Name = nameTemplate
+                    End Try
                     Me.Configuration.AddToLogFile(String.Format("Listen Again audio file '{0}' published to Mixcloud.", Me.Configuration.PublisherTitle), False)
 
             End Select

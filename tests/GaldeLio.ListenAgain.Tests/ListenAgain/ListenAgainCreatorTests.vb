@@ -13,15 +13,26 @@ Public Class ListenAgainLog
     Public ReadOnly Start As New Date(2024, 3, 5, 10, 0, 0, DateTimeKind.Local)
     Public ReadOnly ConnectionString As String
 
+    ''' <summary>The SQL Server stand-in, in this process on a free port.</summary>
+    Private Shared ReadOnly sServer As New Lazy(Of SqlServer.TdsServer)(
+        Function()
+            Dim server As New SqlServer.TdsServer(Path.Combine(Path.GetTempPath, "la-sql-" & Guid.NewGuid.ToString("N")), 0)
+            server.Start(False)
+            Return server
+        End Function)
+
+    Private Shared Function Connection(database As String) As String
+        Return $"Data Source=127.0.0.1,{sServer.Value.Port};Initial Catalog={database};User ID=la;Password=la;Connect Timeout=5;ConnectRetryCount=0"
+    End Function
+
     Public Sub New()
         Directory.CreateDirectory(Folder)
-        StandInServer.Start()
         Dim database = "LaLog" & Guid.NewGuid.ToString("N").Substring(0, 8)
-        Using conn As New SqlConnection(StandInServer.ConnectionString("master"))
+        Using conn As New SqlConnection(Connection("master"))
             conn.Open()
             Exec(conn, "CREATE DATABASE " & database)
         End Using
-        ConnectionString = StandInServer.ConnectionString(database)
+        ConnectionString = Connection(database)
         AudioTestFiles.Run(Folder, "sox -n -r 44100 -c 2 -b 16 seg1.wav synth 4 sine 440 vol 0.5")
         AudioTestFiles.Run(Folder, "sox -n -r 44100 -c 2 -b 16 seg2.wav synth 4 sine 660 vol 0.5")
         Using conn As New SqlConnection(ConnectionString)
@@ -102,6 +113,83 @@ Public Class ListenAgainCreatorTests
         Assert.Contains("written to " & made, File.ReadAllText(config.LogFile))
     End Function
 
+    ''' <summary>Runs the program where the README starts it (bin/Debug/ListenAgain); True when it exits by itself.</summary>
+    Private Shared Function RunProgram(arguments As String) As Boolean
+        Dim testFolder = AppDomain.CurrentDomain.BaseDirectory.TrimEnd(Path.DirectorySeparatorChar)
+        Dim exe = Path.GetFullPath(Path.Combine(testFolder, "..", "..", "..", "..", "..", "bin", Path.GetFileName(Path.GetDirectoryName(testFolder)), "ListenAgain", "MLListenAgain5.exe"))
+        Using program = Process.Start(New ProcessStartInfo("mono", $"""{exe}"" {arguments}") With {.UseShellExecute = False})
+            Dim exited = program.WaitForExit(120000)
+            If Not exited Then program.Kill()
+            Return exited
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub AScratchFileFromPlaybackIsDeletedOnceRead()
+        Dim config = mLog.Configuration(mOut)
+        config.Path = Path.Combine(mOut, "scratch.la5")
+        config.Write()
+
+        Assert.True(RunProgram($"/PB /FILENAME=""{config.Path}"" /EXIT"))
+
+        Assert.False(File.Exists(config.Path))
+    End Sub
+
+    <Fact>
+    Public Sub CreatesAnMp3FromTheCommandLineAndExits()
+        Dim config = mLog.Configuration(mOut)
+        config.FileDestination = Path.Combine(mOut, "cli.mp3")
+        config.AudioFormat = New LoggingAudioFormat(LoggingAudioFormat.FileFormat.MP3, LoggingAudioFormat.AudioChannels.Stereo, LoggingAudioFormat.AudioFrequency.Hz44100, LoggingAudioFormat.AudioBitsPerSample.br16Bit, LoggingAudioFormat.AudioBitRate.Kbps_128)
+        config.Path = Path.Combine(mOut, "cli.la5")
+        config.Write()
+        Assert.True(RunProgram($"/FILENAME=""{config.Path}"" /CREATE /EXIT"))
+
+        ' Converted by the converter program beside it: MP3 at 128 kbit/s.
+        Assert.InRange(ListenAgainLog.DurationMs(config.FileDestination), 5950, 6150)
+        Assert.InRange(New FileInfo(config.FileDestination).Length, 6 * 16000 * 0.95, 6 * 16000 * 1.1)
+    End Sub
+
+    ''' <summary>Records what a creation reports, and cancels it at its first progress if asked.</summary>
+    Private Class Recorder
+        Implements IProgressCallback
+        Public Creator As ListenAgainCreator
+        Public ReadOnly Completions As New List(Of String)
+        Public Sub Started(message As String) Implements IProgressCallback.Started
+        End Sub
+        Public Sub InvokeProgress(progressNormal As Single, message As String) Implements IProgressCallback.InvokeProgress
+            If Creator IsNot Nothing Then
+                Dim cancelling = Creator.Cancel()
+                Creator = Nothing
+            End If
+        End Sub
+        Public Sub Notify(message As String) Implements IProgressCallback.Notify
+        End Sub
+        Public Sub Completed(message As String) Implements IProgressCallback.Completed
+            SyncLock Completions
+                Completions.Add(message)
+            End SyncLock
+        End Sub
+    End Class
+
+    <Fact>
+    Public Async Function CancelStopsTheCreation() As Task
+        Dim config = mLog.Configuration(mOut)
+        config.FileDestination = Path.Combine(mOut, "cancelled.wav")
+        Dim creator As New ListenAgainCreator With {.Configuration = config}
+        Dim recorder As New Recorder With {.Creator = creator}
+        creator.ProgressCallback = recorder
+
+        Await creator.CreateListenAgainAsync()
+        creator.Close()
+
+        Assert.False(File.Exists(config.FileDestination))
+        For i = 1 To 50
+            If recorder.Completions.Contains("Listen Again creation cancelled.") Then Exit For
+            Await Task.Delay(100)
+        Next
+        Assert.Contains("Listen Again creation cancelled.", recorder.Completions)
+    End Function
+
     <Fact>
     Public Async Function ARangeWithNoAudioFailsAndIsTraced() As Task
         Dim config = mLog.Configuration(mOut)
@@ -176,6 +264,7 @@ Public Class ListenAgainCreatorTests
             Assert.Equal("0", received.Fields("sections-0-start_time"))
             Assert.Equal("Second Band", received.Fields("sections-1-artist"))
             Assert.Equal("2", received.Fields("sections-1-start_time"))
+            Assert.Equal("Show <OCP_AIRDATE:yyyy-MM-dd>", config.PublishableItem.Name)
         End Using
     End Function
 

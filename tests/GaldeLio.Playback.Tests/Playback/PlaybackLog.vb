@@ -3,7 +3,7 @@ Imports System.IO
 Imports System.Threading
 
 ''' <summary>
-''' A log for 006 on the SQL Server stand-in, in the logging database that 005's SQLDatabase builds. Today (local
+''' A log for 006 on a SQL Server stand-in started in this process, in the logging database that 005's SQLDatabase builds. Today (local
 ''' time) it has audio from 09:00 to 10:00 and from 11:00 to 12:00, now-playing, silence and EPG rows; a second log
 ''' is marked deleted. Its audio folder is a local one, handed over as the catalogue's ClientOverridePath. No licence
 ''' row is made.
@@ -18,10 +18,11 @@ Public Class PlaybackLog
 
     Public Sub New()
         Directory.CreateDirectory(Folder)
-        StandInServer.Start()
-        Dim database As New SQLDatabase(StandInServer.ConnectionString("master"))
+        Dim server As New SqlServer.TdsServer(Path.Combine(Folder, "sql"), 0)
+        server.Start(False)
+        Dim database As New SQLDatabase($"Data Source=127.0.0.1,{server.Port};User ID=demo;Password=demo;Connect Timeout=5")
         If Not database.Create(True) OrElse Not database.Validate() Then Throw New InvalidOperationException(database.LastError)
-        ConnectionString = StandInServer.ConnectionString("MyriadLogging")
+        ConnectionString = $"Data Source=127.0.0.1,{server.Port};Initial Catalog=MyriadLogging;User ID=demo;Password=demo;Connect Timeout=5"
         Using conn As New SqlConnection(ConnectionString)
             conn.Open()
             LogId = AddLog(conn, Name, 1)
@@ -78,20 +79,15 @@ Public Class PlaybackLog
 
     Private Shared sUi As Windows.Forms.WindowsFormsSynchronizationContext
 
-    ''' <summary>A view as the main window makes it, with the context of a thread that runs a message loop.</summary>
+    ''' <summary>
+    ''' A view as the main window makes it, with the context of a thread that runs a message loop. Mono posts the work of
+    ''' every such context to the thread that first used Windows Forms: this one, made before the tests' controls.
+    ''' </summary>
     Public Function NewView() As UIViewModel
         SyncLock GetType(PlaybackLog)
             If sUi Is Nothing Then
                 Dim ready As New ManualResetEventSlim
                 Dim ui As New Thread(Sub()
-                                         ' Mono's contexts all post through one control, made on the first thread
-                                         ' that used Windows Forms (another test's): it is made again on this one.
-                                         Dim marshal = GetType(Windows.Forms.WindowsFormsSynchronizationContext).GetField("invoke_control", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)
-                                         If marshal IsNot Nothing Then
-                                             Dim control As New Windows.Forms.Control
-                                             control.CreateControl()
-                                             marshal.SetValue(Nothing, control)
-                                         End If
                                          sUi = New Windows.Forms.WindowsFormsSynchronizationContext
                                          ready.Set()
                                          Windows.Forms.Application.Run()
