@@ -144,11 +144,10 @@ Public Class PlaybackViewTests
     End Function
 
     <Fact>
-    Public Async Function WithNoLicenceRowThereIsNoLicenceAndTheRememberedAnswerSaysSo() As Task
+    Public Async Function WithNoLicenceRowThereIsNoLicence() As Task
         Dim view = mLog.NewView()
         Await mLog.OpenAsync(view)
-        Assert.Equal(UIViewModel.PsLicenseEnum.NoLicense, view.GetLicenseState(False))
-        Assert.Equal(UIViewModel.PsLicenseEnum.NoLicense, view.GetLicenseState(True))
+        Assert.Equal(UIViewModel.PsLicenseEnum.NoLicense, view.GetLicenseState())
     End Function
 
     <Fact>
