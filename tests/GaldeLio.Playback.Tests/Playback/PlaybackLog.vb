@@ -100,6 +100,24 @@ Public Class PlaybackLog
         Return New UIViewModel With {.SynchronisationContext = sUi}
     End Function
 
+    ''' <summary>
+    ''' Runs a test's work on the views' thread, as the main window's handlers run: the views' awaits come back to it,
+    ''' and what the views send to it from the pool runs while it waits.
+    ''' </summary>
+    Public Function OnUi(work As Func(Of Task)) As Task
+        NewView()
+        Dim done As New TaskCompletionSource(Of Boolean)
+        sUi.Post(Async Sub(state)
+                     Try
+                         Await work()
+                         done.SetResult(True)
+                     Catch ex As Exception
+                         done.SetException(ex)
+                     End Try
+                 End Sub, Nothing)
+        Return done.Task
+    End Function
+
     ''' <summary>The log as the catalogue gives it, opened by the view, once its day has loaded.</summary>
     Public Async Function OpenAsync(view As UIViewModel) As Task
         Assert.Equal(UIViewModel.LoadLastUsedLogsResultEnum.OK, Await view.LoadLogsFromCatalogue(CatalogueFile))

@@ -16,69 +16,81 @@ Public Class PlaybackViewTests
 
     <Fact>
     Public Async Function LoadsTheCataloguesLogsThatTheDatabaseHolds() As Task
-        Dim view = mLog.NewView()
-        Assert.Equal(UIViewModel.LoadLastUsedLogsResultEnum.OK, Await view.LoadLogsFromCatalogue(mLog.CatalogueFile))
-        ' The entry whose ID the database lacks is filtered out.
-        Dim log = Assert.Single(view.AvailableLogs)
-        Assert.Equal(mLog.Name, log.LogName)
-        Assert.Equal("The demo log", log.Description)
-        Assert.Equal(mLog.Folder, log.ClientOverridePath)
-        Assert.Equal(UIViewModel.LoadLastUsedLogsResultEnum.CatalogueFileNotFound, Await view.LoadLogsFromCatalogue(Path.Combine(mLog.Folder, "none.cat")))
+        Await mLog.OnUi(Async Function()
+            Dim view = mLog.NewView()
+            Assert.Equal(UIViewModel.LoadLastUsedLogsResultEnum.OK, Await view.LoadLogsFromCatalogue(mLog.CatalogueFile))
+            ' The entry whose ID the database lacks is filtered out.
+            Dim log = Assert.Single(view.AvailableLogs)
+            Assert.Equal(mLog.Name, log.LogName)
+            Assert.Equal("The demo log", log.Description)
+            Assert.Equal(mLog.Folder, log.ClientOverridePath)
+            Assert.Equal(UIViewModel.LoadLastUsedLogsResultEnum.CatalogueFileNotFound, Await view.LoadLogsFromCatalogue(Path.Combine(mLog.Folder, "none.cat")))
+        End Function)
     End Function
 
     <Fact>
     Public Async Function LoadsTheDatabasesLogsButNotTheDeletedOne() As Task
-        Dim view = mLog.NewView()
-        Assert.True(Await view.LoadLogsFromDatabase(mLog.ConnectionString))
-        Dim names = view.AvailableLogs.Select(Function(l) l.LogName).ToList
-        Assert.Contains(mLog.Name, names)
-        Assert.DoesNotContain("Deleted " & mLog.Name, names)
-        Assert.Equal("The demo log", view.AvailableLogs.First(Function(l) l.LogName = mLog.Name).Description)
+        Await mLog.OnUi(Async Function()
+            Dim view = mLog.NewView()
+            Assert.True(Await view.LoadLogsFromDatabase(mLog.ConnectionString))
+            Dim names = view.AvailableLogs.Select(Function(l) l.LogName).ToList
+            Assert.Contains(mLog.Name, names)
+            Assert.DoesNotContain("Deleted " & mLog.Name, names)
+            Assert.Equal("The demo log", view.AvailableLogs.First(Function(l) l.LogName = mLog.Name).Description)
+        End Function)
     End Function
 
     <Fact>
     Public Async Function OpensTheLogOnItsLocalFolderAtItsLastDay() As Task
-        Dim view = mLog.NewView()
-        Await mLog.OpenAsync(view)
-        Assert.True(view.IsLogOpen)
-        Assert.Equal(mLog.Folder & Path.DirectorySeparatorChar, view.LogRootDirectory)
-        Assert.True(view.CanAccessCurrentLogDirectory())
-        Assert.Equal(mLog.Day.AddHours(9), view.FirstAvailableTime)
-        Assert.Equal(mLog.Day.AddHours(12), view.LastAvailableTime)
-        Assert.Equal(mLog.Day, view.CurrentDay)
-        Assert.True(view.EpgEnabled)
+        Await mLog.OnUi(Async Function()
+            Dim view = mLog.NewView()
+            Await mLog.OpenAsync(view)
+            Assert.True(view.IsLogOpen)
+            Assert.Equal(mLog.Folder & Path.DirectorySeparatorChar, view.LogRootDirectory)
+            Assert.True(view.CanAccessCurrentLogDirectory())
+            Assert.Equal(mLog.Day.AddHours(9), view.FirstAvailableTime)
+            Assert.Equal(mLog.Day.AddHours(12), view.LastAvailableTime)
+            Assert.Equal(mLog.Day, view.CurrentDay)
+            Assert.True(view.EpgEnabled)
+        End Function)
     End Function
 
     <Fact>
     Public Async Function WithoutALocalFolderTheLogIsOnItsShareWhichCannotBeReached() As Task
-        Dim view = mLog.NewView()
-        Assert.True(Await view.LoadLogsFromDatabase(mLog.ConnectionString))
-        Assert.True(Await view.LoadLog(view.AvailableLogs.First(Function(l) l.LogName = mLog.Name)))
-        Assert.StartsWith("\\", view.LogRootDirectory)
-        Assert.False(view.CanAccessCurrentLogDirectory())
+        Await mLog.OnUi(Async Function()
+            Dim view = mLog.NewView()
+            Assert.True(Await view.LoadLogsFromDatabase(mLog.ConnectionString))
+            Assert.True(Await view.LoadLog(view.AvailableLogs.First(Function(l) l.LogName = mLog.Name)))
+            Assert.StartsWith("\\", view.LogRootDirectory)
+            Assert.False(view.CanAccessCurrentLogDirectory())
+        End Function)
     End Function
 
     <Fact>
     Public Async Function LoadsTheDaysSegmentsAndTheGapBetweenThemIsEmpty() As Task
-        Dim view = mLog.NewView()
-        Await mLog.OpenAsync(view)
-        Assert.True(Await view.LoadDay())
-        Assert.Equal({mLog.At(11, 0), mLog.At(9, 0)}, view.Segments.Select(Function(s) s.StartTimeUTC.ToUniversalTime))
-        Assert.Equal(Path.Combine(mLog.Folder, "seg11.opus"), view.Segments(0).Filename)
-        view.ViewportStart = TimeSpan.FromHours(8)
-        view.ViewportEnd = TimeSpan.FromHours(13)
-        Dim gaps = view.GetEmptyRegions().Select(Function(r) (r.Start, r.End)).ToList
-        Assert.Equal({(TimeSpan.FromHours(8), TimeSpan.FromHours(9)), (TimeSpan.FromHours(10), TimeSpan.FromHours(11)), (TimeSpan.FromHours(12), TimeSpan.FromHours(13))}, gaps)
+        Await mLog.OnUi(Async Function()
+            Dim view = mLog.NewView()
+            Await mLog.OpenAsync(view)
+            Assert.True(Await view.LoadDay())
+            Assert.Equal({mLog.At(11, 0), mLog.At(9, 0)}, view.Segments.Select(Function(s) s.StartTimeUTC.ToUniversalTime))
+            Assert.Equal(Path.Combine(mLog.Folder, "seg11.opus"), view.Segments(0).Filename)
+            view.ViewportStart = TimeSpan.FromHours(8)
+            view.ViewportEnd = TimeSpan.FromHours(13)
+            Dim gaps = view.GetEmptyRegions().Select(Function(r) (r.Start, r.End)).ToList
+            Assert.Equal({(TimeSpan.FromHours(8), TimeSpan.FromHours(9)), (TimeSpan.FromHours(10), TimeSpan.FromHours(11)), (TimeSpan.FromHours(12), TimeSpan.FromHours(13))}, gaps)
+        End Function)
     End Function
 
     <Fact>
     Public Async Function ReadsTheEventsAndProgrammesOfTheTwoDays() As Task
-        Dim view = mLog.NewView()
-        Await mLog.OpenAsync(view)
-        Await view.GetEvents()
-        Assert.Equal({"First Song", "Second Song", "Silence"}, view.Events.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("Title"))))
-        Await view.GetEpg()
-        Assert.Equal("Breakfast Show", Assert.Single(view.EpgProgrammes.Rows.Cast(Of DataRow))("ProgrammeTitle"))
+        Await mLog.OnUi(Async Function()
+            Dim view = mLog.NewView()
+            Await mLog.OpenAsync(view)
+            Await view.GetEvents()
+            Assert.Equal({"First Song", "Second Song", "Silence"}, view.Events.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("Title"))))
+            Await view.GetEpg()
+            Assert.Equal("Breakfast Show", Assert.Single(view.EpgProgrammes.Rows.Cast(Of DataRow))("ProgrammeTitle"))
+        End Function)
     End Function
 
     Private Function DaySearch() As UIViewModel.SearchParams
@@ -87,91 +99,109 @@ Public Class PlaybackViewTests
 
     <Fact>
     Public Async Function SearchesByTextTypeAndTime() As Task
-        Dim view = mLog.NewView()
-        Await mLog.OpenAsync(view)
-        Dim byArtist = DaySearch()
-        byArtist.Text = "evening"
-        Dim found = Assert.Single(Await view.Search(byArtist))
-        Assert.Equal("Second Song by Evening Band", found.DisplayText)
-        Dim row = found.GetListViewItem()
-        Assert.Equal(6, row.SubItems.Count)
-        Assert.Same(found, row.Tag)
+        Await mLog.OnUi(Async Function()
+            Dim view = mLog.NewView()
+            Await mLog.OpenAsync(view)
+            Dim byArtist = DaySearch()
+            byArtist.Text = "evening"
+            Dim found = Assert.Single(Await view.Search(byArtist))
+            Assert.Equal("Second Song by Evening Band", found.DisplayText)
+            Dim row = found.GetListViewItem()
+            Assert.Equal(6, row.SubItems.Count)
+            Assert.Same(found, row.Tag)
 
-        Dim byType = DaySearch()
-        byType.EventType = [Event].EventTypeEnum.Silence
-        Assert.Equal("Silence", Assert.Single(Await view.Search(byType)).Title)
+            Dim byType = DaySearch()
+            byType.EventType = [Event].EventTypeEnum.Silence
+            Assert.Equal("Silence", Assert.Single(Await view.Search(byType)).Title)
 
-        Dim byTime = DaySearch()
-        byTime.UseStartTime = True
-        byTime.StartTime = mLog.At(11, 0).TimeOfDay
-        byTime.UseEndTime = True
-        byTime.EndTime = mLog.At(11, 35).TimeOfDay
-        Assert.Equal({"Second Song"}, (Await view.Search(byTime)).Select(Function(e) e.Title))
-        Assert.True(view.CanClearSearch)
+            Dim byTime = DaySearch()
+            byTime.UseStartTime = True
+            byTime.StartTime = mLog.At(11, 0).TimeOfDay
+            byTime.UseEndTime = True
+            byTime.EndTime = mLog.At(11, 35).TimeOfDay
+            Assert.Equal({"Second Song"}, (Await view.Search(byTime)).Select(Function(e) e.Title))
+            Assert.True(view.CanClearSearch)
 
-        Dim nothingThatDay = DaySearch()
-        nothingThatDay.StartDate = mLog.Day.AddDays(-3)
-        nothingThatDay.EndDate = mLog.Day.AddDays(-2)
-        Assert.Empty(Await view.Search(nothingThatDay))
-        Assert.False(view.CanClearSearch)
+            Dim nothingThatDay = DaySearch()
+            nothingThatDay.StartDate = mLog.Day.AddDays(-3)
+            nothingThatDay.EndDate = mLog.Day.AddDays(-2)
+            Assert.Empty(Await view.Search(nothingThatDay))
+            Assert.False(view.CanClearSearch)
+        End Function)
     End Function
 
     <Fact>
     Public Async Function FindsTheRecurrentRangesOfTheChosenDays() As Task
-        Dim view = mLog.NewView()
-        Await mLog.OpenAsync(view)
-        Dim start = mLog.At(9, 30)
-        Dim today = New List(Of DayOfWeek) From {start.DayOfWeek}
-        Dim ranges = view.GetRecurrentRanges(DateSearchTypeEnum.Custom, mLog.At(0, 0), mLog.At(23, 59), start.TimeOfDay, TimeSpan.FromMinutes(10), today, Nothing)
-        Dim range = Assert.Single(ranges)
-        Assert.Equal(mLog.At(9, 0), range.StartUTC)
-        Assert.Equal(mLog.At(10, 0), range.EndUTC)
-        Dim otherDay = New List(Of DayOfWeek) From {start.AddDays(1).DayOfWeek}
-        Assert.Empty(view.GetRecurrentRanges(DateSearchTypeEnum.Custom, mLog.At(0, 0), mLog.At(23, 59), start.TimeOfDay, TimeSpan.FromMinutes(10), otherDay, Nothing))
+        Await mLog.OnUi(Async Function()
+            Dim view = mLog.NewView()
+            Await mLog.OpenAsync(view)
+            Dim start = mLog.At(9, 30)
+            Dim today = New List(Of DayOfWeek) From {start.DayOfWeek}
+            Dim ranges = view.GetRecurrentRanges(DateSearchTypeEnum.Custom, mLog.At(0, 0), mLog.At(23, 59), start.TimeOfDay, TimeSpan.FromMinutes(10), today, Nothing)
+            Dim range = Assert.Single(ranges)
+            Assert.Equal(mLog.At(9, 0), range.StartUTC)
+            Assert.Equal(mLog.At(10, 0), range.EndUTC)
+            Dim otherDay = New List(Of DayOfWeek) From {start.AddDays(1).DayOfWeek}
+            Assert.Empty(view.GetRecurrentRanges(DateSearchTypeEnum.Custom, mLog.At(0, 0), mLog.At(23, 59), start.TimeOfDay, TimeSpan.FromMinutes(10), otherDay, Nothing))
+        End Function)
     End Function
 
     <Fact>
     Public Async Function TheRecentLogsAreSavedAndReadBackByTheNextView() As Task
-        Dim view = mLog.NewView()
-        Await mLog.OpenAsync(view)
-        view.SaveMruList()
-        Dim nextView = mLog.NewView()
-        nextView.Init()
-        Dim recent = CType(nextView.MostRecentLogs(0), MruLog)
-        Assert.Equal(mLog.LogId, recent.ID)
-        Assert.Equal(mLog.Name, recent.Name)
-        Assert.Equal(mLog.Folder, recent.ClientOverridePath)
+        Await mLog.OnUi(Async Function()
+            Dim view = mLog.NewView()
+            Await mLog.OpenAsync(view)
+            view.SaveMruList()
+            Dim nextView = mLog.NewView()
+            nextView.Init()
+            Dim recent = CType(nextView.MostRecentLogs(0), MruLog)
+            Assert.Equal(mLog.LogId, recent.ID)
+            Assert.Equal(mLog.Name, recent.Name)
+            Assert.Equal(mLog.Folder, recent.ClientOverridePath)
+        End Function)
     End Function
 
     <Fact>
     Public Async Function WithNoLicenceRowThereIsNoLicence() As Task
-        Dim view = mLog.NewView()
-        Await mLog.OpenAsync(view)
-        Assert.Equal(UIViewModel.PsLicenseEnum.NoLicense, view.GetLicenseState())
+        Await mLog.OnUi(Async Function()
+            Dim view = mLog.NewView()
+            Await mLog.OpenAsync(view)
+            Assert.Equal(UIViewModel.PsLicenseEnum.NoLicense, view.GetLicenseState())
+        End Function)
     End Function
 
     <Fact>
     Public Async Function TheTimelineAndHourBarDrawTheView() As Task
-        Dim view = mLog.NewView()
-        Await mLog.OpenAsync(view)
-        view.ViewportStart = TimeSpan.FromHours(8)
-        view.ViewportEnd = TimeSpan.FromHours(13)
-        Using timeline As New TimeView With {.Size = New Size(500, 200), .View = view}, bmp As New Bitmap(500, 200)
-            timeline.Redraw()
-            timeline.DrawToBitmap(bmp, New Rectangle(0, 0, 500, 200))
-            ' 08:00 to 13:00 over 500 pixels: 09:30 has audio, 10:30 is the empty region.
-            Assert.NotEqual(Column(bmp, 150), Column(bmp, 250))
-        End Using
-        ' The hour bar shades the viewport: it is moved off the segments.
-        view.ViewportStart = TimeSpan.FromHours(20)
-        view.ViewportEnd = TimeSpan.FromHours(22)
-        Using hourBar As New UViewTrackBar With {.Size = New Size(480, 90), .View = view}, bmp As New Bitmap(480, 90)
-            hourBar.DrawToBitmap(bmp, New Rectangle(0, 0, 480, 90))
-            ' 48 hours over 480 pixels: the segments are blue at 09:30 and 11:30, not at 10:30.
-            Assert.True(HasBlue(bmp, 95))
-            Assert.False(HasBlue(bmp, 105))
-            Assert.True(HasBlue(bmp, 115))
-        End Using
+        Await mLog.OnUi(Async Function()
+            Dim view = mLog.NewView()
+            Await mLog.OpenAsync(view)
+            ' The timeline redraws when a load of the day ends, on the thread that ends it: a load run here to its end
+            ' means that the one the log started is over, and none draws beside this test.
+            While Not Await view.LoadDay()
+                Await Task.Delay(50)
+            End While
+            view.ViewportStart = TimeSpan.FromHours(8)
+            view.ViewportEnd = TimeSpan.FromHours(13)
+            Using timeline As New TimeView With {.Size = New Size(500, 200), .View = view}, bmp As New Bitmap(500, 200)
+                timeline.Redraw()
+                timeline.DrawToBitmap(bmp, New Rectangle(0, 0, 500, 200))
+                ' 08:00 to 13:00 over 500 pixels: 09:30 has audio, 10:30 is the empty region.
+                Assert.NotEqual(Column(bmp, 150), Column(bmp, 250))
+            End Using
+            ' The hour bar shades the viewport: it is moved off the segments.
+            view.ViewportStart = TimeSpan.FromHours(20)
+            view.ViewportEnd = TimeSpan.FromHours(22)
+            Using hourBar As New UViewTrackBar With {.Size = New Size(480, 90), .View = view}, bmp As New Bitmap(480, 90)
+                hourBar.DrawToBitmap(bmp, New Rectangle(0, 0, 480, 90))
+                ' 48 hours over 480 pixels: the segments are blue at 09:30 and 11:30, not at 10:30.
+                Assert.True(HasBlue(bmp, 95))
+                Assert.False(HasBlue(bmp, 105))
+                Assert.True(HasBlue(bmp, 115))
+            End Using
+            ' The controls leave Graphics to the finalizer; libgdiplus wants them released while nothing else draws.
+            GC.Collect()
+            GC.WaitForPendingFinalizers()
+        End Function)
     End Function
 
     Private Shared Function Column(bmp As Bitmap, x As Integer) As String
@@ -187,3 +217,4 @@ End Class
 <CollectionDefinition("Playback", DisableParallelization:=True)>
 Public Class PlaybackCollection
 End Class
+
