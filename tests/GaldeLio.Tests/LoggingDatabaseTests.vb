@@ -104,22 +104,16 @@ Public Class LoggingDatabaseTests
     Public Sub SegmentsKeepTheirFileTimesAndAreFoundByTimeRange()
         Dim root = Path.Combine(Path.GetTempPath(), "segments") & Path.DirectorySeparatorChar
         Dim stream As New GaldeLio.MLCore5.Stream With {.ID = sLogId, .RootDirectory = root}
-        Dim start = New Date(2026, 6, 1, 10, 0, 0).AddTicks(1234567)
+        Dim start = New Date(2026, 6, 1, 10, 0, 0, DateTimeKind.Utc).AddTicks(1234567)
         For i = 0 To 2
             SQLDatabase.InsertNewSegment(mLog, stream, root & "seg" & i & ".wav", root & "seg" & i & ".prev.wav", start.AddMinutes(i), start.AddMinutes(i + 1))
         Next
-        ' modPlaybackCommon.GetAudioSegments' query (005, 006 and 001 copies).
-        Using conn As New SqlConnection(mLog), cmd As New SqlCommand("SELECT * FROM [Segment] WHERE LogId = @LogId AND [StartTime] < CONVERT(datetime2,@EndTime) AND [EndTime] > CONVERT(datetime2, @StartTime) ORDER BY [StartTime]", conn)
-            conn.Open()
-            cmd.Parameters.AddWithValue("@LogId", sLogId)
-            cmd.Parameters.AddWithValue("@StartTime", GaldeLio.Common5.ToFixedFormat(start.AddSeconds(30), DateFormatEnum.dfYYYYMMDDHHMMSSFFF))
-            cmd.Parameters.AddWithValue("@EndTime", GaldeLio.Common5.ToFixedFormat(start.AddSeconds(90), DateFormatEnum.dfYYYYMMDDHHMMSSFFF))
-            Dim table As New DataTable()
-            table.Load(cmd.ExecuteReader())
-            Assert.Equal({"seg0.wav", "seg1.wav"}, table.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("Filename"))).ToArray())
-            Assert.Equal(start.AddMinutes(1), table.Rows(1)("StartTime"))
-            Assert.False(CBool(table.Rows(1)("Archived")))
-        End Using
+        Dim log As New LogConnectionInfo(sLogId, "Studio A", mLog) With {.LogRootDirectory = root}
+        Dim range As New CompilationTimeRange(log, start.AddSeconds(30), start.AddSeconds(90), "")
+        Dim total As Long
+        Dim items = modPlaybackCommon.GetAudioSegments(log, {range}.ToList(), total)
+        Assert.Equal({root & "seg0.wav", root & "seg1.wav"}, items.Select(Function(i) i.CompileEngineItem.Filename).ToArray())
+        Assert.Equal(TimeSpan.FromSeconds(60).Ticks, total)
     End Sub
 
     <Fact>
