@@ -188,11 +188,10 @@ Public Class LoggingCompiler
         Next
 
         Dim currentShowDuration As TimeSpan
-        ' Output for every item stops once the whole file reaches the length of the first item's
-        ' time range.
-        If Items.Any Then
-            currentShowDuration = Items(0).TimeRange.EndTime - Items(0).TimeRange.StartTime
-        End If
+        ' Output stops once the whole file reaches the summed length of the items' time ranges.
+        For Each range In Items.Select(Function(it) it.TimeRange).Distinct()
+            currentShowDuration += range.EndTime - range.StartTime
+        Next
         For i = 0 To Items.Count - 1
             Dim item As CompilationItem = Items(i)
             Dim itemDurationSoFar As Double = 0
