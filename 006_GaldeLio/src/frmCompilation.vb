@@ -119,8 +119,8 @@ Public Class frmCompilation
                 Dim converted = My.Computer.FileSystem.GetTempFileName()
                 tempFiles.Add(converted)
                 Dim fcp As New FileConverter.FileConverterParams With {
-                    .SourceFile = mCompiler.TempFilename, .RootDir = Path.GetTempPath(), .InFrequency = 44100, .InChannels = 2,
-                    .OutFormat = mFormat, .DestFile = converted, .TimeOut = 600000, .LogName = LogInfo.LogName}
+                    .SourceFile = mCompiler.TempFilename, .RootDir = Path.GetTempPath(), .InFrequency = mFormat.Frequency, .InChannels = mFormat.Channels,
+                    .OutFormat = mFormat, .DestFile = converted, .TimeOut = 600000, .LogName = LogInfo.LogName, .IsLogProcessorConversion = False}
                 Dim returnCode = New FileConverter With {.ConverterPath = converterPath}.Convert(fcp)
                 If returnCode <> ConverterReturnCodeEnum.Ok Then Return $"{returnCode}"
                 result = converted
