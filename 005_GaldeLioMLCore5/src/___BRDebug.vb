@@ -157,8 +157,10 @@ Public Class ___BRDebug
 
         ' If there is no specific DebugFiles path reg key entry, use the default DebugFiles folder on the Windows drive
         If String.IsNullOrWhiteSpace(debugFilesPath) Then
-            ' Uses only the drive of WINDIR: "C:\Windows" gives "C:\DebugFiles".
-            debugFilesPath = (Environment.GetEnvironmentVariable("WINDIR")).Substring(0, 2) & Path.DirectorySeparatorChar & "DebugFiles"
+            ' Uses only the drive of WINDIR: "C:\Windows" gives "C:\DebugFiles". Without WINDIR (off
+            ' Windows) the folder is DebugFiles in the temp folder.
+            Dim windowsFolder As String = Environment.GetEnvironmentVariable("WINDIR")
+            debugFilesPath = If(windowsFolder Is Nothing, Path.Combine(Path.GetTempPath, "DebugFiles"), windowsFolder.Substring(0, 2) & Path.DirectorySeparatorChar & "DebugFiles")
         End If
 
         ' Ensure trailing backslash
