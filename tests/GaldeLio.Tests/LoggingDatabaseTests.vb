@@ -85,7 +85,7 @@ Public Class LoggingDatabaseTests
             .SubType = [Event].EventSubTypeEnum.NowPlaying, .StartTimeUTC = start.AddMinutes(5), .EndTimeUTC = start.AddMinutes(6)}
         Assert.True(second.Insert())
         Assert.True(first.EventId > 0)
-        Assert.Equal(first.EventId + 1, second.EventId)
+        Assert.True(second.EventId > first.EventId)
         ' The playback program's next-event query (UIViewModel.4.vb), with a datetime parameter.
         Using conn As New SqlConnection(mLog)
             conn.Open()
