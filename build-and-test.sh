@@ -4,6 +4,8 @@ set -uo pipefail
 cd "$(dirname "$0")"
 export MONO_IOMAP=all
 export WINDIR="${WINDIR:-./}"
+# Mono's machine registry (HKLM) for the tests, which set there what a server's setup leaves: a folder of its own.
+export MONO_REGISTRY_PATH="${MONO_REGISTRY_PATH:-$(mktemp -d)}"
 dotnet build GaldeLio.sln -nologo -v q || exit 1
 xvfb=""
 if [ -z "${DISPLAY:-}" ]; then

@@ -433,6 +433,7 @@ Public Class QuickExportItem
                     _error = "Compiler failed to initialise"
                     BRDebug.Append(_error, DebugMode.Normal, DebugIndent.None)
                     Status = StatusEnum.Failed
+                    RaiseCompletedEvent(CompletionReasonEnum.Failed)
                     Return
                 End If
 

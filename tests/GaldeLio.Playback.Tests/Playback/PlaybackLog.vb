@@ -83,7 +83,7 @@ Public Class PlaybackLog
     ''' A view as the main window makes it, with the context of a thread that runs a message loop. Mono posts the work of
     ''' every such context to the thread that first used Windows Forms: this one, made before the tests' controls.
     ''' </summary>
-    Public Function NewView() As UIViewModel
+    Public Shared Function NewView() As UIViewModel
         SyncLock GetType(PlaybackLog)
             If sUi Is Nothing Then
                 Dim ready As New ManualResetEventSlim
@@ -104,7 +104,7 @@ Public Class PlaybackLog
     ''' Runs a test's work on the views' thread, as the main window's handlers run: the views' awaits come back to it,
     ''' and what the views send to it from the pool runs while it waits.
     ''' </summary>
-    Public Function OnUi(work As Func(Of Task)) As Task
+    Public Shared Function OnUi(work As Func(Of Task)) As Task
         NewView()
         Dim done As New TaskCompletionSource(Of Boolean)
         sUi.Post(Async Sub(state)

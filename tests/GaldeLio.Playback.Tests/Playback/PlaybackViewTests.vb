@@ -187,6 +187,8 @@ Public Class PlaybackViewTests
                 timeline.DrawToBitmap(bmp, New Rectangle(0, 0, 500, 200))
                 ' 08:00 to 13:00 over 500 pixels: 09:30 has audio, 10:30 is the empty region.
                 Assert.NotEqual(Column(bmp, 150), Column(bmp, 250))
+                ' The view's later loads (events and EPG, on the pool) must not reach the control once it is gone.
+                timeline.View = Nothing
             End Using
             ' The hour bar shades the viewport: it is moved off the segments.
             view.ViewportStart = TimeSpan.FromHours(20)
