@@ -127,6 +127,8 @@ Public Class frmCompilation
             End If
             If File.Exists(destination) Then File.Delete(destination)
             File.Copy(result, destination)
+            ' A compilation keeps the compiler's report of its ranges beside it.
+            If Not IsExporting AndAlso Not String.IsNullOrEmpty(mCompiler.CompilationReport) Then File.WriteAllText(Path.ChangeExtension(destination, ".html"), mCompiler.CompilationReport)
             Return ""
         Catch ex As Exception
             BRDebug.AppendException(DebugMode.Normal, ex)

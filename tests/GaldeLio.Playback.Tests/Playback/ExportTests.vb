@@ -85,6 +85,11 @@ Public Class ExportTests
         Dim run = Await RunDialog(New List(Of CompilationTimeRange) From {Range(0, 1), Range(6, 8), Range(20, 23)}, False)
         Assert.True(run.Result = DialogResult.OK, String.Join(" / ", run.Messages))
         Assert.Equal(360, ExportLog.Duration(Path.Combine(mLog.ExportFolder, "three ranges.wav")).TotalSeconds, 1)
+        Dim report = File.ReadAllText(Path.Combine(mLog.ExportFolder, "three ranges.html"))
+        Assert.Contains("three ranges.wav", report)
+        For Each length In {"00:01:00", "00:02:00", "00:03:00"}
+            Assert.Contains($">{length}<", report)
+        Next
     End Function
 
     <Fact>
