@@ -28,10 +28,10 @@ Public Class ExportLog
         End Using
         Using conn As New SqlConnection(Connection("MyriadLogging"))
             conn.Open()
-            Exec(conn, "INSERT INTO [Log] (Name, GUID, StreamType, SharePath, RequestedState) VALUES ('Export', @Guid, 1, 'Logs\Export', 1)", "@Guid", Guid.NewGuid.ToString)
+            PlaybackLog.Exec(conn, "INSERT INTO [Log] (Name, GUID, StreamType, SharePath, RequestedState) VALUES ('Export', @Guid, 1, 'Logs\Export', 1)", "@Guid", Guid.NewGuid.ToString)
             Dim logId = CInt(New SqlCommand("SELECT ID FROM [Log] WHERE Name = 'Export'", conn).ExecuteScalar())
             For startMinute = 0 To 25 Step 5
-                Exec(conn, "INSERT INTO [Segment] (LogID, Filename, StartTime, EndTime) VALUES (@Id, 'seg.wav', @Start, @End)",
+                PlaybackLog.Exec(conn, "INSERT INTO [Segment] (LogID, Filename, StartTime, EndTime) VALUES (@Id, 'seg.wav', @Start, @End)",
                      "@Id", logId, "@Start", At(startMinute), "@End", At(startMinute + 5))
             Next
             Info = New LogConnectionInfo(logId, "Export", Connection("MyriadLogging")) With {.LogRootDirectory = Folder & Path.DirectorySeparatorChar}
@@ -48,15 +48,6 @@ Public Class ExportLog
     Private Function Connection(database As String) As String
         Return $"Data Source=127.0.0.1,{mServer.Port};Initial Catalog={database};User ID=LogUser;Password=secret;Connect Timeout=5;ConnectRetryCount=0"
     End Function
-
-    Private Shared Sub Exec(conn As SqlConnection, sql As String, ParamArray values() As Object)
-        Using cmd As New SqlCommand(sql, conn)
-            For i = 0 To values.Length - 1 Step 2
-                cmd.Parameters.AddWithValue(CStr(values(i)), values(i + 1))
-            Next
-            cmd.ExecuteNonQuery()
-        End Using
-    End Sub
 
     ''' <summary>The length of an audio file, as 005's reader reads it.</summary>
     Public Shared Function Duration(file As String) As TimeSpan

@@ -68,7 +68,7 @@ Public Class PlaybackLog
              "@Id", LogId, "@Title", title, "@Artist", artist, "@Type", CInt(type), "@SubType", CInt(subType), "@Start", start, "@End", [end])
     End Sub
 
-    Private Shared Sub Exec(conn As SqlConnection, sql As String, ParamArray values() As Object)
+    Friend Shared Sub Exec(conn As SqlConnection, sql As String, ParamArray values() As Object)
         Using cmd As New SqlCommand(sql, conn)
             For i = 0 To values.Length - 1 Step 2
                 cmd.Parameters.AddWithValue(CStr(values(i)), values(i + 1))
