@@ -299,7 +299,7 @@ Public Class ListenAgainConfiguration
       Return Me._AudioFormat
     End Get
     Set(ByVal value As LoggingAudioFormat)
-      If Me._AudioFormat.Equals(value) Then Return
+      If Me._AudioFormat IsNot Nothing AndAlso Me._AudioFormat.Equals(value) Then Return
       Me._AudioFormat = value
       Me.BeenEdited = True
     End Set
