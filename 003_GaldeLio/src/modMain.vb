@@ -581,7 +581,7 @@ ExitConverter:
     ' Encode to OPUS.
     Private Function OpusToOpus() As ConverterReturnCodeEnum
         EnterMethod()
-        Dim ret As ConverterReturnCodeEnum = ConverterReturnCodeEnum.Ok
+        Dim ret As ConverterReturnCodeEnum = ConverterReturnCodeEnum.ConverterError
         Dim encodeBuffer As Boolean
         ' This file is separate from TempFile so the decoded WAV and the re-encoded opus can exist
         ' side by side.
@@ -593,6 +593,7 @@ ExitConverter:
             ' The decode always targets 48000 Hz, 128 kbps PCM, whatever OUTFREQUENCY and OUTKBPS
             ' say; only the channel count comes from the job.
             encodeBuffer = opusDecoder.DecodeFile(mParams.SourceFile, mParams.TempFile, AudioFormat.FormatTypeEnum.Pcm, AudioFormat.SamplerateEnum.Fs48000Hz, mParams.Channels, AudioFormat.BitRateEnum.Kbps128, AudioFormat.WavFormatTagsEnum.WAVE_FORMAT_PCM)
+            If Not encodeBuffer Then ret = ConverterReturnCodeEnum.OpenSourceFileFail
             opusDecoder = Nothing  ' Collapse decoder
             If encodeBuffer Then
                 encodeBuffer = opusEncoder.EncodeFile(mParams.TempFile, tempOpusFile, mParams.Channels, 10, mParams.Kbps)
@@ -628,9 +629,7 @@ ExitConverter:
         Dim encoder As New Multimedia5.OpusAudio.OpusFileEncoder
         Dim os As ConverterReturnCodeEnum = ConverterReturnCodeEnum.Ok
         Try
-            ' Only an exception marks failure here. An empty result is caught later by the size
-            ' check.
-            encoder.EncodeFile(mParams.SourceFile, mParams.TempFile, mParams.Channels, 10, mParams.Kbps)
+            If Not encoder.EncodeFile(mParams.SourceFile, mParams.TempFile, mParams.Channels, 10, mParams.Kbps) Then os = ConverterReturnCodeEnum.ConverterError
         Catch ex As Exception
             AppendException(___BRDebug.DebugMode, ex)
             os = CType(ex.HResult, ConverterReturnCodeEnum)
@@ -660,7 +659,7 @@ ExitConverter:
             End Select
             ' OUTFREQUENCY and OUTKBPS are cast to the enums by number, with no check that the
             ' enum defines that value.
-            decoder.DecodeFile(mParams.SourceFile, mParams.TempFile, dstFormat, CType(mParams.Frequency, AudioFormat.SamplerateEnum), mParams.Channels, CType(mParams.Kbps, AudioFormat.BitRateEnum), wavFmtTag)
+            If Not decoder.DecodeFile(mParams.SourceFile, mParams.TempFile, dstFormat, CType(mParams.Frequency, AudioFormat.SamplerateEnum), mParams.Channels, CType(mParams.Kbps, AudioFormat.BitRateEnum), wavFmtTag) Then os = ConverterReturnCodeEnum.OpenSourceFileFail
         Catch ex As Exception
             AppendException(___BRDebug.DebugMode, ex)
             os = CType(ex.HResult, ConverterReturnCodeEnum)

@@ -113,4 +113,23 @@ Public Class ConverterTests
     Assert.Empty(Directory.GetFiles(_Folder, "*.job"))
   End Sub
 
+  <Fact>
+  Public Sub FileConverterFailsJunkOnTheOpusRoutes()
+    File.Copy(AudioFile("corrupt.opus"), Path.Combine(_Folder, "corrupt.opus"))
+    Dim converter As New FileConverter With {.ConverterPath = ConverterExe}
+    Dim params As New FileConverter.FileConverterParams With {
+      .SourceFile = Path.Combine(_Folder, "corrupt.wav"),
+      .RootDir = _Folder & Path.DirectorySeparatorChar,
+      .DestFile = Path.Combine(_Folder, "out"),
+      .OutFormat = LoggingAudioFormat.GetAvailableFormats(LoggingAudioFormat.FileFormat.OPUS)(0),
+      .IsLogProcessorConversion = False}
+
+    Assert.Equal(CInt(ConverterReturnCode.ConverterError), CInt(converter.Convert(params)))
+    params.SourceFile = Path.Combine(_Folder, "corrupt.opus")
+    Assert.Equal(CInt(256 + ConverterReturnCode.OpenSourceFileFail), CInt(converter.Convert(params)))
+    params.OutFormat = LoggingAudioFormat.GetAvailableFormats(LoggingAudioFormat.FileFormat.WAV)(0)
+    Assert.Equal(CInt(256 + ConverterReturnCode.OpenSourceFileFail), CInt(converter.Convert(params)))
+    Assert.False(File.Exists(params.DestFile))
+  End Sub
+
 End Class
