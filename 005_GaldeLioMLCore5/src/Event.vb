@@ -120,7 +120,7 @@ Public Class [Event]
         ' connection string names.
         Dim Sql = <Command>
                     USE <%= "MyriadLogging" %>;
-                    INSERT INTO [Events] (LogId,Description,Type,SubType,Source,StartTime, EndTime) VALUES (@LogId,@Description,@Type,@SubType,@Source,@StartTime, @EndTime)
+                    INSERT INTO [Events] (LogId,Description,Title,Artist,Type,SubType,Source,StartTime, EndTime) VALUES (@LogId,@Description,@Title,@Artist,@Type,@SubType,@Source,@StartTime, @EndTime)
                     SELECT SCOPE_IDENTITY() AS NEWID FROM [Events]
                   </Command>
         Using cm As New SqlClient.SqlCommand(Sql.Value, cn)
@@ -129,6 +129,8 @@ Public Class [Event]
             ' At most 255 characters are stored; a 300-character description keeps its first 255.
             ' WriteStart passes Description untruncated.
             .Add(New SqlClient.SqlParameter("@Description", Left(Description, 255)))
+            .Add(New SqlClient.SqlParameter("@Title", Title))
+            .Add(New SqlClient.SqlParameter("@Artist", Artist))
             .Add(New SqlClient.SqlParameter("@Type", CInt(Type)))
             .Add(New SqlClient.SqlParameter("@SubType", CInt(SubType)))
             .Add(New SqlClient.SqlParameter("@Source", Source))
@@ -161,13 +163,15 @@ Public Class [Event]
         cn.Open()
         Dim Sql = <Command>
                     USE <%= "MyriadLogging" %>;
-                    INSERT INTO [Events] (LogId,Description,Type,SubType,Source,StartTime) VALUES (@LogId,@Description,@Type,@SubType,@Source,@StartTime)
+                    INSERT INTO [Events] (LogId,Description,Title,Artist,Type,SubType,Source,StartTime) VALUES (@LogId,@Description,@Title,@Artist,@Type,@SubType,@Source,@StartTime)
                     SELECT SCOPE_IDENTITY() AS NEWID FROM [Events]
                   </Command>
         Using cm As New SqlClient.SqlCommand(Sql.Value, cn)
           With cm.Parameters
             .Add(New SqlClient.SqlParameter("@LogId", LogId))
             .Add(New SqlClient.SqlParameter("@Description", Description))
+            .Add(New SqlClient.SqlParameter("@Title", Title))
+            .Add(New SqlClient.SqlParameter("@Artist", Artist))
             .Add(New SqlClient.SqlParameter("@Type", CInt(Type)))
             .Add(New SqlClient.SqlParameter("@SubType", CInt(SubType)))
             .Add(New SqlClient.SqlParameter("@Source", Source))

@@ -122,12 +122,12 @@ End Class
 
 Public Class EventWriteTests
     Private Shared Function Row(id As Long) As Object()
-        Using conn As New SqlClient.SqlConnection(LoggingDb.ConnectionString()), cmd As New SqlClient.SqlCommand("SELECT Description, Type, SubType, StartTime, EndTime FROM [Events] WHERE ID=@Id", conn)
+        Using conn As New SqlClient.SqlConnection(LoggingDb.ConnectionString()), cmd As New SqlClient.SqlCommand("SELECT Description, Type, SubType, StartTime, EndTime, Title, Artist FROM [Events] WHERE ID=@Id", conn)
             conn.Open()
             cmd.Parameters.AddWithValue("@Id", id)
             Using rdr = cmd.ExecuteReader()
                 If Not rdr.Read() Then Return Nothing
-                Dim values(4) As Object
+                Dim values(6) As Object
                 rdr.GetValues(values)
                 Return values
             End Using
@@ -135,14 +135,14 @@ Public Class EventWriteTests
     End Function
 
     <Fact>
-    Public Sub AnEventIsWrittenAndItsEndTimeSet()
+    Public Sub AnEventIsWrittenWithItsTitleAndArtistAndItsEndTimeSet()
         Dim start = New Date(2026, 12, 15, 9, 0, 0)
-        Dim ev As New [Event](LoggingDb.ConnectionString()) With {.LogId = 7, .Description = "Now Playing: Song", .Type = [Event].EventTypeEnum.Metadata, .SubType = [Event].EventSubTypeEnum.NowPlaying, .StartTimeUTC = start}
+        Dim ev As New [Event](LoggingDb.ConnectionString()) With {.LogId = 7, .Description = "Now Playing: Song", .Title = "Feeling Good", .Artist = "Nina Simone", .Type = [Event].EventTypeEnum.Metadata, .SubType = [Event].EventSubTypeEnum.NowPlaying, .StartTimeUTC = start}
         ev.WriteStart()
         Assert.True(ev.EventId > 0)
         Assert.Equal(DBNull.Value, Row(ev.EventId)(4))
         ev.WriteEnd(start.AddMinutes(3))
-        Assert.Equal({"Now Playing: Song", CObj(1), CObj(5), CObj(start), CObj(start.AddMinutes(3))}, Row(ev.EventId))
+        Assert.Equal({"Now Playing: Song", CObj(1), CObj(5), CObj(start), CObj(start.AddMinutes(3)), "Feeling Good", "Nina Simone"}, Row(ev.EventId))
     End Sub
 
     <Fact>
@@ -150,9 +150,10 @@ Public Class EventWriteTests
         Dim cs = LoggingDb.ConnectionString()
         Dim start = New Date(2026, 12, 15, 8, 0, 0)
         Assert.False(New [Event](cs) With {.LogId = 8, .Description = "  ", .StartTimeUTC = start, .EndTimeUTC = start}.Insert())
-        Dim longOne As New [Event](cs) With {.LogId = 8, .Description = New String("x"c, 300), .StartTimeUTC = start, .EndTimeUTC = start.AddSeconds(5)}
+        Dim longOne As New [Event](cs) With {.LogId = 8, .Description = New String("x"c, 300), .Title = "Song", .Artist = "Band", .StartTimeUTC = start, .EndTimeUTC = start.AddSeconds(5)}
         Assert.True(longOne.Insert())
         Assert.Equal(255, CStr(Row(longOne.EventId)(0)).Length)
+        Assert.Equal({"Song", "Band"}, Row(longOne.EventId).Skip(5))
 
         Dim open8 As New [Event](cs) With {.LogId = 8, .Description = "open", .StartTimeUTC = start}
         Dim open9 As New [Event](cs) With {.LogId = 9, .Description = "other log", .StartTimeUTC = start}
