@@ -47,19 +47,21 @@ Public Module DemoLog
             database.SetLogSetting(logId, setting.Item1, setting.Item2)
         Next
 
-        ' Ten one-minute segments ending at the last full minute, each with its own tone.
+        ' Ten one-minute segments ending at the last full minute, each with its own tone, in the
+        ' recorder's layout Root/yyyyMMdd/HH/ (UTC) that LogProcessor expires by.
         Dim now = Date.UtcNow
         Dim start = New Date(now.Year, now.Month, now.Day, now.Hour, now.Minute, 0, DateTimeKind.Utc).AddMinutes(-10)
         Dim stream As New GaldeLio.MLCore5.Stream With {.ID = logId, .RootDirectory = root}
         For i = 0 To 9
             Dim segmentStart = start.AddMinutes(i)
-            Dim file = Path.Combine(root, segmentStart.ToString("yyyy"), segmentStart.ToString("MM"), segmentStart.ToString("dd"), segmentStart.ToString("yyyyMMdd_HHmmss") & ".wav")
+            Dim file = Path.Combine(root, segmentStart.ToString("yyyyMMdd"), segmentStart.ToString("HH"), segmentStart.ToString("yyyyMMdd_HHmmss") & ".wav")
             WriteTone(file, 220 * (1 + i Mod 4), 60)
             SQLDatabase.InsertNewSegment(logConnection, stream, file, file, segmentStart, segmentStart.AddMinutes(1))
         Next
         For i = 0 To 4
             Dim ev As New [Event](logConnection) With {.LogId = logId, .Type = [Event].EventTypeEnum.Metadata, .SubType = [Event].EventSubTypeEnum.NowPlaying,
-                .Description = $"Demo artist {i + 1} - Demo song {i + 1}", .StartTimeUTC = start.AddMinutes(i * 2), .EndTimeUTC = start.AddMinutes(i * 2 + 2)}
+                .Description = $"Demo artist {i + 1} - Demo song {i + 1}", .Artist = $"Demo artist {i + 1}", .Title = $"Demo song {i + 1}",
+                .StartTimeUTC = start.AddMinutes(i * 2), .EndTimeUTC = start.AddMinutes(i * 2 + 2)}
             ev.Insert()
         Next
         Using conn As New SqlConnection(logConnection)

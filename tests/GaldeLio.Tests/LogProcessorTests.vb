@@ -74,6 +74,35 @@ Public Class LogProcessorTests
         Assert.Contains(mMessages, Function(m) m.StartsWith("Deleted 1 expired row "))
     End Sub
 
+    ''' <summary>The README's example (bin/Debug/DemoLog.exe) on a stand-in of its own: the day and hour directories the expiry scan reads, and titled now-playing events.</summary>
+    <Fact>
+    Public Sub TheDemoLogIsRecordedInTheRecordersLayoutWithTitledEvents()
+        Dim server As New SqlServer.TdsServer(mRoot & "sql", 0)
+        server.Start(False)
+        Try
+            Dim cs = $"Data Source=127.0.0.1,{server.Port};User ID=demo;Password=demo;Connect Timeout=5;ConnectRetryCount=0"
+            Using demo = Process.Start(New ProcessStartInfo("mono", $"""{Path.Combine(SuiteFolder, "DemoLog.exe")}"" ""{cs}"" ""{mRoot}audio""") With {.UseShellExecute = False})
+                Assert.True(demo.WaitForExit(120000) AndAlso demo.ExitCode = 0)
+            End Using
+            Dim table = Function(sql As String)
+                            Dim t As New DataTable
+                            Using adapter As New SqlClient.SqlDataAdapter(sql, cs & ";Initial Catalog=MyriadLogging")
+                                adapter.Fill(t)
+                            End Using
+                            Return t.Rows.Cast(Of DataRow)
+                        End Function
+            Dim segments = table("SELECT [Filename],[StartTime] FROM [Segment]")
+            Assert.Equal(10, segments.Count)
+            For Each row In segments
+                Assert.Equal(Path.Combine(CDate(row(1)).ToString("yyyyMMdd"), CDate(row(1)).ToString("HH")), Path.GetDirectoryName(CStr(row(0))))
+                Assert.True(File.Exists(mRoot & "audio/" & CStr(row(0))))
+            Next
+            Assert.Equal(Enumerable.Range(1, 5).Select(Function(i) $"Demo song {i} by Demo artist {i}"), table("SELECT [Title],[Artist] FROM [Events] ORDER BY [StartTime]").Select(Function(r) $"{r(0)} by {r(1)}"))
+        Finally
+            server.Stop()
+        End Try
+    End Sub
+
     <Fact>
     Public Sub AFailedConversionLeavesTheSegmentAndIsDescribedByTheRecorderAndEmailed()
         SmtpSink.Start()
