@@ -1,6 +1,3 @@
-Imports GaldeLio.Common5
-Imports GaldeLio.MLCore5
-
 ''' <summary>
 ''' The program's start: the switches read from the command line before frmMain loads, and the
 ''' creation that frmMain starts for /CREATE.

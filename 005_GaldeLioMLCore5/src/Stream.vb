@@ -1,4 +1,3 @@
-Imports Debug = GaldeLio.MLCore5.___BRDebug
 Imports GaldeLio.HardwareServiceCore5
 Imports System.Data.SqlClient
 

@@ -1,5 +1,4 @@
 Imports System.Collections.Concurrent
-Imports GaldeLio.MLCore5
 
 ''' <summary>
 ''' The playback engine the view drives: NAudioPlayer is the one the program creates.

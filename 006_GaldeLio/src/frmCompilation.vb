@@ -1,5 +1,4 @@
 Imports System.IO
-Imports GaldeLio.MLCore5
 
 ''' <summary>
 ''' The export and compile dialog: the time ranges of a log, in list order, into one audio file in the

@@ -1,8 +1,7 @@
 /*
  * Stand-in for the native converter library MLConverterCore5.dll, which is not to be had here.
  * Mono loads this ELF shared object under that file name from the program's folder. Convert()
- * makes WMA (ASF) and AAC (ADTS) files by running Debian's ffmpeg; GetFormatCount()/GetFormat()
- * list the formats that LoggingAudioFormat.GetAvailableFormats offers for them.
+ * makes WMA (ASF) and AAC (ADTS) files by running Debian's ffmpeg.
  * Return values are the converter's return codes (ConverterReturnCode): 0 is Ok.
  */
 #include <errno.h>
@@ -19,37 +18,6 @@
 enum { OK = 0, SOURCE_FILE_NOT_FOUND = 3, INVALID_FORMAT = 4, CONVERTER_ERROR = 7, TIMEOUT = 14 };
 enum { FORMAT_WMA = 11, FORMAT_AAC = 90 };
 #define DEFAULT_TIMEOUT_MS 300000u
-
-typedef struct { int frequency, channels, kbps; } format_t;
-
-static const format_t wma_formats[] = {
-  {44100, 2, 256}, {44100, 2, 192}, {44100, 2, 160}, {44100, 2, 128}, {44100, 2, 96}, {44100, 2, 80}, {44100, 2, 64}, {44100, 2, 48},
-  {48000, 2, 256}, {48000, 2, 192}, {48000, 2, 160}, {48000, 2, 128}, {48000, 2, 96}, {48000, 2, 80}, {48000, 2, 64}, {48000, 2, 48}};
-static const format_t aac_formats[] = {
-  {44100, 2, 192}, {48000, 2, 192}, {44100, 2, 160}, {48000, 2, 160}, {44100, 2, 128}, {48000, 2, 128}, {44100, 2, 96}, {48000, 2, 96},
-  {44100, 1, 192}, {48000, 1, 192}, {44100, 1, 160}, {48000, 1, 160}, {44100, 1, 128}, {48000, 1, 128}, {44100, 1, 96}, {48000, 1, 96}};
-
-static const format_t *formats(int format, int *count) {
-  if (format == FORMAT_WMA) { *count = sizeof wma_formats / sizeof *wma_formats; return wma_formats; }
-  if (format == FORMAT_AAC) { *count = sizeof aac_formats / sizeof *aac_formats; return aac_formats; }
-  *count = 0;
-  return NULL;
-}
-
-int GetFormatCount(int format, int *count) {
-  return formats(format, count) ? OK : INVALID_FORMAT;
-}
-
-int GetFormat(int format, int index, int *frequency, int *bitsPerSample, int *channels, int *kbps) {
-  int count;
-  const format_t *list = formats(format, &count);
-  if (!list || index < 0 || index >= count) return INVALID_FORMAT;
-  *frequency = list[index].frequency;
-  *bitsPerSample = 16;
-  *channels = list[index].channels;
-  *kbps = list[index].kbps;
-  return OK;
-}
 
 /* Paths arrive as UTF-16. */
 static char *to_utf8(const uint16_t *s) {

@@ -1,4 +1,3 @@
-Imports System.Data
 Imports System.IO
 
 Public Class CatalogueTests

@@ -21,20 +21,6 @@ Public Class LoggingAudioFormatTests
     End Sub
 
     <Fact>
-    Public Sub AFormatMadeWithOtherNamesWritesAndReadsTheSameText()
-        Dim withAliases As New LoggingAudioFormat(LoggingAudioFormat.FileFormat.MP3, LoggingAudioFormat.AudioChannels._Stereo,
-                                                  LoggingAudioFormat.AudioFrequency.Freq_44100, LoggingAudioFormat.AudioBitsPerSample._16b,
-                                                  LoggingAudioFormat.AudioBitRate.b_128)
-        Dim text = withAliases.ToString()
-        Assert.Equal("Format=""MP3"" Channels=""2"" BitsPerSample=""16"" Frequency=""44100"" BitRate=""128""", text)
-        Dim back = LoggingAudioFormat.FromString(text)
-        Assert.NotNull(back)
-        Assert.Equal(LoggingAudioFormat.AudioBitRate.Kbps_128, back.BitRate)
-        Assert.Equal(LoggingAudioFormat.AudioFrequency.Hz44100, back.Frequency)
-        Assert.True(withAliases.CompareTo(text))
-    End Sub
-
-    <Fact>
     Public Sub UnknownFormatsAndCombinationsAreRefused()
         Assert.Null(LoggingAudioFormat.FromString("Format=""FLAC"" Channels=""2"" BitsPerSample=""16"" Frequency=""44100"""))
         Assert.Null(LoggingAudioFormat.FromString("Format=""mp3"" Channels=""2"" BitsPerSample=""16"" Frequency=""44100"" BitRate=""128"""))

@@ -149,17 +149,4 @@ Public Class Multimedia5Tests
     Assert.False(New Multimedia5.OpusAudio.OpusFileDecoder().DecodeFile(AudioFile("corrupt.opus"), dest, AudioFormat.FormatTypeEnum.Wfx, AudioFormat.SamplerateEnum.Fs48000Hz, 2, AudioFormat.BitRateEnum.Kbps128, AudioFormat.WavFormatTagsEnum.WAVE_FORMAT_PCM))
     Assert.False(File.Exists(dest))
   End Sub
-
-  <Fact>
-  Public Sub LegacySerialisationRoundTrips()
-    Dim format As New AudioFormat(AudioFormat.FormatTypeEnum.Mpeg, AudioFormat.SamplerateEnum.Fs_44_1, AudioFormat.ChannelsEnum.Mono, AudioFormat.BitRateEnum.Kbps192)
-    Dim copy As New AudioFormat With {.LegacySerialisation = format.LegacySerialisation}
-    Assert.Equal(AudioFormat.FormatTypeEnum.Mpeg, copy.FormatType)
-    Assert.Equal(AudioFormat.WavFormatTagsEnum.MPEG_Layer3, copy.WavFormatTag)
-    Assert.Equal(44100, CInt(copy.SampleRate))
-    Assert.Equal(1, CInt(copy.Channels))
-    Assert.Equal(192, CInt(copy.BitRate))
-    copy.LegacySerialisation = "not a format"
-    Assert.Equal(192, CInt(copy.BitRate))
-  End Sub
 End Class

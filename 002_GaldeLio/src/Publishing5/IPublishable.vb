@@ -1,5 +1,3 @@
-Imports System.Windows
-
 Namespace Publishing5
   ''' <summary>
   ''' An item that an IPublisher edits and publishes.

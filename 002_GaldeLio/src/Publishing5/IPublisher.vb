@@ -1,6 +1,3 @@
-Imports System.Windows
-Imports GaldeLio.Common5
-
 Namespace Publishing5
   ''' <summary>
   ''' A publishing service: edits an IPublishable in its own dialog, checks its sign-in and

@@ -2,7 +2,6 @@ Imports System.IO
 Imports System.Net
 Imports System.Net.Http
 Imports System.Net.Http.Headers
-Imports GaldeLio.Common5
 
 Namespace Publishing5
   ''' <summary>

@@ -1,6 +1,4 @@
 Imports GaldeLio.MLCore5
-Imports System.Drawing
-Imports System.Windows.Forms
 
 Namespace Global.GaldeLio.Common5
 

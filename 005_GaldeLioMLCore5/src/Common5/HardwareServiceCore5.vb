@@ -1,4 +1,3 @@
-Imports System.Drawing
 Imports System.Runtime.Serialization
 
 Namespace Global.GaldeLio.HardwareServiceCore5

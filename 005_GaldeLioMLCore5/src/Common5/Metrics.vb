@@ -1,6 +1,5 @@
 Imports GaldeLio.MLCore5
 Imports System.Text
-Imports System.Windows.Forms
 
 Namespace Global.GaldeLio.Common5
 

@@ -1,5 +1,3 @@
-Imports System.Windows.Forms
-
 Namespace Global.GaldeLio.Common5
 
     ''' <summary>

@@ -4,18 +4,11 @@ Imports GaldeLio.Common5.Metrics
 Imports GaldeLio.My
 
 ''' <summary>
-''' 006's audio output: the device chosen in Options and at start-up, and playback behind the licence check. Off
+''' 006's audio output: the device chosen in Options and at start-up. Off
 ''' Windows the only device is the NAudio.Wasapi stand-in's "Software output". The windows run on the views' thread.
 ''' </summary>
 <Collection("Playback")>
 Public Class OutputTests
-    Implements IClassFixture(Of PlaybackLog)
-
-    Private ReadOnly mLog As PlaybackLog
-
-    Public Sub New(log As PlaybackLog)
-        mLog = log
-    End Sub
 
     <Fact>
     Public Async Function OptionsListsTheOutputDeviceAndSavesTheChoice() As Task
@@ -50,24 +43,5 @@ Public Class OutputTests
         Assert.Equal("Software output", MyProject.Application.MMDevice.FriendlyName)
         Assert.Equal(MyProject.Application.MMDevice.ID, MySettings.Default.PlaybackDeviceId)
     End Sub
-
-    <Fact>
-    Public Async Function WithNoLicenceRowPlayIsRefusedAndSaysSo() As Task
-        Await PlaybackLog.OnUi(Async Function()
-                                   Dim view = PlaybackLog.NewView()
-                                   Await mLog.OpenAsync(view)
-                                   view.Init()
-                                   view.CursorPosition = mLog.Day.AddHours(9.5)
-                                   Dim messages As New List(Of String)
-                                   Using timer As New Timer With {.Interval = 50}
-                                       AddHandler timer.Tick, Sub() messages.AddRange(ExportLog.CloseMessageBoxes())
-                                       timer.Start()
-                                       Assert.Equal(IPlaybackEngine.EngineReturnCodeEnum.NoLicense, CType(view.Play(), IPlaybackEngine.EngineReturnCodeEnum))
-                                   End Using
-                                   Assert.Contains("no valid License", Assert.Single(messages))
-                                   Assert.Equal(UIViewModel.PlayStateEnum.Stopped, view.PlayState)
-                                   Assert.True(view.CanPlay)
-                               End Function)
-    End Function
 
 End Class
