@@ -213,6 +213,26 @@ Public Class PlaybackViewTests
     Private Shared Function HasBlue(bmp As Bitmap, x As Integer) As Boolean
         Return Enumerable.Range(0, bmp.Height).Any(Function(y) bmp.GetPixel(x, y).ToArgb = Color.CornflowerBlue.ToArgb)
     End Function
+
+    ''' <summary>The Listen Again button: a scratch configuration of the open log and the selection, for 001 started with it.</summary>
+    <Fact>
+    Public Async Function ListenAgainReadsPlaybacksScratchFile() As Task
+        Dim before = Directory.GetFiles(Path.GetTempPath, "*.la5")
+        Await mLog.OnUi(Async Function()
+            Dim view = mLog.NewView()
+            Await mLog.OpenAsync(view)
+            view.Selection.SetSelection(TimeSpan.FromHours(9), TimeSpan.FromHours(10))
+            view.ListenAgainCommand.Execute()
+        End Function)
+        Dim scratch = Assert.Single(Directory.GetFiles(Path.GetTempPath, "*.la5").Except(before))
+        ' 001 deletes Playback's scratch file once it has read it without error.
+        Dim waited = Stopwatch.StartNew
+        While File.Exists(scratch) AndAlso waited.ElapsedMilliseconds < 60000
+            Await Task.Delay(200)
+        End While
+        Process.Start("pkill", "-f " & scratch).WaitForExit()
+        Assert.False(File.Exists(scratch))
+    End Function
 End Class
 
 ''' <summary>The views' message loop is a Windows Forms one: these tests run alone, not beside other Windows Forms tests.</summary>
