@@ -104,7 +104,8 @@ Public Class WpfRibbon
     End Get
     Set(value As UIViewModel)
       mView = value
-      ' The XAML binds through ElementName to View.MruLogs, View.CurrentDay and View.Selection.
+      ' The XAML binds through ElementName to View.MruLogs, View.CurrentDay, View.Selection and
+      ' the view's commands and flags.
       ' Raising this makes those bindings re-read after View is replaced.
       RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("View"))
 
@@ -181,6 +182,18 @@ Public Class WpfRibbon
   End Sub
 
   ''' <summary>
+  ''' A checked Full Audio button means the full audio rather than the preview; the button is
+  ''' disabled while the preview audio permission (from the registry) locks the choice.
+  ''' </summary>
+  Private Sub FullAudioPlaybackButton_Click(sender As Object, e As RoutedEventArgs) Handles FullAudioPlaybackButton.Click
+    mView.UsePreviewAudioPlayback = Not mView.UsePreviewAudioPlayback
+  End Sub
+
+  Private Sub FullAudioExportButton_Click(sender As Object, e As RoutedEventArgs) Handles FullAudioExportButton.Click
+    mView.UsePreviewAudioExport = Not mView.UsePreviewAudioExport
+  End Sub
+
+  ''' <summary>
   ''' Sends a ribbon event to the UI model awaiting the change.
   ''' </summary>
   ''' <param name="sender"></param>
@@ -189,6 +202,14 @@ Public Class WpfRibbon
     ' Raised for every change of SelectedDate. Because of the binding, that includes changes that
     ' come from View.CurrentDay.
     RaiseEvent ButtonClicked(Me, New WpfRibbonButtonClickEventArgs(RibbonEventEnum.DateChanged))
+  End Sub
+
+  Private Sub CmdZoomIn_Click(sender As Object, e As RoutedEventArgs) Handles CmdZoomIn.Click
+    RaiseEvent ButtonClicked(Me, New WpfRibbonButtonClickEventArgs(RibbonEventEnum.ZoomIn))
+  End Sub
+
+  Private Sub CmdZoomOut_Click(sender As Object, e As RoutedEventArgs) Handles CmdZoomOut.Click
+    RaiseEvent ButtonClicked(Me, New WpfRibbonButtonClickEventArgs(RibbonEventEnum.ZoomOut))
   End Sub
 
   Private Sub CmdShowSearchPane_Click(sender As Object, e As RoutedEventArgs) Handles CmdShowSearchPane.Click
@@ -231,9 +252,6 @@ Public Class WpfRibbon
   End Sub
   Private Sub CmdNudgeRight_PreviewMouseLeftButtonUp(sender As Object, e As MouseButtonEventArgs) Handles CmdNudgeRight.PreviewMouseLeftButtonUp
     RaiseEvent ButtonClicked(Me, New WpfRibbonButtonClickEventArgs(RibbonEventEnum.NudgeRightStopped))
-  End Sub
-
-  Private Sub cmdHome_Click(sender As Object, e As RoutedEventArgs) Handles cmdHome.Click
   End Sub
 
   ''' <summary>
@@ -280,7 +298,7 @@ Public Class WpfRibbon
   ''' e.NewValue is a boxed Boolean. True reports RibbonExpanded, and any other value reports
   ''' RibbonCollapsed.
   ''' </summary>
-  Private Sub RibbonVisibilityChanged(sender As Object, e As DependencyPropertyChangedEventArgs)
+  Private Sub RibbonVisibilityChanged(sender As Object, e As DependencyPropertyChangedEventArgs) Handles MainRibbon.IsVisibleChanged
 
     Select Case e.NewValue
       Case True

@@ -420,6 +420,40 @@ Partial Public Class frmMain
 
                 Me.AddSelectionToCompilation()
 
+            Case WpfRibbon.RibbonEventEnum.ZoomIn
+
+                Me.cmdZoomIn_Click(sender, EventArgs.Empty)
+
+            Case WpfRibbon.RibbonEventEnum.ZoomOut
+
+                Me.cmdZoomOut_Click(sender, EventArgs.Empty)
+
+            Case WpfRibbon.RibbonEventEnum.PlayPause
+
+                ' As with the Space key and the command's CanPlayPause: with no log open there is
+                ' nothing to play.
+                If Me.mView.IsLogOpen Then Me.mView.PlayPauseCommand.Execute()
+
+            Case WpfRibbon.RibbonEventEnum.NudgeLeftStarted, WpfRibbon.RibbonEventEnum.NudgeRightStarted
+
+                ' A press nudges once straight away, then tmrNudge repeats the nudge, faster the longer
+                ' the button is held, until it is released.
+                mNudgeDirection = If(e.ButtonId = WpfRibbon.RibbonEventEnum.NudgeLeftStarted, -1, 1)
+                mNudgeStartTime = Now
+                Me.NudgeView()
+                tmrNudge.Interval = 200
+                tmrNudge.Start()
+
+            Case WpfRibbon.RibbonEventEnum.NudgeLeftStopped, WpfRibbon.RibbonEventEnum.NudgeRightStopped
+
+                tmrNudge.Stop()
+
+            Case WpfRibbon.RibbonEventEnum.SizeChanged
+
+                ' A hidden ribbon has left its presentation source, through which SizeRibbonHost
+                ' measures it.
+                If Me.mRibbon.IsVisible Then Me.SizeRibbonHost()
+
             Case WpfRibbon.RibbonEventEnum.RibbonCollapsed
 
                 mRibbonMinimised = True
