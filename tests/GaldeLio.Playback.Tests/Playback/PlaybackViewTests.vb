@@ -206,6 +206,115 @@ Public Class PlaybackViewTests
         End Function)
     End Function
 
+    Private Shared Function Can(command As Windows.Input.ICommand) As Boolean
+        Return command.CanExecute(Nothing)
+    End Function
+
+    ''' <summary>The ribbon's Maximum and Minimum Zoom run the view's commands; its Zoom In and Out reach the view through the main window.</summary>
+    <Fact>
+    Public Async Function ZoomGoesByStepsFromTwelveMinutesToSixHours() As Task
+        Await mLog.OnUi(Function()
+                            Dim view = mLog.NewView()
+                            Dim width = Function() view.ViewportEnd - view.ViewportStart
+                            view.ZoomMaximumCommand.Execute()
+                            Assert.Equal(TimeSpan.FromMinutes(12), width())
+                            Assert.False(Can(view.ZoomMaximumCommand))
+                            view.ZoomOut()
+                            Assert.Equal(TimeSpan.FromHours(1), width())
+                            view.ZoomMinimumCommand.Execute()
+                            Assert.Equal(TimeSpan.FromHours(6), width())
+                            Assert.False(Can(view.ZoomMinimumCommand))
+                            view.ZoomIn()
+                            Assert.Equal(TimeSpan.FromHours(5), width())
+                            Return Task.CompletedTask
+                        End Function)
+    End Function
+
+    <Fact>
+    Public Async Function SnapAndThePanelsToggleAndSnapIsSaved() As Task
+        Await mLog.OnUi(Function()
+                            Dim view = mLog.NewView()
+                            view.SnapEnabled = GaldeLio.My.MySettings.Default.SnapToTimeline
+                            Dim snap = Not view.SnapEnabled
+                            view.SnapCommand.Execute()
+                            Assert.Equal(snap, view.SnapEnabled)
+                            Assert.Equal(snap, GaldeLio.My.MySettings.Default.SnapToTimeline)
+                            view.ShowMetadataCommand.Execute()
+                            view.ShowCompilationCommand.Execute()
+                            view.ShowCompilationCommand.Execute()
+                            Assert.True(view.ShowMetadataPanel)
+                            Assert.False(view.ShowCompilationPanel)
+                            Return Task.CompletedTask
+                        End Function)
+    End Function
+
+    <Fact>
+    Public Async Function ASelectionOfASecondOrMoreIsExportedAndAnyIsCleared() As Task
+        Await mLog.OnUi(Async Function()
+                            Dim view = mLog.NewView()
+                            Await mLog.OpenAsync(view)
+                            Dim exported = 0
+                            AddHandler view.OnExportSelection, Sub() exported += 1
+                            view.Selection.SetSelection(TimeSpan.FromHours(9), TimeSpan.FromHours(9) + TimeSpan.FromMilliseconds(500))
+                            Assert.False(Can(view.ExportSelectionCommand))
+                            Assert.True(Can(view.ClearSelectionCommand))
+                            view.Selection.EndTimeSpan = TimeSpan.FromHours(9.5)
+                            Assert.True(Can(view.ExportSelectionCommand))
+                            view.ExportSelectionCommand.Execute()
+                            Assert.Equal(1, exported)
+                            view.ClearSelectionCommand.Execute()
+                            Assert.False(view.Selection.HasSelection)
+                            Assert.False(Can(view.ClearSelectionCommand))
+                        End Function)
+    End Function
+
+    <Fact>
+    Public Async Function RefreshRedrawsTheLogAndHomeShowsTodayAMinuteAgo() As Task
+        Await mLog.OnUi(Async Function()
+                            Dim view = mLog.NewView()
+                            Assert.False(Can(view.RefreshCommand))
+                            Await mLog.OpenAsync(view)
+                            Dim redrawn = 0
+                            AddHandler view.ViewportChanged, Sub() redrawn += 1
+                            view.RefreshCommand.Execute()
+                            Assert.Equal(1, redrawn)
+                            view.CurrentDay = mLog.Day.AddDays(-1)
+                            view.HomeCommand.Execute()
+                            Assert.Equal(Date.Today, view.CurrentDay)
+                            Assert.InRange(Now - view.CursorPosition, TimeSpan.FromSeconds(59), TimeSpan.FromSeconds(65))
+                        End Function)
+    End Function
+
+    ''' <summary>A script stands in for 002's program, in the ListenAgain folder beside 006's, and keeps its command line.</summary>
+    <Fact>
+    Public Async Function ListenAgainHandsTheLogAndSelectionToItsProgramInAFile() As Task
+        Dim folder = Path.Combine(Path.GetDirectoryName(GetType(UIViewModel).Assembly.Location), "ListenAgain")
+        Dim commandLine = Path.Combine(folder, "args")
+        Directory.CreateDirectory(folder)
+        File.WriteAllText(Path.Combine(folder, "MLListenAgain5.exe"), $"#!/bin/sh{vbLf}echo ""$@"" > ""{commandLine}""{vbLf}")
+        Process.Start("chmod", $"+x ""{Path.Combine(folder, "MLListenAgain5.exe")}""").WaitForExit()
+        Await mLog.OnUi(Async Function()
+                            Dim view = mLog.NewView()
+                            Await mLog.OpenAsync(view)
+                            view.Selection.SetSelection(TimeSpan.FromHours(9), TimeSpan.FromHours(9.5))
+                            view.ListenAgainCommand.Execute()
+                        End Function)
+        Dim waited = Stopwatch.StartNew
+        While Not File.Exists(commandLine) AndAlso waited.ElapsedMilliseconds < 10000
+            Await Task.Delay(50)
+        End While
+        Dim args = File.ReadAllText(commandLine).Trim.Split({" /FILENAME="}, StringSplitOptions.None)
+        Directory.Delete(folder, True)
+        Assert.Equal("/PB", args(0))
+        Dim request = XElement.Load(args(1))
+        File.Delete(args(1))
+        Assert.Equal(mLog.ConnectionString, request.Element("logSource").Value)
+        Assert.Equal(mLog.LogId.ToString, request.Element("logId").Value)
+        Assert.Equal(mLog.Name, request.Element("logName").Value)
+        Assert.Equal(mLog.Day.AddHours(9), Date.Parse(request.Element("startDate").Value))
+        Assert.Equal(mLog.Day.AddHours(9.5), Date.Parse(request.Element("endDate").Value))
+    End Function
+
     Private Shared Function Column(bmp As Bitmap, x As Integer) As String
         Return String.Join(",", Enumerable.Range(0, bmp.Height).Select(Function(y) bmp.GetPixel(x, y).ToArgb))
     End Function
