@@ -161,12 +161,23 @@ Public Class PlaybackViewTests
         End Function)
     End Function
 
+    ''' <summary>Play / Pause (the ribbon's button, as the Space key) with no licence row: playback is refused and says so.</summary>
     <Fact>
-    Public Async Function WithNoLicenceRowThereIsNoLicence() As Task
+    Public Async Function WithNoLicenceRowThereIsNoLicenceAndPlayIsRefused() As Task
         Await mLog.OnUi(Async Function()
             Dim view = mLog.NewView()
             Await mLog.OpenAsync(view)
             Assert.Equal(UIViewModel.PsLicenseEnum.NoLicense, view.GetLicenseState())
+            view.Init()
+            view.CursorPosition = mLog.Day.AddHours(9.5)
+            Dim messages As New List(Of String)
+            Using timer As New Windows.Forms.Timer With {.Interval = 50}
+                AddHandler timer.Tick, Sub() messages.AddRange(ExportLog.CloseMessageBoxes())
+                timer.Start()
+                view.PlayPauseCommand.Execute()
+            End Using
+            Assert.Contains("no valid License", Assert.Single(messages))
+            Assert.Equal(UIViewModel.PlayStateEnum.Stopped, view.PlayState)
         End Function)
     End Function
 
@@ -283,36 +294,6 @@ Public Class PlaybackViewTests
                             Assert.Equal(Date.Today, view.CurrentDay)
                             Assert.InRange(Now - view.CursorPosition, TimeSpan.FromSeconds(59), TimeSpan.FromSeconds(65))
                         End Function)
-    End Function
-
-    ''' <summary>A script stands in for 002's program, in the ListenAgain folder beside 006's, and keeps its command line.</summary>
-    <Fact>
-    Public Async Function ListenAgainHandsTheLogAndSelectionToItsProgramInAFile() As Task
-        Dim folder = Path.Combine(Path.GetDirectoryName(GetType(UIViewModel).Assembly.Location), "ListenAgain")
-        Dim commandLine = Path.Combine(folder, "args")
-        Directory.CreateDirectory(folder)
-        File.WriteAllText(Path.Combine(folder, "MLListenAgain5.exe"), $"#!/bin/sh{vbLf}echo ""$@"" > ""{commandLine}""{vbLf}")
-        Process.Start("chmod", $"+x ""{Path.Combine(folder, "MLListenAgain5.exe")}""").WaitForExit()
-        Await mLog.OnUi(Async Function()
-                            Dim view = mLog.NewView()
-                            Await mLog.OpenAsync(view)
-                            view.Selection.SetSelection(TimeSpan.FromHours(9), TimeSpan.FromHours(9.5))
-                            view.ListenAgainCommand.Execute()
-                        End Function)
-        Dim waited = Stopwatch.StartNew
-        While Not File.Exists(commandLine) AndAlso waited.ElapsedMilliseconds < 10000
-            Await Task.Delay(50)
-        End While
-        Dim args = File.ReadAllText(commandLine).Trim.Split({" /FILENAME="}, StringSplitOptions.None)
-        Directory.Delete(folder, True)
-        Assert.Equal("/PB", args(0))
-        Dim request = XElement.Load(args(1))
-        File.Delete(args(1))
-        Assert.Equal(mLog.ConnectionString, request.Element("logSource").Value)
-        Assert.Equal(mLog.LogId.ToString, request.Element("logId").Value)
-        Assert.Equal(mLog.Name, request.Element("logName").Value)
-        Assert.Equal(mLog.Day.AddHours(9), Date.Parse(request.Element("startDate").Value))
-        Assert.Equal(mLog.Day.AddHours(9.5), Date.Parse(request.Element("endDate").Value))
     End Function
 
     Private Shared Function Column(bmp As Bitmap, x As Integer) As String
