@@ -734,7 +734,7 @@ Public Class ListenAgainConfiguration
     xListenAgain.Add(New XElement("logSourceType", Me.LogSourceType))
     xListenAgain.Add(New XElement("logSource", New XCData(Me.LogSource)))
     xListenAgain.Add(New XElement("logId", Me.LogId))
-    xListenAgain.Add(New XElement("logName", New XCData(Me.LogName)))
+    xListenAgain.Add(New XElement("logName", New XCData(If(Me.LogName, ""))))
     xListenAgain.Add(New XElement("clientOverridePath", New XCData(Me.ClientOverridePath)))
 
     xListenAgain.Add(New XElement("startTimeType", Me.StartTimeType))
