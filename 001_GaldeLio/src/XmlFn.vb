@@ -70,6 +70,7 @@ Friend Module XmlFn
             Else
                 ' Any value that cannot be converted to T throws, and the catch returns
                 ' defaultValue.
+                If GetType(T) Is GetType(Double) OrElse GetType(T) Is GetType(Single) OrElse GetType(T) Is GetType(Decimal) Then Return DirectCast(Convert.ChangeType(valueElement.Value, GetType(T), System.Globalization.CultureInfo.InvariantCulture), T)
                 Return CTypeDynamic(Of T)(valueElement.Value)
             End If
         Catch ex As Exception
