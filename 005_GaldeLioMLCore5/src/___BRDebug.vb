@@ -106,7 +106,7 @@ Public Class ___BRDebug
 
         _Initialising = True
         _CommandLineArgs = commandLineArgs
-        _CustomFilePart = customFilePart
+        _CustomFilePart = If(customFilePart, "")
 
         _FilePath = New StringBuilder("")
 
