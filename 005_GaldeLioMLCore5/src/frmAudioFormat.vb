@@ -207,8 +207,8 @@ Public Class frmAudioFormat
 			lblSampleSize.Visible = True
 		End If
 
-		If cboBitRate.Items.Count Then
-			' Select default rate of 128
+		If cboBitRate.Items.Count AndAlso cboBitRate.SelectedIndex < 0 Then
+			' Select default rate of 128 when no saved rate was reselected
 			cboBitRate.SelectedValue = 128
 		End If
 
