@@ -70,7 +70,7 @@ Public Class frmCreateBatchFile
                     .FileName = txtInputFile.Text
                 End Try
 
-                If String.IsNullOrWhiteSpace(.FileName) Then .FileName = "CreateListenAgain.bat"
+                If String.IsNullOrWhiteSpace(.FileName) Then .FileName = "ListenAgain.la5"
 
                 ' A path that does not exist yet is accepted here; Create checks that the file
                 ' exists before writing.
