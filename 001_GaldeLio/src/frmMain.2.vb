@@ -308,7 +308,7 @@ Partial Public Class frmMain
                 Case MsgBoxResult.Yes
 
                     Try
-                        Configuration.Write()
+                        If Not SaveConfiguration() Then Exit Sub
                     Catch ex As Exception
                         ReportError("saving the current configuraion", ex, False)
                         Exit Sub
