@@ -410,7 +410,7 @@ Public Class frmServer
                     sb.ConnectTimeout = 4
 
                     ' Create a connection and check we can connect to this server
-                    Using testConnection As New SqlClient.SqlConnection(CatalogueEntry.ConnectionStr)
+                    Using testConnection As New SqlClient.SqlConnection(sb.ConnectionString)
 
                         Try
                             testConnection.Open()
