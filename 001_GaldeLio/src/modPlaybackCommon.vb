@@ -256,11 +256,11 @@ Public Module modPlaybackCommon
                                     .StartTimeUTC += .FileOffset
                                     .AudioLength -= .FileOffset
                                 End If
-                                ' The new length is measured from the segment's stored start time.
+                                ' The new length is measured from the start time after any preroll trim.
                                 ' For a segment from 10:01 to 10:05 in a range ending 10:03, the
                                 ' length becomes 2:00 and the end becomes 10:03.
                                 If row("EndTime") > item.EndTime.ToUniversalTime Then
-                                    .AudioLength = item.EndTime.ToUniversalTime - CDate(row("StartTime"))
+                                    .AudioLength = item.EndTime.ToUniversalTime - .StartTimeUTC
                                     .EndTimeUTC = .StartTimeUTC + .AudioLength
                                     .IsTruncated = True
                                 End If
