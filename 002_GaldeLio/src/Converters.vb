@@ -131,7 +131,7 @@ Public Class EnumToVisibilityConverter
 	''' </summary>
 	Public Overrides Function Convert(ByVal value As Object, ByVal targetType As Type, ByVal parameter As Object, ByVal culture As CultureInfo) As Object
 
-		If Not [Enum].IsDefined(value.GetType, value) Then
+		If value Is Nothing OrElse Not [Enum].IsDefined(value.GetType, value) Then
 			Return DependencyProperty.UnsetValue
 		End If
 
@@ -332,9 +332,9 @@ Public Class BoolToDoubleConverter
 
 	Public Function Convert(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.Convert
 		Try
-			' True returns the parameter unchanged and False returns 0. A value CBool cannot
-			' read gives UnsetValue.
-			Return If(CBool(value), parameter, 0)
+			' True returns the parameter as a Double and False returns 0. A value CBool cannot
+			' read, or a parameter that is not a number, gives UnsetValue.
+			Return If(CBool(value), System.Convert.ToDouble(parameter, CultureInfo.InvariantCulture), 0.0)
 		Catch ex As Exception
 			Return DependencyProperty.UnsetValue
 		End Try
@@ -367,7 +367,7 @@ Class AutoGreyableImage
 			If isEnabled = False Then
 
 				' get the bitmap
-				Dim bitmapImage As New BitmapImage(New Uri(image.Source.ToString))
+				Dim bitmapImage As BitmapSource = CType(image.Source, BitmapSource)
 
 				' greyscale
 				image.Source = New FormatConvertedBitmap(bitmapImage, PixelFormats.Gray32Float, Nothing, 0.0)
@@ -376,8 +376,8 @@ Class AutoGreyableImage
 				image.OpacityMask = New ImageBrush(bitmapImage)
 
 			Else
-				' Only the greyscale wrapper is unwrapped. It is restored to the reloaded
-				' BitmapImage, not the object that was first assigned.
+				' Only the greyscale wrapper is unwrapped. It is restored to the object that
+				' was first assigned.
 				If TypeOf image.Source Is FormatConvertedBitmap Then
 					'back to the original source
 					image.Source = CType(image.Source, FormatConvertedBitmap).Source
