@@ -18,7 +18,7 @@ Namespace Publishing5.Mixcloud
       Set(value As String)
         ' Only a real change sets IsEdited, so assigning the same token again leaves the settings
         ' unedited.
-        If _AccessToken Is Nothing OrElse Not _AccessToken.Equals(value) Then
+        If Not String.Equals(_AccessToken, value) Then
           _AccessToken = value
           IsEdited = True
         End If
