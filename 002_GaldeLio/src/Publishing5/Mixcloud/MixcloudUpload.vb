@@ -344,7 +344,7 @@ Namespace Publishing5.Mixcloud
           Throw New ArgumentException($"Section {section} must have either a Chapter title or an Artist name and Song title.")
         End If
         ' A section with chapter text may not also carry an artist or a title.
-        If Not String.IsNullOrEmpty(category.ChapterName) AndAlso (Not String.IsNullOrEmpty(category.ArtistName) Or Not String.IsNullOrWhiteSpace(category.TrackTitle)) Then
+        If Not String.IsNullOrWhiteSpace(category.ChapterName) AndAlso (Not String.IsNullOrWhiteSpace(category.ArtistName) Or Not String.IsNullOrWhiteSpace(category.TrackTitle)) Then
           Throw New ArgumentException($"Section {section} cannot have both Chapter and Track information.")
         End If
         ' Without a chapter name, a section needs both an artist and a title.
@@ -378,11 +378,11 @@ Namespace Publishing5.Mixcloud
           Dim durationSeconds = audioFile.Duration / 1000
 
           ' Check that the file size would be less than 500MB.
-          Dim bytesPerSecond As Double = 16000
-          ' Size is estimated at 16000 bytes per second. A 1-hour show gives 3600 * 16000 =
-          ' 57,600,000 bytes. The 524,288,000-byte limit is reached at 32,768 seconds, about 9.1
-          ' hours.
-          Dim maxFileSizeBytes As Integer = CInt(durationSeconds * bytesPerSecond)
+          Dim bytesPerSecond As Double = If(Me.AudioFileRequiresConversion, 40000, 16000)
+          ' Size is estimated at 40000 bytes per second (320 kbit/s MP3) when the file will be
+          ' converted, otherwise at 16000 bytes per second. At 40000 bytes per second the
+          ' 524,288,000-byte limit is reached at about 13,107 seconds, about 3.6 hours.
+          Dim maxFileSizeBytes As Long = CLng(durationSeconds * bytesPerSecond)
           If (maxFileSizeBytes > 500 * 1024 * 1024) Then
             Throw New ArgumentException($"The specified audio file would be larger than the maximum supported file size of 500MB after conversion.")
           End If
