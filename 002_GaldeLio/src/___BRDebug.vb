@@ -16,7 +16,7 @@ Friend Class ___BRDebug
 
     Private Shared _IndentLevel As Int64 = 0 ' Declared Int64 so it can be read with Interlocked.Read(_IndentLevel)
     Private Shared _CustomFilePart As String
-    Private Shared _DebugLockObject As Object
+    Private Shared _DebugLockObject As Object = New Object
     Private Shared _DebugEnabled As Boolean = False
     Private Shared _DebugMode As DebugMode = DebugMode.Off
     Private Shared _FilePath As New System.Text.StringBuilder("")
@@ -233,8 +233,7 @@ Friend Class ___BRDebug
             ' <base>\<process>\<assembly>[.<custom>].<yyyyMMdd>.log.
             _FilePath.Append(debugAppName)
 
-            ' Append serialises its writes on this object, which is created only on this enabled
-            ' path.
+            ' Append serialises its writes on this object.
             _DebugLockObject = New Object
 
             Dim tmpStrBuilder As New System.Text.StringBuilder("Startup: Debug initialised ")
@@ -595,7 +594,13 @@ Friend Class ___BRDebug
         Return ReportErrorInternal(ownerWindow, prompt, description, silentMode)
     End Function
     Public Shared Function ReportErrorTopMost(prompt As String, description As String, silentMode As Boolean) As String
-        Return ReportErrorInternal(New Window() With {.Topmost = True}, prompt, description, silentMode)
+        Dim result As String
+        If System.Windows.Application.Current Is Nothing OrElse System.Windows.Application.Current.Dispatcher.CheckAccess() Then
+            result = ReportErrorInternal(New Window() With {.Topmost = True}, prompt, description, silentMode)
+        Else
+            result = System.Windows.Application.Current.Dispatcher.Invoke(Function() ReportErrorInternal(New Window() With {.Topmost = True}, prompt, description, silentMode))
+        End If
+        Return result
     End Function
     Public Shared Function ReportError(prompt As String, description As String, silentMode As Boolean) As String
         Return ReportErrorInternal(Nothing, prompt, description, silentMode)
