@@ -314,11 +314,13 @@ Public Class Log
                                                         message = "Log is stopped"
                                                     Case 2
                                                         newState = StateEnum.Deleted
+                                                        message = "Log does not exist in the database."
                                                 End Select
                                             Else
                                                 ' No Log row means the log is shown as Deleted
                                                 ' whatever the segments said.
                                                 newState = StateEnum.Deleted
+                                                message = "Log does not exist in the database."
                                             End If
                                         End Using
                                     End Using

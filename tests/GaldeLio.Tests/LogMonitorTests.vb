@@ -69,8 +69,8 @@ Public Class LogMonitorTests
     <InlineData(2, Nothing, GaldeLio.Log.StateEnum.LateFile, "The last recorded file was at ")>
     <InlineData(3, Nothing, GaldeLio.Log.StateEnum.Deleted, "Log does not exist in the database.")>
     <InlineData(4, Nothing, GaldeLio.Log.StateEnum.Stopped, "Log is stopped")>
-    <InlineData(5, Nothing, GaldeLio.Log.StateEnum.Deleted, "OK")>
-    <InlineData(6, Nothing, GaldeLio.Log.StateEnum.Deleted, "OK")>
+    <InlineData(5, Nothing, GaldeLio.Log.StateEnum.Deleted, "Log does not exist in the database.")>
+    <InlineData(6, Nothing, GaldeLio.Log.StateEnum.Deleted, "Log does not exist in the database.")>
     <InlineData(7, Nothing, GaldeLio.Log.StateEnum.Ok, "OK")>
     <InlineData(1, "127.0.0.1,1", GaldeLio.Log.StateEnum.Exception, " An exception occurred while attempting to read the Log: ")>
     Public Sub CheckLogTakesTheStateFromSegmentsAndRequestedState(id As Integer, deadServer As String, expected As GaldeLio.Log.StateEnum, message As String)
