@@ -189,8 +189,9 @@ Public Class frmMain
       ' next drive, but if no later drive has that file, bRet stays True and the empty catalogue
       ' stays loaded.
       For Each cDrive In lstDrives
-        catFile = IO.Path.Combine(cDrive.RootDirectory.FullName, "MyriadLoggingCatalogue", "MyriadLogging5DefaultCatalogue.cat")
-        If CheckFileExists(catFile) Then
+        Dim sDriveCatFile As String = IO.Path.Combine(cDrive.RootDirectory.FullName, "MyriadLoggingCatalogue", "MyriadLogging5DefaultCatalogue.cat")
+        If CheckFileExists(sDriveCatFile) Then
+          catFile = sDriveCatFile
           bRet = LoadCatalogue(catFile)
           If bRet Then
             If mCatalogue.Items.Count = 0 Then
@@ -515,7 +516,7 @@ Public Class frmMain
         Else
           InitialiseCatalogueFileWatcher(catalogueDialog.FileName)
           Refresh()
-          Await CheckLogs()
+          If Not mbChecking Then Await CheckLogs()
         End If
       End If
 
@@ -525,6 +526,7 @@ Public Class frmMain
   End Sub
 
   Private Async Function CheckLogs() As Task
+    Dim lstServers As List(Of Server) = ctlDetailView.Controls.OfType(Of Server).ToList
     mbChecking = True
     ' The checks run on a pool thread and touch the UI only through Invoke. Every exception
     ' inside is swallowed, so the status always returns to Ready and mbChecking is always
@@ -540,10 +542,12 @@ Public Class frmMain
 
                        Dim iLogsInError As Integer
                        Dim iTotalLogsInError As Integer = 0
-                       For Each cServer As Server In ctlDetailView.Controls.OfType(Of Server)
+                       For Each cServer As Server In lstServers
                          'Periodically update the status of each Log:
                          iLogsInError = 0
+                         Try
                          Await cServer.CheckLogs()
+                         Invoke(Sub()
                          For Each cItem As Log In cServer.pnlLogs.Controls.OfType(Of Log)
                            ' Stopped and Deleted logs do not count as errors.
                            If Not cItem.State = Log.StateEnum.Ok AndAlso
@@ -556,6 +560,7 @@ Public Class frmMain
                              tLastError = cItem.LogInfo.Log.LogName
                            End If
                          Next
+                                End Sub)
                          ' Invoke waits for the UI thread, so this lambda reads iLogsInError
                          ' before the next server resets it. With BeginInvoke it could see a
                          ' later server's count.
@@ -579,7 +584,11 @@ Public Class frmMain
                                     End If
                                   Next
                                 End Sub)
+                         Catch ex As Exception
+                           Append(String.Format("Failed to check server: {0}", ex.Message), DebugMode.Normal, DebugIndent.None)
+                         End Try
                        Next
+                       Invoke(Sub()
                        If iTotalLogsInError > 0 AndAlso Not Visible Then
                          'Form is hidden.  Show the notification window to notify the user.
                          Dim bFormOpen As Boolean = My.Application.OpenForms.OfType(Of frmNotificationWindow).Count <> 0
@@ -609,6 +618,7 @@ Public Class frmMain
                            Invoke(Sub() cForm.FadeIn())
                          End If
                        End If
+                              End Sub)
                      Catch ex As Exception
                      End Try
                      Invoke(Sub()
