@@ -361,6 +361,7 @@ Public Class Catalogue
                 Write = True
             Catch ex As Exception
                 Write = False
+                Throw
             End Try
 
             Append("Written " & CType(iItem - 1, String) & " items", DebugMode.Normal, DebugIndent.None)
