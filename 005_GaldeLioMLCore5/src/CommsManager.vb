@@ -254,7 +254,7 @@ Public Class CommsManager
 
 	Public Shadows Event RuntimeRecorder_OnHardwareEvents(Sender As Object, e As GenericEventArgs(Of Tuple(Of Date, GaldeLio.HardwareServiceCore5.HardwareEventArgs)))
 	Private Sub mclsRuntimeRecorderServer_OnHardwareEvents(dtDate As Date, e As GaldeLio.HardwareServiceCore5.HardwareEventArgs) Handles mclsServiceRecorderEndpoint.OnHardwareEvents
-		RaiseEvent RuntimeRecorder_OnHardwareEvents(Me, New GenericEventArgs(Of Tuple(Of Date, GaldeLio.HardwareServiceCore5.HardwareEventArgs))(New Tuple(Of Date, GaldeLio.HardwareServiceCore5.HardwareEventArgs)(Now, e)))
+		RaiseEvent RuntimeRecorder_OnHardwareEvents(Me, New GenericEventArgs(Of Tuple(Of Date, GaldeLio.HardwareServiceCore5.HardwareEventArgs))(New Tuple(Of Date, GaldeLio.HardwareServiceCore5.HardwareEventArgs)(dtDate, e)))
 	End Sub
 
 	Public Shadows Event RuntimeRecorder_OnHardwareStates(Sender As Object, e As List(Of CurrentHardwareState))
