@@ -73,7 +73,11 @@ Public Class CryptoAES
 
                                 Using csDecrypt As CryptoStream = New CryptoStream(msDecrypt, decryptor, CryptoStreamMode.Read)
 
-                                    numBytesRead = csDecrypt.Read(bytesRead, 0, bytesRead.Length)
+                                    Dim chunkRead As Integer
+                                    Do
+                                        chunkRead = csDecrypt.Read(bytesRead, numBytesRead, bytesRead.Length - numBytesRead)
+                                        numBytesRead += chunkRead
+                                    Loop While chunkRead > 0
                                     Return Encoding.UTF8.GetString(bytesRead, 0, numBytesRead)
                                 End Using
                             End Using
