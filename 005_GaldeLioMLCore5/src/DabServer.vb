@@ -389,15 +389,14 @@ Public Class DabServer
 
             Catch ex As Exception
                 ' The first error is always logged, because the time since Date.MinValue is well
-                ' over 30 seconds. Later errors are logged at most once every 30 seconds, and the
-                ' loop keeps reading.
+                ' over 30 seconds. A read error ends the connection.
                 If DateDiff(DateInterval.Second, lastNetworkErrorTime, Now) >= 30 Then
                     sText = $"DAB Server: Error reading from stream: {ex.Message}"
                     Append(sText)
                     lastNetworkErrorTime = Now
                 End If
 
-                Continue Do
+                Exit Do
 
             End Try
 
@@ -408,7 +407,7 @@ Public Class DabServer
 
                 sText = $"{RS_DLS_FAIL}{DABEndline}"
                 SendResponse(NetworkStream, sText)
-                Continue Do
+                Exit Do
 
             End If
 
@@ -433,11 +432,15 @@ Public Class DabServer
             ' Reads that hold only whitespace get no reply.
             If sResponseData.Trim().Length = 0 Then Continue Do
 
-            sText = "Received: " & sResponseData
+            If sResponseData.Contains(RS_DLS_SERVICEPASSWORD & " ") Then
+                sText = "Received: ****"
+            Else
+                sText = "Received: " & sResponseData
+            End If
             Append(sText)
 
-            ' These flags are reset once per read, not once per command, so they keep their value
-            ' across all commands received in the same read.
+            ' These flags are reset once per read; bNack and bAck are reset again for each
+            ' command below.
             bNack = False
             bAck = False
             bConnected = True
@@ -466,6 +469,9 @@ Public Class DabServer
                     'empty command is ignored, usually occurs due to a terminating vbCr
                     Continue Do
                 End If
+
+                bNack = False
+                bAck = False
 
                 If StrComp(command, RS_DLS_CLIENT, CompareMethod.Binary) = 0 Then
                     'initiate, client has connected, waiting for us to start negotiations
@@ -709,7 +715,8 @@ Public Class DabServer
                 .Add(New Tuple(Of String, String)($"{RS_DLS_CLIENT}{vbCr}", $"{RS_DLS_SERVER}{vbCr}"))
                 .Add(New Tuple(Of String, String)($"{RS_DLS_VERSION} {DABVersion}{vbCr}", $"{RS_DLS_OK}{vbCr}"))
                 .Add(New Tuple(Of String, String)(
-                    $"{RS_DLS_SERVICENAME} {PassThroughServiceName}{vbCr}" &
+                    $"{RS_DLS_SERVICENAME} {PassThroughServiceName}{vbCr}", $"{RS_DLS_OK}{vbCr}"))
+                .Add(New Tuple(Of String, String)(
                     $"{RS_DLS_SERVICEPASSWORD} {PassThroughServicePassword}{vbCr}", $"{RS_DLS_OK}{vbCr}"))
                 ' The text is encoded as ASCII, so any non-ASCII character is forwarded as '?'.
                 .Add(New Tuple(Of String, String)($"{RS_DLS_SET_DLS} {sText}{vbCr}", $"{RS_DLS_OK}{vbCr}"))
@@ -758,7 +765,7 @@ Public Class DabServer
 
                     End Try
 
-                    sResponse = System.Text.Encoding.ASCII.GetString(bytesReceived).Trim()
+                    sResponse = System.Text.Encoding.ASCII.GetString(bytesReceived).TrimEnd(" "c)
 
                     ' A mismatch is only logged, and the sequence carries on.
                     If sResponse.StartsWith(item.Item2) = False Then
