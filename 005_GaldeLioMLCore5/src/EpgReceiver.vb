@@ -18,6 +18,8 @@ Public Class EpgReceiver
     Public Const DefaultPort As UShort = 10001
     Public Const BufferSize As Integer = 2048
     Private Const MaxBufferSize As Integer = 50000
+    ' Clients are served one at a time, so a silent connection is ended after this long.
+    Private Const ClientIdleTimeout As Integer = 30000
 
     Private Const XmlRootNode As String = "<epg>"
 
@@ -126,6 +128,9 @@ Public Class EpgReceiver
             RaiseEvent Started(Me, EventArgs.Empty)
 
         Catch ex As Exception
+            RemoveHandler mUpdateTimeoutTimer.Elapsed, AddressOf mUpdateTimeoutTimer_Elapsed
+            mServer = Nothing
+            mbActive = False
             AppendException(DebugMode.Normal, ex)
             Throw
         Finally
@@ -216,13 +221,24 @@ Public Class EpgReceiver
                     End If
 
                     Dim Bytes(BufferSize - 1) As Byte
+                    Dim TextDecoder As Decoder = Encoding.Default.GetDecoder()
+                    Dim Chars(Encoding.Default.GetMaxCharCount(BufferSize) - 1) As Char
                     Dim str As String = ""
+                    Dim LastDataTime As Date = Now
                     While mbActive
-                        ' Poll takes microseconds, so 50000 is a 50 ms wait. A sender that pauses
-                        ' longer than that between chunks has its connection ended here.
-                        If Not tcp.Connected OrElse Not tcp.Client.Poll(MaxBufferSize, SelectMode.SelectRead) Then
+                        ' Poll takes microseconds, so 50000 is a 50 ms wait. The wait repeats while
+                        ' the server is active, so a sender may pause between chunks, for up to
+                        ' ClientIdleTimeout ms at a time before the connection is ended.
+                        If Not tcp.Connected Then
                             Exit While
                         End If
+                        If Not tcp.Client.Poll(MaxBufferSize, SelectMode.SelectRead) Then
+                            If (Now - LastDataTime).TotalMilliseconds > ClientIdleTimeout Then
+                                Exit While
+                            End If
+                            Continue While
+                        End If
+                        LastDataTime = Now
 
                         Array.Clear(Bytes, 0, Bytes.Length)
                         Dim Index As Integer = nws.Read(Bytes, 0, Bytes.Length)
@@ -232,7 +248,8 @@ Public Class EpgReceiver
 
                         ' Text is decoded with the system default code page and accumulated across
                         ' reads until the closing tag arrives.
-                        str &= Encoding.Default.GetString(Bytes, 0, Index).Replace(vbNullChar, "")
+                        Dim CharCount As Integer = TextDecoder.GetChars(Bytes, 0, Index, Chars, 0)
+                        str &= New String(Chars, 0, CharCount).Replace(vbNullChar, "")
                         ' The whole accumulated text is parsed, including anything after the
                         ' closing tag. A parse error escapes to the catch below and ends this
                         ' connection.
@@ -450,6 +467,7 @@ Public Class EpgReceiver
     Protected Overridable Sub Dispose(disposing As Boolean)
         If Not Me.disposedValue Then
             If disposing Then
+                [Stop]()
                 mStopEvent?.Dispose()
                 mUpdateTimeoutTimer?.Dispose()
             End If
