@@ -135,7 +135,7 @@ Public Class [Event]
             .Add(New SqlClient.SqlParameter("@SubType", CInt(SubType)))
             .Add(New SqlClient.SqlParameter("@Source", Source))
             .Add(New SqlClient.SqlParameter("@StartTime", StartTimeUTC))
-            .Add(New SqlClient.SqlParameter("@EndTime", EndTimeUTC))
+            .Add(New SqlClient.SqlParameter("@EndTime", If(EndTimeUTC.HasValue, CObj(EndTimeUTC.Value), DBNull.Value)))
           End With
           ' EventId takes the identity of the row just inserted, returned by SCOPE_IDENTITY(), and
           ' WriteEnd later updates that row by it.
