@@ -50,6 +50,8 @@ Public Class FileConverter
     Public Function Convert(ByVal [params] As FileConverterParams) As ConverterReturnCodeEnum
 
         EnterMethod()
+        mStartTime = Now
+        mEndTime = mStartTime
 
         Dim ret As ConverterReturnCodeEnum = ConverterReturnCodeEnum.ConverterError
         Dim converterProc As Process = Nothing
@@ -81,6 +83,7 @@ Public Class FileConverter
                 Case (".OPUS")
                     inFormat = LoggingAudioFormat.FileFormat.OPUS
                 Case Else
+                    ExitMethod(DebugMode.Normal, ConverterReturnCodeEnum.InvalidInFormat.ToString())
                     Return ConverterReturnCodeEnum.InvalidInFormat
             End Select
 
@@ -228,6 +231,7 @@ Public Class FileConverter
 
         Append("Conversion result is " & CInt(ret), DebugMode.Normal, DebugIndent.None)
 
+        mEndTime = Now
         ExitMethod(DebugMode.Normal)
         Return ret
 
