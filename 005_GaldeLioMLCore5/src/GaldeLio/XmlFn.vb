@@ -69,6 +69,8 @@ Public Module XmlFn
                 ' VB conversion rules apply, e.g. "12" gives 12. Text that does not convert throws
                 ' and returns the default.
                 Return CTypeDynamic(Of T)(elem.Value)
+            ElseIf GetType(T) Is GetType(Decimal) OrElse GetType(T) Is GetType(Double) OrElse GetType(T) Is GetType(Single) Then
+                Return DirectCast(Convert.ChangeType(elem.Value, GetType(T), System.Globalization.CultureInfo.InvariantCulture), T)
             Else
                 Return CTypeDynamic(Of T)(elem.Value)
             End If
