@@ -62,11 +62,12 @@ Public Class LogProcessor
         If _IsRunning Then Return False
         EnterMethod2(DebugMode.Normal, "")
         RaiseEvent Message(Me, New LogProcessorEventArgs(_LogInfo.ID, "Processor started"))
-        _IsRunning = True
-        LastError = ""
         ' Reset so that Stop waits until the run has finished.
         _Event.Reset()
         _Cancelled = False
+        _Problems = New Lazy(Of List(Of String))
+        _IsRunning = True
+        LastError = ""
         Run()
         _Event.Set()
         _IsRunning = False
@@ -209,6 +210,8 @@ Public Class LogProcessor
     Private Sub DeleteExpiredFiles()
         ' Zero or less disables deletion of audio directories.
         If _LogInfo.DeleteAfterHours <= 0 Then Exit Sub
+        ' A period longer than the whole calendar range leaves nothing expired.
+        If _LogInfo.DeleteAfterHours >= (DateTime.UtcNow - DateTime.MinValue).TotalHours Then Exit Sub
         EnterMethod2(DebugMode.Normal, "")
         ' The cutoff is in UTC, so directory names are compared as UTC times.
         Dim expiredDate As DateTime = DateTime.UtcNow - TimeSpan.FromHours(_LogInfo.DeleteAfterHours)
@@ -274,6 +277,8 @@ Public Class LogProcessor
             End Using
             Dim transaction As SqlTransaction = Nothing
             Try
+                ' A period longer than the whole calendar range leaves no segment expired.
+                If _LogInfo.DeleteAfterHours >= (DateTime.UtcNow - DateTime.MinValue).TotalHours Then Exit Try
                 Using cmd As SqlCommand = conn.CreateCommand()
                     transaction = conn.BeginTransaction()
                     cmd.Connection = conn
@@ -287,6 +292,9 @@ Public Class LogProcessor
                     transaction.Commit()
                 End Using
             Catch ex As Exception
+                AppendException2(ex)
+                _Problems.Value.Add("Could not delete expired segments : " & ex.Message)
+                RaiseEvent Message(Me, New LogProcessorEventArgs(_LogInfo.ID, "Failed to delete expired segments : " & ex.Message))
                 If transaction IsNot Nothing Then
                     transaction.Rollback()
                 End If
@@ -513,6 +521,8 @@ Public Class LogProcessor
                 jobStream.Flush(True)
             End Using
         Catch ex As Exception
+            _Problems.Value.Add("Could not write job file " & fileName & " : " & ex.Message)
+            Append2(DebugMode.Info, "Error writing job file " & fileName & ":" & ex.Message)
             Return False
         End Try
         Dim errorMessage = ""
@@ -525,6 +535,8 @@ Public Class LogProcessor
             Try
                 converterProcess.Start()
             Catch ex As Exception
+                _Problems.Value.Add("Could not start converter " & ConverterPath & " : " & ex.Message)
+                Append2(DebugMode.Info, "Error starting converter " & ConverterPath & ":" & ex.Message)
                 Return False
             End Try
             If converterProcess.WaitForExit(_converterTimeout) Then
@@ -680,8 +692,13 @@ Public Class LogProcessor
                         ' This uses minute boundaries, as DateDiff does. A file last written at
                         ' 10:00:59 qualifies at 10:10:00, about 9 minutes later.
                         If DateDiff(DateInterval.Minute, fi.LastWriteTime, Now) >= 10 Then
-                            ' One failed delete ends the whole cleanup through the outer Catch.
-                            IO.File.Delete(tmpFile)
+                            ' A failed delete is recorded and the cleanup moves on.
+                            Try
+                                IO.File.Delete(tmpFile)
+                            Catch ex As Exception
+                                _Problems.Value.Add("Could not delete temporary file " & tmpFile & " : " & ex.Message)
+                                Append("Error deleting temp file " & tmpFile & ": " & ex.Message, DebugMode.Normal, DebugIndent.None)
+                            End Try
                             Threading.Thread.Sleep(10)
                         End If
                     Next
