@@ -152,7 +152,7 @@ Imports System.Runtime.Serialization.Formatters.Binary
         str = str.Replace(vbNullChar, "").Trim
 
         'Check for minimum length of message
-        If str.Length <= 5 Then Return Nothing
+        If str.Length < 10 Then Return Nothing
 
         'Check call is intended for this product
         If str.Substring(0, 5).ToUpper <> "BRML5".ToUpper Then Return Nothing
