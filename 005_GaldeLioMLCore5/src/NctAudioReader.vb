@@ -142,7 +142,11 @@ Public Class NctAudioReader
             ' On success the return value is the number of shorts in arrSamples. On an exception
             ' it is -1 and arrSamples is left unchanged.
             iStatus = arrSamples.Length
-            channelsOut = mFile.nChannels
+            If mUseAudioCompress Then
+                channelsOut = CInt(PSqAUDIOFILE2Lib.ChannelsConstants.STEREO)
+            Else
+                channelsOut = mFile.nChannels
+            End If
         Catch ex As Exception
             'Trap but take no action
         End Try
