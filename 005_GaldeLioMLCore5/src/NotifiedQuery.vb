@@ -290,7 +290,9 @@ Public Class NotifiedQuery
             InitNotification()
 
         Catch ex As Exception
+            mbStarted = False
             ExitMethod(ex.Message)
+            Throw
         End Try
         ExitMethod()
     End Sub
@@ -319,9 +321,8 @@ Public Class NotifiedQuery
                 SqlConn.Open()
 
                 Using SqlCmd As New SqlCommand(CommandText, SqlConn)
-                    ' If Params is Nothing, this throws. The exception is logged and no dependency
-                    ' is registered.
-                    If Not sqlParameters Is Nothing AndAlso sqlParameters.Params.Count > 0 Then
+                    ' If Params is Nothing, no parameters are added.
+                    If Not sqlParameters Is Nothing AndAlso sqlParameters.Params IsNot Nothing AndAlso sqlParameters.Params.Count > 0 Then
                         For Each prm As NotificationParameter In sqlParameters.Params
                             SqlCmd.Parameters.AddWithValue(prm.ParameterName, prm.Value)
                         Next
