@@ -85,11 +85,14 @@ Public Class NowPlayingServer
             mListenThread.Name = "NowPlaying listen thread"
             mServer.Start()
             mListenThread.Start()
-            ' Started is raised on the caller's thread. DataReceived is raised on the listen
+            ' Started is raised on the caller's thread. DataReceived is raised on a thread pool
             ' thread, so Windows Forms handlers must marshal to the UI thread.
             RaiseEvent Started(Me, EventArgs.Empty)
         Catch ex As Exception
             ___BRDebug.AppendException(DebugMode.Normal, ex)
+            mbActive = False
+            If mServer IsNot Nothing Then mServer.Stop()
+            mServer = Nothing
             Throw
         Finally
             ___BRDebug.ExitMethod()
@@ -120,10 +123,10 @@ Public Class NowPlayingServer
         Try
             While mbActive
                 Try
-                    ' Connections are handled one at a time on this thread. Accept errors,
+                    ' Each connection is handled on a thread pool thread. Accept errors,
                     ' including those caused by Stop, are swallowed.
                     Dim client = mServer.AcceptTcpClient()
-                    OnClientConnection(client)
+                    ThreadPool.QueueUserWorkItem(Sub(state) OnClientConnection(DirectCast(state, TcpClient)), client)
                 Catch ex As InvalidOperationException
                 Catch ex As SocketException
                 End Try
@@ -157,11 +160,9 @@ Public Class NowPlayingServer
                 End If
                 Using netStream As NetworkStream = client.GetStream()
                     len = netStream.Read(buffer, 0, buffer.Length)
-                    Dim data As String = Encoding.Default.GetString(buffer)
-                    ' Keeps the first len characters and drops the zero padding. For example, 30
-                    ' bytes received leave 30 of the 2048 characters. An empty read gives "",
-                    ' which matches neither format and is ignored.
-                    data = data.Substring(0, len)
+                    ' Decodes only the len bytes received, so the zero padding is dropped. An
+                    ' empty read gives "", which matches neither format and is ignored.
+                    Dim data As String = Encoding.Default.GetString(buffer, 0, len)
                     ___BRDebug.Append("Nowplaying server: received data: " & data)
 
                     ' Must begin exactly with this tag, with no XML declaration, leading
@@ -175,7 +176,7 @@ Public Class NowPlayingServer
                             If nowPlaying IsNot Nothing AndAlso nowPlaying.Name = "nowPlaying" Then
                                 ' Unknown elements are ignored. A repeated element keeps its last
                                 ' value.
-                                For Each item As XElement In nowPlaying.Nodes()
+                                For Each item As XElement In nowPlaying.Elements()
                                     Select Case item.Name
                                         Case "description"
                                             description = WebUtility.HtmlDecode(item.Value.Trim())
@@ -248,6 +249,7 @@ Public Class NowPlayingServer
     Protected Overridable Sub Dispose(disposing As Boolean)
         If Not disposedValue Then
             If disposing Then
+                [Stop]()
                 mStopEvent.Dispose()
             End If
         End If
