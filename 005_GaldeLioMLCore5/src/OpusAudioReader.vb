@@ -162,8 +162,10 @@ Public Class OpusAudioReader
             End If
 
         Catch ex As Exception
-            'Trap but take no action
+            'Trap, log and return no samples
             Append("Error reading Opus file " & mFilepath & " : " & ex.Message, DebugMode.Normal, DebugIndent.None)
+            ReDim arrSamples(-1)
+            actualOutputLength = 0
         End Try
 
         ' For mono input this is the doubled length of the widened array. For example, 48000 mono
