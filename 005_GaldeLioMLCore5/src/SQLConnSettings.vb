@@ -94,10 +94,10 @@ Public Class SQLConnSettings
         ' still takes the current-style branch below.
         If lngEnabled = -1 Then
             'If the SQLConnection key is missing, revert to the old-style connection string from the registry
-            Dim strAdvanced = CStr(objReg.GetValue(RegKey & "\SQLServerConnect", ""))
+            Dim strAdvanced = CStr(objReg.GetValue("SQLServerConnect", ""))
             ' SQLServerConnection wins over SQLServerConnect; the setter derives every other
             ' setting, including SQLEnabled, from this string.
-            AdvancedSettingsString = CStr(objReg.GetValue(RegKey & "\SQLServerConnection", strAdvanced))
+            AdvancedSettingsString = CStr(objReg.GetValue("SQLServerConnection", strAdvanced))
         Else
             'Read all current-style settings from the registry into this object/class
             SQLEnabled = lngEnabled
@@ -182,7 +182,9 @@ Public Class SQLConnSettings
             End If
 
             'Save the SQLConnection settings
+            Dim objParentKey As RegistryKey = objReg
             objReg = objReg.CreateSubKey("SQLConnection", RegistryKeyPermissionCheck.ReadWriteSubTree)
+            objParentKey.Close()
             objReg.SetValue("SQLEnabled", SQLEnabled, RegistryValueKind.DWord)
             objReg.SetValue("SettingsMode", SettingsMode, RegistryValueKind.DWord)
             objReg.SetValue("ServerNameInstance", ServerNameInstance, RegistryValueKind.String)
