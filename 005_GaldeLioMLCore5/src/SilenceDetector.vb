@@ -55,8 +55,11 @@ Public Class SilenceDetector
     Private mTimerAbove As System.Timers.Timer
     Private mTimerBelow As System.Timers.Timer
 
-    Private mSilenceStartedImageBufferTime As TimeSpan
-    Private mSilenceEndedImageBufferTime As TimeSpan
+    Private mSilenceStartedImageBufferTime As TimeSpan = TimeSpan.FromSeconds(IMG_PRE_SILENCE_BUFFER) + _StartTrigger
+    Private mSilenceEndedImageBufferTime As TimeSpan = TimeSpan.FromSeconds(1) + _StartTrigger + _EndTrigger
+
+    Private ReadOnly mPeakLock As New Object
+    Private ReadOnly mStateLock As New Object
 
     Private ReadOnly _LogId As Integer
 
@@ -87,6 +90,7 @@ Public Class SilenceDetector
 
         _LogId = LogId
         _ConnectionString = connStr
+        TheLog = Log
 
         mTimerAbove = New Timers.Timer
         mTimerAbove.AutoReset = False
@@ -101,8 +105,8 @@ Public Class SilenceDetector
         End Get
         Set(value As TimeSpan)
             _StartTrigger = value
-            ' The image buffer windows are computed only in the trigger setters. Until both
-            ' setters run they stay zero, and trimming keeps only samples at the newest timestamp.
+            ' The image buffer windows start from the default triggers and are recomputed in the
+            ' trigger setters.
             ' Example: a 2 s start trigger gives 10 + 2 = 12 s of history.
             mSilenceStartedImageBufferTime = TimeSpan.FromSeconds(IMG_PRE_SILENCE_BUFFER) + value
         End Set
@@ -124,6 +128,7 @@ Public Class SilenceDetector
     Public Sub Start()
         ' Intervals are read here, so set the trigger properties before calling Start. Each call
         ' adds another Elapsed handler.
+        Enabled = True
         mTimerAbove.Interval = SilenceEndTrigger.TotalMilliseconds
         AddHandler mTimerAbove.Elapsed, AddressOf AboveThreshold
         mTimerBelow.Interval = SilenceStartTrigger.TotalMilliseconds
@@ -135,11 +140,15 @@ Public Class SilenceDetector
     ''' thread-pool thread, not the caller of SetPeakValues.
     ''' </summary>
     Private Sub BelowThreshold(sender As Object, e As System.Timers.ElapsedEventArgs)
-        IsSilent = True
+        SyncLock mStateLock
+            IsSilent = True
+        End SyncLock
     End Sub
 
     Private Sub AboveThreshold(sender As Object, e As System.Timers.ElapsedEventArgs)
-        IsSilent = False
+        SyncLock mStateLock
+            IsSilent = False
+        End SyncLock
     End Sub
 
     Public Sub [Stop]()
@@ -190,6 +199,7 @@ Public Class SilenceDetector
             If GenerateImage Then
                 Dim pvItem As New PeakEvent(fLeft, fRight, timestampUtc)
 
+                SyncLock mPeakLock
                 mStartPeakValues.Add(pvItem)
                 mEndPeakValues.Add(pvItem)
 
@@ -204,6 +214,7 @@ Public Class SilenceDetector
                     If mEndPeakValues(0).TimeUtc >= (timestampUtc - mSilenceEndedImageBufferTime) Then Exit While
                     mEndPeakValues.RemoveAt(0)
                 End While
+                End SyncLock
             End If
         End If
     End Sub
@@ -242,7 +253,10 @@ Public Class SilenceDetector
         Try
             ' Take a snapshot because SetPeakValues can keep adding to the list on another thread
             ' while the image is drawn.
-            Dim pvClone = mStartPeakValues.ToArray.ToList 'Get a cloned copy of events incase incoming stream is active.
+            Dim pvClone As List(Of PeakEvent)
+            SyncLock mPeakLock
+                pvClone = mStartPeakValues.ToArray.ToList 'Get a cloned copy of events incase incoming stream is active.
+            End SyncLock
             mStartImage = CreateBaseImage(pvClone) 'The bitmap only contains the base image for our silence event.
 
             If mStartImage IsNot Nothing Then
@@ -327,7 +341,10 @@ Public Class SilenceDetector
         If mEndImage IsNot Nothing Then mEndImage.Dispose()
 
         Try
-            Dim pvClone = mEndPeakValues.ToArray.ToList
+            Dim pvClone As List(Of PeakEvent)
+            SyncLock mPeakLock
+                pvClone = mEndPeakValues.ToArray.ToList
+            End SyncLock
             mEndImage = CreateBaseImage(pvClone)
 
             If mEndImage IsNot Nothing Then
@@ -464,9 +481,9 @@ Public Class SilenceDetector
                 ' check drops the point.
                 algPercent = (algTime - startTime).Ticks / (endTime - startTime).Ticks
                 If algPercent >= 0 AndAlso algPercent <= 1 Then
-                    ' The 500 here and the 130 and 510 border values match the plot area only at
-                    ' the default 520 × 150 size.
-                    algXpos = CInt(GRAPH_LEFT_MARGIN + (500 * algPercent))
+                    ' The 130 and 510 border values match the plot area only at the default
+                    ' 520 × 150 size.
+                    algXpos = CInt(GRAPH_LEFT_MARGIN + ((ImageWidth - GRAPH_LEFT_MARGIN - GRAPH_RIGHT_MARGIN) * algPercent))
                     mainPoints.Add(New Point(algXpos, CInt(algValue)))
                 End If
             Next
