@@ -781,7 +781,7 @@ Public Class Stream
                                 Case 1 To 3, LoggingAudioFormat.FileFormat.OPUS
                                     'Correct format, do nothing
                                 Case Else
-                                    Me.PreviewFormat = LoggingAudioFormat.Default
+                                    Me.PreviewFormat = LoggingAudioFormat.DefaultPreviewFormat
                             End Select
                         End If
 
@@ -975,21 +975,19 @@ Public Class Stream
             Return True
         End If
         For Each hwConLive As Connection In streamNow.Hardware.Connections
+            Dim bFound As Boolean = False
             For Each hwConNew As Connection In NewStream.Hardware.Connections
-                If hwConLive.Server.Address <> hwConNew.Server.Address Then
-                    bResult = True
-                    Exit For
-                End If
-                If hwConLive.Server.Port <> hwConNew.Server.Port Then
-                    bResult = True
-                    Exit For
-                End If
-                If hwConLive.Server.Reference <> hwConNew.Server.Reference Then
-                    bResult = True
+                If hwConLive.Server.Address = hwConNew.Server.Address AndAlso
+                    hwConLive.Server.Port = hwConNew.Server.Port AndAlso
+                    hwConLive.Server.Reference = hwConNew.Server.Reference Then
+                    bFound = True
                     Exit For
                 End If
             Next
-            If bResult Then Exit For
+            If Not bFound Then
+                bResult = True
+                Exit For
+            End If
         Next
 
         Return bResult
