@@ -23,7 +23,7 @@ Public Class WMIHelper
             _searcher = Add(New ManagementObjectSearcher())
         End If
         _searcher.Query = New ObjectQuery(query)
-        Return EnumerateCollection(_searcher.Get())
+        Return EnumerateCollection(Add(_searcher.Get()))
     End Function
 
 #Region "IDisposable Support"
