@@ -187,8 +187,10 @@ Public Class NAudioPlayer
                 ' the call throws, is still applied by Open and by unmuting.
                 If Not value = mAppVolume Then
                     mAppVolume = value
-                    _audioStreamVolume.SetChannelVolume(0, value)
-                    _audioStreamVolume.SetChannelVolume(1, value)
+                    If Not mIsMuted Then
+                        _audioStreamVolume.SetChannelVolume(0, value)
+                        _audioStreamVolume.SetChannelVolume(1, value)
+                    End If
                 End If
             Catch ex As Exception
                 'On MasterDisplay we are demons and don't want a volume
@@ -311,9 +313,12 @@ Public Class NAudioPlayer
             End Using
         Catch ex As Exception
             AppendException(DebugMode.Normal, ex)
+            lngReturnCode = IPlaybackEngine.EngineReturnCodeEnum.InternalException
         End Try
 
-        CueNext()
+        If lngReturnCode = IPlaybackEngine.EngineReturnCodeEnum.OK Then
+            lngReturnCode = CueNext()
+        End If
         ExitMethod2(DebugMode.Normal, lngReturnCode.ToString(), PROCEDURE_NAME)
 
         Return lngReturnCode
@@ -440,13 +445,17 @@ Public Class NAudioPlayer
                                     'this file fails to load so try next file
                                     'We want anything that is marked as cued greater than this file
                                     fEndOfBuffer = False
-                                    ' A failed file is skipped. While the first item is still
-                                    ' being sought, the next pass asks for ID + 1; otherwise it
-                                    ' asks for a segment starting after this one. The loop ends
+                                    ' A failed file is skipped. The next pass asks for a segment
+                                    ' starting after this one. The loop ends
                                     ' only when a file opens, no row remains or an exception
                                     ' occurs.
                                     cuedId += 1
-                                    mLastCuedStartTime = .StartTimeUTC
+                                    ' The first item's start was moved on by its offset: the
+                                    ' segment's own start is looked after, and no offset is
+                                    ' carried over to the next segment.
+                                    mLastCuedStartTime = If(fIsFirst, .StartTimeUTC - .FileOffset, .StartTimeUTC)
+                                    .FileOffset = TimeSpan.Zero
+                                    fIsFirst = False
                                 End If
                             End With
                         End Using
@@ -747,7 +756,9 @@ Public Class NAudioPlayer
         ' closed. After 2 seconds Stop goes on regardless.
         mPlayEvent.WaitOne(2000)
 
-        mBuffers.Clear()
+        SyncLock mBuffers
+            mBuffers.Clear()
+        End SyncLock
         _naudioProvider.ClearBuffer()
 
         mReader?.CloseFile()
@@ -778,7 +789,10 @@ Public Class NAudioPlayer
         Try
             ' Peek rather than Dequeue, so a block that cannot be written yet is kept. Peek throws
             ' on an empty queue, and the catch below turns that into a tick with nothing written.
-            Dim shBufferData As Int16() = mBuffers.Peek	'Get buffer of data To copy into device
+            Dim shBufferData As Int16()
+            SyncLock mBuffers
+                shBufferData = mBuffers.Peek	'Get buffer of data To copy into device
+            End SyncLock
 
             If shBufferData IsNot Nothing Then
                 ' Blocks hold interleaved stereo Int16 values, so the frame count is half the
@@ -791,7 +805,9 @@ Public Class NAudioPlayer
                     ' frame as the format in Open declares.
                     Marshal.Copy(shBufferData, 0, buffer, shBufferData.Length)	'Copy into device
                     _audioRenderClient.ReleaseBuffer(CInt(shBufferData.Length / 2), AudioClientBufferFlags.None)	'Release our buffer so it can play
-                    mBuffers.Dequeue()	'Remove from buffer queue
+                    SyncLock mBuffers
+                        mBuffers.Dequeue()	'Remove from buffer queue
+                    End SyncLock
                 End If
             End If
         Catch ex As Exception
@@ -896,9 +912,13 @@ Public Class NAudioPlayer
             If TypeOf mReader Is OpusAudioReader Then
                 Dim newArray As Int16() = New Int16(intReadCount - 1) {}
                 Buffer.BlockCopy(readData, 0, newArray, 0, intReadCount * 2)
-                mBuffers.Enqueue(newArray)
+                SyncLock mBuffers
+                    mBuffers.Enqueue(newArray)
+                End SyncLock
             Else
-                mBuffers.Enqueue(readData)
+                SyncLock mBuffers
+                    mBuffers.Enqueue(readData)
+                End SyncLock
             End If
 
         End If
