@@ -58,12 +58,12 @@ Public Class PlaybackSelection
         If Not _EndTime.Equals(NullSelectionTime) AndAlso _EndTime > MaxEndTime Then _EndTime = MaxEndTime
         ' This also runs when start is unset. Setting only the end to 5:00 gives 0:00 + 3:15 =
         ' 3:15.
-        If Not _EndTime.Equals(NullSelectionTime) AndAlso _EndTime - _StartTime > MaxLength Then
+        If Not _EndTime.Equals(NullSelectionTime) AndAlso (_EndTime - _StartTime).Duration() > MaxLength Then
             Select Case _LastTimeChanged
                 Case LastTimeChangedEnum.StartTime
-                    _StartTime = _EndTime - MaxLength
+                    If _StartTime > _EndTime Then _StartTime = _EndTime + MaxLength Else _StartTime = _EndTime - MaxLength
                 Case LastTimeChangedEnum.EndTime
-                    _EndTime = _StartTime + MaxLength
+                    If _EndTime < _StartTime Then _EndTime = _StartTime - MaxLength Else _EndTime = _StartTime + MaxLength
             End Select
 
         End If
