@@ -416,10 +416,10 @@ Partial Public Class UIViewModel
                 GetDatesFromSearchType(dateSearchType, startDateUtc, endDateUtc)
             End If
 
-            ' The window wraps past midnight only when it ends strictly after 24:00. For example,
-            ' 23:00 plus 2h gives 25:00, so it wraps; 22:00 plus 2h ends exactly at 24:00 and does
-            ' not.
-            Dim spansMidnight As Boolean = (startTime + length) > TimeSpan.FromHours(24.0#)
+            ' The window wraps past midnight when it ends at or after 24:00. For example,
+            ' 23:00 plus 2h gives 25:00, so it wraps; 22:00 plus 2h ends exactly at 24:00 and
+            ' wraps too.
+            Dim spansMidnight As Boolean = (startTime + length) >= TimeSpan.FromHours(24.0#)
 
             Using cn As New SqlClient.SqlConnection(Me.CurrentLog.SQLConnection)
                 cn.Open()
@@ -462,8 +462,8 @@ Partial Public Class UIViewModel
                         ' Both alternatives share one parenthesis, opened here and closed at the
                         ' end of the next line, so the OR cannot bypass the date, log, type and
                         ' source filters.
-                        sql &= " AND (CAST([StartTime] AS TIME) <= CAST('" & endDateUtc.ToString("HH:mm:ss.fffffff") & "' AS TIME) AND CAST([EndTime] AS TIME) >= CAST('" & startTime.ToString("hh\:mm\:ss") & "' AS TIME)"
-                        sql &= " OR CAST([StartTime] AS TIME) <= CAST('" & startTime.Add(length).ToString("hh\:mm\:ss") & "' AS TIME) AND CAST([EndTime] AS TIME) >= CAST('" & startDateUtc.ToString("HH:mm:ss.fffffff") & "' AS TIME))"
+                        sql &= " AND (CAST([StartTime] AS TIME) <= CAST('23:59:59.9999999' AS TIME) AND CAST([EndTime] AS TIME) >= CAST('" & startTime.ToString("hh\:mm\:ss") & "' AS TIME)"
+                        sql &= " OR CAST([StartTime] AS TIME) <= CAST('" & startTime.Add(length).ToString("hh\:mm\:ss") & "' AS TIME) AND CAST([EndTime] AS TIME) >= CAST('00:00:00' AS TIME))"
                     Else
                         ' The "hh" format gives only the hours part of a TimeSpan, excluding days.
                         ' A 25:00 end would be written as 01:00:00, which is why a wrapping window
@@ -492,7 +492,12 @@ Partial Public Class UIViewModel
                                           ToFixedFormat(startDateUtc, DateFormatEnum.dfYYYYMMDDHHMMSSFFF),
                                           "') 
                                   AND LogId = ", CurrentLog.DatabaseID).Value
-                    sql &= " AND (CAST([StartTime] AS TIME) <= CAST('" & startTime.Add(length).ToString("hh\:mm\:ss") & "' AS TIME) AND CAST([EndTime] AS TIME) >= CAST('" & startTime.ToString("hh\:mm\:ss") & "' AS TIME))"
+                    If spansMidnight Then
+                        sql &= " AND (CAST([StartTime] AS TIME) <= CAST('23:59:59.9999999' AS TIME) AND CAST([EndTime] AS TIME) >= CAST('" & startTime.ToString("hh\:mm\:ss") & "' AS TIME)"
+                        sql &= " OR CAST([StartTime] AS TIME) <= CAST('" & startTime.Add(length).ToString("hh\:mm\:ss") & "' AS TIME) AND CAST([EndTime] AS TIME) >= CAST('00:00:00' AS TIME))"
+                    Else
+                        sql &= " AND (CAST([StartTime] AS TIME) <= CAST('" & startTime.Add(length).ToString("hh\:mm\:ss") & "' AS TIME) AND CAST([EndTime] AS TIME) >= CAST('" & startTime.ToString("hh\:mm\:ss") & "' AS TIME))"
+                    End If
                 End If
 
                 ' When all seven days are selected, no weekday filter is added.
@@ -575,7 +580,7 @@ Partial Public Class UIViewModel
                     If dr.Read Then
                         ' The result is True only when that segment starts inside the two-day span
                         ' the view covers. With no matching row, or on any error, it stays False.
-                        If Date.Compare(CDate(dr("StartTime")), mCurrentDay) >= 0 AndAlso Date.Compare(CDate(dr("StartTime")), mCurrentDay.AddDays(2)) <= 0 Then
+                        If Date.Compare(CDate(dr("StartTime")), mCurrentDay.ToUniversalTime) >= 0 AndAlso Date.Compare(CDate(dr("StartTime")), mCurrentDay.AddDays(2).ToUniversalTime) <= 0 Then
                             retVal = True
                         End If
                     End If
