@@ -656,7 +656,9 @@ Partial Public Class UIViewModel
         ' PlayState is left as it was.
         If Not CanAccessCurrentLogDirectory() Then
             ' A new topmost form is the owner so the box appears above other windows.
-            Windows.Forms.MessageBox.Show(New Windows.Forms.Form With {.TopMost = True}, String.Format("Myriad Logging Playback could not connect to the Audio folder of the log '{0}':{1}{1}{2}{1}{1}Audio playback will not be available until this folder can be accessed.  The root path may not have been set in Myriad Logging Recorder Options, or it may not have been shared.", mCurrentLog.LogName, Environment.NewLine, mCurrentLog.LogRootDirectory), My.Application.Info.Title, Windows.Forms.MessageBoxButtons.OK, Windows.Forms.MessageBoxIcon.Exclamation)
+            Using ownerForm As New Windows.Forms.Form With {.TopMost = True}
+                Windows.Forms.MessageBox.Show(ownerForm, String.Format("Myriad Logging Playback could not connect to the Audio folder of the log '{0}':{1}{1}{2}{1}{1}Audio playback will not be available until this folder can be accessed.  The root path may not have been set in Myriad Logging Recorder Options, or it may not have been shared.", mCurrentLog.LogName, Environment.NewLine, mCurrentLog.LogRootDirectory), My.Application.Info.Title, Windows.Forms.MessageBoxButtons.OK, Windows.Forms.MessageBoxIcon.Exclamation)
+            End Using
             Append("Could not access the Audio folder (" & mCurrentLog.LogRootDirectory & ") of Log " & mCurrentLog.LogName, DebugMode.Normal, DebugIndent.None)
             Return 1                                                        ' 1 could become an enum, but for now at least it is documented here.
         End If
@@ -679,7 +681,9 @@ Partial Public Class UIViewModel
         PlayState = If(iStatus = IPlaybackEngine.EngineReturnCodeEnum.OK, PlayStateEnum.Playing, PlayStateEnum.Stopped)
 
         If Not String.IsNullOrWhiteSpace(sMessage) Then
-            Windows.Forms.MessageBox.Show(New Windows.Forms.Form With {.TopMost = True}, sMessage, My.Application.Info.Title, Windows.Forms.MessageBoxButtons.OK, Windows.Forms.MessageBoxIcon.Warning)
+            Using ownerForm As New Windows.Forms.Form With {.TopMost = True}
+                Windows.Forms.MessageBox.Show(ownerForm, sMessage, My.Application.Info.Title, Windows.Forms.MessageBoxButtons.OK, Windows.Forms.MessageBoxIcon.Warning)
+            End Using
         End If
 
         ExitMethod2(DebugMode.Normal, iStatus.ToString, Proc)
@@ -778,6 +782,11 @@ Partial Public Class UIViewModel
         End Get
     End Property
 
+    ''' <summary>
+    ''' The log (connection and ID) whose hardware subs mHardwareSubsDT holds.
+    ''' </summary>
+    Private mHardwareSubsLog As String
+
     Public Function GetHardwareSubs(ByRef conn As SqlClient.SqlConnection) As DataTable
         '------------------------------------------------------------------------------------------------------------------------------------------
 
@@ -798,14 +807,20 @@ Partial Public Class UIViewModel
             End Using
 
         Catch ex As Exception
+            AppendException(DebugMode.Normal, ex)
+            dt.Dispose()
+            ' The cached table is kept only when it holds this log's lines; another log's are dropped.
+            If mHardwareSubsLog = CurrentLog.SQLConnection & "|" & CurrentLog.DatabaseID Then Return HardwareSubs
+            dt = New DataTable
         End Try
 
-        ' Errors above are swallowed, so an empty or partly loaded table can replace the
-        ' cached one; the old table is disposed and the returned table is the cache itself.
+        ' On an error above the cached table of this log is kept and returned; otherwise the old
+        ' table is disposed and the returned table is the cache itself.
         If mHardwareSubsDT IsNot Nothing Then
             mHardwareSubsDT.Dispose()
         End If
         mHardwareSubsDT = dt                                                ' This is our own reference to the defaulted (never null) object.
+        mHardwareSubsLog = CurrentLog.SQLConnection & "|" & CurrentLog.DatabaseID
 
         Return dt
         '------------------------------------------------------------------------------------------------------------------------------------------            
