@@ -366,7 +366,7 @@ Partial Public Class UIViewModel
 
     Public ReadOnly Property PeakLeft As Single
         Get
-            Return mPlayer.PeakLeft * 32767.0F
+            Return mPlayer.PeakLeft
         End Get
     End Property
 
@@ -575,8 +575,8 @@ Partial Public Class UIViewModel
             Return mCurrentLog.Type.ToString
         End Get
         Set(value As String)
-            If value = CInt(mCurrentLog.Type) Then Exit Property
-            mCurrentLog.Type = value
+            If value = mCurrentLog.Type.ToString Then Exit Property
+            mCurrentLog.Type = [Enum].Parse(mCurrentLog.Type.GetType(), value)
             OnPropertyChanged("LogType")
         End Set
     End Property
