@@ -312,9 +312,11 @@ Partial Public Class UIViewModel
         Set(value As PlayStateEnum)
             If Not value = _PlayState Then
                 _PlayState = value
-                ' Only IsPlaying is announced here. CanPlay and CanStop are recomputed from
+                ' IsPlaying, CanPlay and CanStop are announced here. CanPlay and CanStop are recomputed from
                 ' PlayState whenever they are read.
                 OnPropertyChanged("IsPlaying")
+                OnPropertyChanged("CanPlay")
+                OnPropertyChanged("CanStop")
             End If
         End Set
     End Property
@@ -338,11 +340,11 @@ Partial Public Class UIViewModel
 
 
         ' The owner form is TopMost so the message box opens above other windows.
-        Dim form As New System.Windows.Forms.Form() With {
+        Using form As New System.Windows.Forms.Form() With {
             .TopMost = True
         }
-
-        System.Windows.Forms.MessageBox.Show(form, $"The directory {mCurrentLog.LogRootDirectory} could not be found.", My.Application.Info.Title, System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Exclamation)
+            System.Windows.Forms.MessageBox.Show(form, $"The directory {mCurrentLog.LogRootDirectory} could not be found.", My.Application.Info.Title, System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Exclamation)
+        End Using
 
     End Sub
 
