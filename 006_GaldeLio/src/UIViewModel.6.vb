@@ -17,8 +17,8 @@ Partial Public Class UIViewModel
 
         BRDebug.EnterMethod2(DebugMode.Normal, "")
 
-        ' Answering No leaves the open log and the Compilation items untouched and still returns
-        ' True, so the caller cannot tell the load was declined.
+        ' Answering No leaves the open log and the Compilation items untouched and returns
+        ' False, so the caller can tell the load was declined.
         If CompilationHasItems Then
             Dim userResponse As MsgBoxResult
             userResponse = MsgBox($"The current Compilation list is not empty.{Environment.NewLine}{Environment.NewLine}Do you want to discard the current Compilation items ?", MsgBoxStyle.YesNo + MsgBoxStyle.Question, My.Application.Info.Title)
@@ -26,7 +26,7 @@ Partial Public Class UIViewModel
                 Case MsgBoxResult.Yes
                     ' Continue
                 Case MsgBoxResult.No
-                    Return True
+                    Return False
             End Select
         End If
 
@@ -232,6 +232,10 @@ skipGetLogName:
             _LastError = ex.Message
             BRDebug.AppendException(DebugMode.Normal, ex)
             mCurrentLog = Nothing
+            IsLogOpen = False
+            LogPropertiesCommand.RaiseCanExecuteChanged()
+            PlayPauseCommand.RaiseCanExecuteChanged()
+            RefreshCommand.RaiseCanExecuteChanged()
             result = False
         End Try
 
