@@ -88,10 +88,9 @@ Partial Public Class UIViewModel
                                  Dim sError As String = ""
                                  Using SQLConn As New System.Data.SqlClient.SqlConnection(connectionStr)
                                      If QuickOpen(SQLConn, 5000, sError) Then
-                                         ' The WHERE on LogSettings drops logs without a
-                                         ' General.Description row despite the LEFT JOIN; deleted
-                                         ' logs are excluded too.
-                                         Dim sm3 As String = "SELECT [Log].[ID],[Log].[Name],[LogSettings].[Value] AS [Description] FROM [Log] LEFT JOIN [LogSettings] ON [Log].[ID]  = [logSettings].[LogID] WHERE [LogSettings].[Name] = 'General.Description' AND [RequestedState] <> " & LogProgramStateEnum.lpsDeleted & " ORDER BY [Name]"
+                                         ' Logs without a General.Description row are kept with an
+                                         ' empty description; deleted logs are excluded.
+                                         Dim sm3 As String = "SELECT [Log].[ID],[Log].[Name],ISNULL([LogSettings].[Value],'') AS [Description] FROM [Log] LEFT JOIN [LogSettings] ON [Log].[ID]  = [logSettings].[LogID] AND [LogSettings].[Name] = 'General.Description' WHERE [RequestedState] <> " & LogProgramStateEnum.lpsDeleted & " ORDER BY [Name]"
                                          Using cmd3 As New SqlCommand(sm3, SQLConn)
                                              Using dt As New DataTable
                                                  dt.Load(cmd3.ExecuteReader)
@@ -105,7 +104,9 @@ Partial Public Class UIViewModel
                                          If sError.Length Then sMsg &= Environment.NewLine & sError
                                          ' A new topmost Form owns the box so it shows above other
                                          ' windows although raised from the background task.
-                                         MessageBox.Show(New Form With {.TopMost = True}, sMsg, My.Application.Info.Title, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                                         Using owner As New Form With {.TopMost = True}
+                                             MessageBox.Show(owner, sMsg, My.Application.Info.Title, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                                         End Using
                                          connected = False
                                      End If
                                  End Using
