@@ -1497,9 +1497,14 @@ Public Class TimeView
     End Sub
 
     Private Async Sub mView_ViewportChanged(sender As Object, e As EventArgs) Handles mView.ViewportChanged
-        ' The EPG request starts only after the events request has completed.
-        Await mView.GetEvents()
-        Await mView.GetEpg()
+        ' The EPG request starts only after the events request has completed. GetEpg passes a
+        ' failure on, which an Async Sub would leave unhandled, so it is caught here.
+        Try
+            Await mView.GetEvents()
+            Await mView.GetEpg()
+        Catch ex As Exception
+            ___BRDebug.AppendException(___BRDebug.DebugMode, ex)
+        End Try
     End Sub
 
     Private Async Sub LoadEventsTimerTick(sender As Object, e As EventArgs)

@@ -70,9 +70,12 @@ Partial Public Class UIViewModel
 
         Catch ex As Exception
 
+            EpgProgrammes = epgTable
+            Throw
+
         End Try
 
-        ' Assigned outside the Try, so a disabled EPG or any failure leaves an empty table.
+        ' A disabled EPG leaves an empty table; a failure also leaves one, then the error is rethrown.
         EpgProgrammes = epgTable
 
     End Function
