@@ -185,7 +185,7 @@ Partial Public Class UIViewModel
                 ' A missing DisableListenAgain value defaults to False, which leaves the launcher
                 ' enabled. Convert.ToBoolean treats a DWORD as True when it is non-zero, and also
                 ' accepts the strings "True" and "False".
-                ListenAgainDisabled = Convert.ToBoolean(rkCurrentUser.GetValue("DisableListenAgain", False))
+                ListenAgainDisabled = Convert.ToBoolean(rkCurrentUser?.GetValue("DisableListenAgain", False))
             End Using
             ' The file check runs only when the registry has not already disabled the launcher.
             ' The program is looked for in a ListenAgain subfolder of the folder holding this
