@@ -70,8 +70,11 @@ Public Class UPanel
     ''' The brush is sized to the client height, so it is rebuilt on resize.
     ''' </summary>
     Private Sub UPanel_SizeChanged(sender As Object, e As EventArgs) Handles Me.SizeChanged
-        If mbDrawGradient Then
+        If mbDrawGradient AndAlso ClientRectangle.Height > 0 Then
             CreateGradientBrush(ClientRectangle)
+        ElseIf mGradientBrush IsNot Nothing Then
+            mGradientBrush.Dispose()
+            mGradientBrush = Nothing
         End If
     End Sub
 End Class
