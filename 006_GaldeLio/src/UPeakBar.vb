@@ -71,6 +71,18 @@ Public Class UPeakBar
 
     End Sub
 
+    Private Sub UPeakBar_Disposed( _
+      ByVal sender As Object, _
+      ByVal e As EventArgs _
+    ) Handles Me.Disposed
+
+        If Not _opacityAttr Is Nothing Then
+            _opacityAttr.Dispose()
+            _opacityAttr = Nothing
+        End If
+
+    End Sub
+
     Private Sub UPeakBar_Paint( _
       ByVal sender As Object, _
       ByVal e As PaintEventArgs _
