@@ -69,6 +69,8 @@ Partial Public Class UViewTrackBar
             Return mView
         End Get
         Set(ByVal value As UIViewModel)
+            If DataBindings("CursorPosition") IsNot Nothing Then DataBindings.Remove(DataBindings("CursorPosition"))
+            If DataBindings("SelectionLengthChanged") IsNot Nothing Then DataBindings.Remove(DataBindings("SelectionLengthChanged"))
             mView = value
             Call CreateBitmap()
             If mView IsNot Nothing Then
@@ -130,6 +132,7 @@ Partial Public Class UViewTrackBar
             Try
                 _Bitmap = New Bitmap(.Width, .Height)
             Catch ex As Exception
+                mCreateBitmapEvent.Set()
                 Exit Sub
             End Try
 
@@ -203,7 +206,7 @@ Partial Public Class UViewTrackBar
                     Dim dr As SolidBrush = Nothing, start As Single, ed As Single, endTime As Date, BarPaint As Single, t As TimeSpan
                     ' The filter keeps rows that overlap the two-day window: they start before its
                     ' end and end after its start. Times in the table are UTC.
-                    Dim rows As DataRow() = mView.Events.Select("StartTime <= '" & mView.CurrentDay.AddDays(2).ToUniversalTime & "' AND EndTime >= '" & mView.CurrentDay.ToUniversalTime & "'")
+                    Dim rows As DataRow() = mView.Events.Select("StartTime <= '" & mView.CurrentDay.AddDays(2).ToUniversalTime & "' AND (EndTime >= '" & mView.CurrentDay.ToUniversalTime & "' OR EndTime IS NULL)")
                     For i As Integer = 0 To rows.GetUpperBound(0)
                         Dim row As DataRow = rows(i)
                         If row IsNot Nothing Then
@@ -281,6 +284,8 @@ Partial Public Class UViewTrackBar
                 End If
             End If
 
+            gr.Dispose()
+
             ' CreateBitmap is also called from model status events. Refresh has to run on the UI
             ' thread, and Invoke blocks until it has.
             If Me.InvokeRequired Then
@@ -349,7 +354,7 @@ Partial Public Class UViewTrackBar
 #Region "Mouse Events"
 
     Private Sub UViewTrackBar_MouseDoubleClick(sender As Object, e As MouseEventArgs) Handles Me.MouseDoubleClick
-        If e.Button = Windows.Forms.MouseButtons.Left Then
+        If e.Button = Windows.Forms.MouseButtons.Left AndAlso mView IsNot Nothing Then
 
             Dim oldCursor = Cursor
             Cursor = Cursors.WaitCursor
@@ -373,7 +378,7 @@ Partial Public Class UViewTrackBar
     End Sub
 
     Private Sub UViewTrackBar_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseDown
-        If e.Button = Windows.Forms.MouseButtons.Left Then
+        If e.Button = Windows.Forms.MouseButtons.Left AndAlso mView IsNot Nothing Then
             mbTracking = True
             ' A press inside the viewport drags it. A press outside makes the viewport jump so it
             ' is centred on the pointer, offset by half its length.
@@ -443,24 +448,26 @@ Partial Public Class UViewTrackBar
             If mView.Selection.HasSelection AndAlso
                mView.Selection.HasStartTime AndAlso
                mView.Selection.HasEndTime AndAlso
-               mView.Selection.EndDate >= mView.CurrentDay Then
-                ' A selection that starts before the window is clipped to the left edge.
+               mView.Selection.EndDate >= mView.CurrentDay AndAlso
+               mView.Selection.StartDate <= mView.CurrentDay.AddDays(2) Then
+                ' A selection that starts before the window is clipped to the left edge. The
+                ' selection keeps its own day, so its ends are placed from their dates.
                 If mView.Selection.StartDate < mView.CurrentDay Then
                     start = 0
                 Else
-                    pct = mView.Selection.StartTimeSpan.Duration.TotalMilliseconds / TimeSpan.FromDays(2).TotalMilliseconds
+                    pct = (mView.Selection.StartDate - mView.CurrentDay).TotalMilliseconds / TimeSpan.FromDays(2).TotalMilliseconds
                     start = .Width * pct
                 End If
 
-                If mView.Selection.StartDate > mView.CurrentDay.AddDays(2) Then
+                If mView.Selection.EndDate > mView.CurrentDay.AddDays(2) Then
                     ed = .Width
                 Else
-                    pct = mView.Selection.EndTimeSpan.Duration.TotalMilliseconds / TimeSpan.FromDays(2).TotalMilliseconds
+                    pct = (mView.Selection.EndDate - mView.CurrentDay).TotalMilliseconds / TimeSpan.FromDays(2).TotalMilliseconds
                     ed = .Width * pct
                 End If
 
-                e.Graphics.FillRectangle(_selectionBrush, start, 5, ed - start, e.ClipRectangle.Height - 10)
-                e.Graphics.DrawRectangle(_SelectionPen, start, 5, ed - start, e.ClipRectangle.Height - 10)
+                e.Graphics.FillRectangle(_selectionBrush, start, 5, ed - start, .Height - 10)
+                e.Graphics.DrawRectangle(_SelectionPen, start, 5, ed - start, .Height - 10)
 
             End If
 
@@ -485,7 +492,7 @@ Partial Public Class UViewTrackBar
             If ed >= .Width - 1 Then ed = .Width - 1
             ' Kept for hit-testing in MouseDown and MouseMove. It is only updated when the control
             ' paints.
-            mViewPortRect = New Rectangle(start, 0, ed - start, e.ClipRectangle.Height - 1)
+            mViewPortRect = New Rectangle(start, 0, ed - start, .Height - 1)
             Dim clr = Color.FromArgb(127, 255, 0, 0)
             Using viewBrush As New SolidBrush(clr)
                 e.Graphics.FillRectangle(viewBrush, mViewPortRect.X, mViewPortRect.Top, mViewPortRect.Width, mViewPortRect.Height + 1)
@@ -567,7 +574,7 @@ Partial Public Class UViewTrackBar
                 ' unsigned, so one notch up reads 120 and one notch down reads 65416 rather than
                 ' -120. Only an exact upward notch passes True to ZoomAroundPoint; every other
                 ' delta passes False.
-                Dim delta_i As Integer = (m.WParam.ToInt32 >> 16) And &HFFFF
+                Dim delta_i As Integer = CInt((m.WParam.ToInt64 >> 16) And &HFFFF)
                 ' Zooming is centred on the middle of the current viewport, not on the pointer:
                 ' ViewportStart plus half the viewport length.
                 Dim ts As TimeSpan = Me.mView.ViewportStart + TimeSpan.FromTicks((Me.mView.ViewportEnd - Me.mView.ViewportStart).Ticks / 2)
@@ -582,6 +589,10 @@ Partial Public Class UViewTrackBar
     Private Sub UViewTrackBar_HandleCreated(sender As Object, e As EventArgs) Handles Me.HandleCreated
         ' Registers for wheel messages application-wide once the control has a window handle.
         Call Application.AddMessageFilter(Me)
+    End Sub
+
+    Private Sub UViewTrackBar_HandleDestroyed(sender As Object, e As EventArgs) Handles Me.HandleDestroyed
+        Call Application.RemoveMessageFilter(Me)
     End Sub
 
     Public Class TrackingEventArgs
