@@ -53,15 +53,19 @@ Public Class frmAddRecurrent
         ' Exactly one second is rejected as well, and an empty list totals zero, so it also lands
         ' here.
         If sTotalLength <= TimeSpan.FromSeconds(1) Then 'Cannot be less than 1 second (or 0)
-            MessageBox.Show(New Form With {.TopMost = True},
-                            "You must select a Length that is more than 1 second.",
-                            My.Application.Info.Title,
-                            MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            Using owner As New Form With {.TopMost = True}
+                MessageBox.Show(owner,
+                                "You must select a Length that is more than 1 second.",
+                                My.Application.Info.Title,
+                                MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            End Using
         ElseIf sTotalLength > MAXLENGTH Then
-            MessageBox.Show(New Form With {.TopMost = True},
-                            $"The Export Length cannot be more than {MAXLENGTH.ToString()}.",
-                            My.Application.Info.Title,
-                            MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            Using owner As New Form With {.TopMost = True}
+                MessageBox.Show(owner,
+                                $"The Export Length cannot be more than {MAXLENGTH.ToString()}.",
+                                My.Application.Info.Title,
+                                MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            End Using
         Else
             CheckOptionsAreValid = True
         End If
@@ -117,13 +121,17 @@ Public Class frmAddRecurrent
 
         'First, check that the Start and End Dates are not going to return an empty result
         Dim sDateRange As DateSearchTypeEnum = DateSearchTypeEnum.Custom
-        Dim sStartDate As New DateTime(dtStartDate.Value.Year, dtStartDate.Value.Month, dtStartDate.Value.Day, 0, 0, 0)
+        Dim sStartDate As New DateTime(dtStartDate.Value.Year, dtStartDate.Value.Month, dtStartDate.Value.Day, dtStartTime.Value.Hour, dtStartTime.Value.Minute, dtStartTime.Value.Second)
+        sStartDate = DateTime.SpecifyKind(sStartDate.AddSeconds(-2), DateTimeKind.Local)
+        Dim sStartDateUTC As DateTime = sStartDate.ToUniversalTime()
+        Dim sStartTime As New TimeSpan(sStartDateUTC.Hour, sStartDateUTC.Minute, sStartDateUTC.Second)
+        sStartDate = New DateTime(sStartDateUTC.Year, sStartDateUTC.Month, sStartDateUTC.Day, 0, 0, 0)
+        sStartDate = DateTime.SpecifyKind(sStartDate, DateTimeKind.Local).ToUniversalTime()
         Dim sEndDate As New DateTime(dtEndDate.Value.Year, dtEndDate.Value.Month, dtEndDate.Value.Day, 0, 0, 0)
         ' The end date is moved to the following midnight so that the chosen end date is included.
-        ' This check passes local dates and the local start time without the 2-second shift.
+        ' This check converts the dates and start time as ListSegments does, with the 2-second shift.
+        sEndDate = DateTime.SpecifyKind(sEndDate, DateTimeKind.Local).ToUniversalTime()
         sEndDate = sEndDate.AddDays(1) 'Add 1 day to the end date
-
-        Dim sStartTime As New TimeSpan(dtStartTime.Value.Hour, dtStartTime.Value.Minute, dtStartTime.Value.Second)
         Dim sLength As TimeSpan
         Dim sSelectedItem As Tuple(Of TimeSpan, String) = TryCast(cboLength.SelectedItem, Tuple(Of TimeSpan, String))
         ' TimeSpan.MaxValue marks the "Custom..." entry. The custom length is the picker's time of
@@ -164,10 +172,12 @@ Public Class frmAddRecurrent
             If Not ChosenOptionsHasSegments() Then
                 Dim sMessage As String = $"The selected date and time range does not contain any audio.{Environment.NewLine}{Environment.NewLine}" &
                     $"The current Log's audio starts at {View.FirstAvailableTime} and ends at {View.LastAvailableTime}"
-                MessageBox.Show(New Form With {.TopMost = True},
-                    sMessage,
-                    My.Application.Info.Title,
-                    MessageBoxButtons.OK, MessageBoxIcon.Warning)
+                Using owner As New Form With {.TopMost = True}
+                    MessageBox.Show(owner,
+                        sMessage,
+                        My.Application.Info.Title,
+                        MessageBoxButtons.OK, MessageBoxIcon.Warning)
+                End Using
                 Exit Sub
             End If
 
@@ -324,6 +334,7 @@ Public Class frmAddRecurrent
                 Catch ex As Exception
                     AppendException(DebugMode.Normal, ex)
                     ReportError("querying the database", ex, False)
+                    EnableControls(True)
                     Me.Cursor = Cursors.Default
                     Exit Sub
                 End Try
