@@ -230,10 +230,10 @@ Public Class frmAudioFormat
                 End With
             End If
 
-            ' A non-zero item count converts to True, so whenever the list holds items, 128
-            ' replaces the bitrate restored above. This also runs when binding was skipped,
+            ' When the list holds items but none is selected, 128 is chosen as the default.
+            ' This also runs when binding was skipped,
             ' against whatever list is still bound.
-            If cboBitRate.Items.Count Then cboBitRate.SelectedValue = 128
+            If cboBitRate.Items.Count > 0 AndAlso cboBitRate.SelectedIndex < 0 Then cboBitRate.SelectedValue = 128
 
             ___BRDebug.ExitMethod2(DebugMode.Normal, "", METHOD_NAME, "D:\Developer\Repos\MyriadLogging5\Shared\frmAudioFormat.vb", 265)
         End If
