@@ -89,7 +89,7 @@ Partial Public Class frmMain
                     ' Hardware and Twitter matches do not stop it, so every event of those types
                     ' is checked.
                     For Each lRow2 As DataRow In
-                        From dr In mView.Events.Rows.Cast(Of Object).Select(Function(dr) CType(dr, DataRow))
+                        From dr In mView.Events.Rows.Cast(Of Object).Select(Function(dr) CType(dr, DataRow)).Reverse()
                             Order By dr.Item("StartTime") Descending
                         If lRow2.Item("Type") = lRow.Type AndAlso
                             lRow2.Item("SubType") = lRow.SubType Then
@@ -208,14 +208,18 @@ Partial Public Class frmMain
                     mMetadataHtml &= AddTwitterHeaderHtml()
                     lHardwareHeaderWritten = True
                 End If
-                ' Every account's entry is rendered, including accounts with no tweet found, which
+                ' Every account of this row is rendered, including accounts with no tweet found, which
                 ' still carry empty text.
+                For Each lCaption In lRow.TwitterAccounts
                 For Each lTweet In lTweets
+                    If lTweet.Account <> "@" & lCaption.Caption & ":" Then Continue For
                     mMetadataHtml &= AddTwitterSectionHtml(
                         "data:image/gif;base64,R0lGODlhEAAQAPcAAAAAAACs7QWt7Qqu7Q+w7hWy7hq07h217zC78DS88Dy/8UHB8UXC8UrE8k3F8lXH81nI817K82vO9G/Q9HLR9XnT9YbX9ozZ9pbc953f96Dg+Kfi+Kzk+bbm+bXm+rro+r3p+sXs+sfs+8nt+83u+9Dv+9Xx/Njy/OT2/en3/Q" & New String("A"c, 851) & "CH5BAEAAP8ALAAAAAAQABAAAAh1AP8JHEiwoEGCKTRkQEHwgkEQBAIEGFChgYkRASgUNCCxowINJyQi6CCwRMeOEAQu6HgggoSTEj/8I9EAps0AJAQWuHlywMAPEXkGeEAQggChIQhaEBrhIQObCQyOmDAAZoOCIxwcPYlgw0GBHjBg4PC17NeAADs=",
                         "data:image/gif;base64,R0lGODlhEAAQAPcAAAAAAACs7QWt7Qqu7Q+w7hWy7hq07h217zC78DS88Dy/8UHB8UXC8UrE8k3F8lXH81nI817K82vO9G/Q9HLR9XnT9YbX9ozZ9pbc953f96Dg+Kfi+Kzk+bbm+bXm+rro+r3p+sXs+sfs+8nt+83u+9Dv+9Xx/Njy/OT2/en3/Q" & New String("A"c, 851) & "CH5BAEAAP8ALAAAAAAQABAAAAh1AP8JHEiwoEGCKTRkQEHwgkEQBAIEGFChgYkRASgUNCCxowINJyQi6CCwRMeOEAQu6HgggoSTEj/8I9EAps0AJAQWuHlywMAPEXkGeEAQggChIQhaEBrhIQObCQyOmDAAZoOCIxwcPYlgw0GBHjBg4PC17NeAADs=",
                         "data:image/gif;base64,R0lGODlhEAAQAPcAAAAAAJ2dnZ6enp+fn6CgoKGhoaOjo6SkpKWlpaurq6ysrK+vr7GxsbKysrS0tLW1tbe3t7i4uLm5ubq6ur+/v8HBwcLCwsTExMnJyczMzM/Pz9DQ0NPT09TU1NXV1dfX19ra2t3d3d/f3+Dg4OTk5Obm5ufn5+jo6Ovr6+zs7PPz8/T09P///w" & New String("A"c, 839) & "CH5BAEAAP8ALAAAAAAQABAAAAiHAP8JHEiwoEGCKzpwUEEwg8ERBQQIGHDBAYoSAiwUPBBAQMcACzyk6JgghMATHSVKjPCPBYOPCCZQ+KhyxD8TDgLoVMmzowmBBlTuTOmRwEAREYnqXAqBoAShS1OSIIhhqcerAiY8bMBTogKDJSoQ+NjRQcESDwZc1Zngw0GBITRsAPG27tuAADs=",
                         lTweet)
+                    Exit For
+                Next
                 Next
             Else
                 ' Rows whose Type or SubType match no case below add nothing to the HTML. This
