@@ -238,7 +238,7 @@ Partial Public Class frmMain
             webMetadata.Document.Write(headerAndHTML.ToString)
             webMetadata.Document.Body.InnerHtml = mMetadataHtml
         Catch ex As Exception
-
+            AppendException(___BRDebug.DebugMode, ex)
         End Try
 
         AddHandler webMetadata.Document.Body.Drag, AddressOf OnWebBrowserDrag
@@ -328,22 +328,22 @@ Partial Public Class frmMain
             If listview Is lvwMetadataViewport Then
                 For Each lvItem As ListViewItem In listview.SelectedItems
                     row = TryCast(lvItem.Tag, DataRow)
-                    item = New PlaybackEvent With {.Description = CStr(row("Description")),
-                                                    .Title = CStr(row("Title")),
-                                                    .Artist = CStr(row("Artist")),
+                    item = New PlaybackEvent With {.Description = row("Description") & "",
+                                                    .Title = row("Title") & "",
+                                                    .Artist = row("Artist") & "",
                                                     .StartTime = CDate(row("StartTime")),
-                                                    .EndTime = CType(row("EndTime"), Date?)}
+                                                    .EndTime = If(IsDBNull(row("EndTime")), Nothing, CType(row("EndTime"), Date?))}
                     items.Add(item)
 
                 Next
             ElseIf listview Is lvwMetadata2Days Then
                 For Each lvItem As ListViewItem In listview.SelectedItems
                     row = TryCast(lvItem.Tag, DataRow)
-                    item = New PlaybackEvent With {.Description = CStr(row("Description")),
-                                                    .Title = CStr(row("Title")),
-                                                    .Artist = CStr(row("Artist")),
+                    item = New PlaybackEvent With {.Description = row("Description") & "",
+                                                    .Title = row("Title") & "",
+                                                    .Artist = row("Artist") & "",
                                                     .StartTime = CDate(row("StartTime")),
-                                                    .EndTime = CType(row("EndTime"), Date?)}
+                                                    .EndTime = If(IsDBNull(row("EndTime")), Nothing, CType(row("EndTime"), Date?))}
                     items.Add(item)
 
                 Next
@@ -355,6 +355,8 @@ Partial Public Class frmMain
             End If
         Catch ex As Exception
             'Possible error when embedded resx clips and internal gif clips are shown together and the user clicks on a 'logo' next to times before getting to lvwevents
+            AppendException(___BRDebug.DebugMode, ex)
+            errors.Add(ex.Message)
         End Try
         For Each anItem As PlaybackEvent In items
             If Not anItem.EndTime.HasValue Then
