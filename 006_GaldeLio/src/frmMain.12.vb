@@ -81,7 +81,7 @@ Partial Public Class frmMain
         lvwEPGEvents.Items.Clear()
 
         Dim eventItems As New List(Of ListViewItem)
-        ' Any failure is swallowed. Rows read before it are still added below, and EndUpdate
+        ' Any failure is reported to the user. Rows read before it are still added below, and EndUpdate
         ' always runs, so the list is never left frozen.
         Try
             Using connect = New SqlClient.SqlConnection(mView.CurrentLog.SQLConnection)
@@ -159,6 +159,7 @@ Partial Public Class frmMain
                 End Using
             End Using
         Catch ex As Exception
+            MsgBox($"The event list could not be fully loaded: {ex.Message}", vbOKOnly + vbExclamation, My.Application.Info.Title)
         End Try
 
         ' Insert the events into the list
@@ -467,7 +468,7 @@ Partial Public Class frmMain
         Dim timeRange = New CompilationTimeRange With {
             .EndTime = programme.EndTime.ToLocalTime,
             .Log = mView.CurrentLog,
-            .StartTime = programme.StartTime}
+            .StartTime = programme.StartTime.ToLocalTime}
         AddEventToCompilation(timeRange, tvwEpgItems.SelectedNode.Text, TimeSpan.FromSeconds(5))
     End Sub
 
@@ -478,7 +479,7 @@ Partial Public Class frmMain
         Dim timeRange = New CompilationTimeRange With {
             .EndTime = programme.EndTime.ToLocalTime,
             .Log = mView.CurrentLog,
-            .StartTime = programme.StartTime}
+            .StartTime = programme.StartTime.ToLocalTime}
 
         AddEventToCompilation(timeRange, tvwEpgItems.SelectedNode.Text, TimeSpan.FromSeconds(10))
     End Sub
@@ -490,7 +491,7 @@ Partial Public Class frmMain
         Dim timeRange = New CompilationTimeRange With {
             .EndTime = programme.EndTime.ToLocalTime,
             .Log = mView.CurrentLog,
-            .StartTime = programme.StartTime}
+            .StartTime = programme.StartTime.ToLocalTime}
         AddEventToCompilation(timeRange, tvwEpgItems.SelectedNode.Text, TimeSpan.FromSeconds(15))
     End Sub
 
@@ -501,7 +502,7 @@ Partial Public Class frmMain
         Dim timeRange = New CompilationTimeRange With {
             .EndTime = programme.EndTime.ToLocalTime,
             .Log = mView.CurrentLog,
-            .StartTime = programme.StartTime}
+            .StartTime = programme.StartTime.ToLocalTime}
         AddEventToCompilation(timeRange, tvwEpgItems.SelectedNode.Text, TimeSpan.FromSeconds(30))
     End Sub
 
@@ -650,8 +651,8 @@ Partial Public Class frmMain
     End Sub
 
     Private Sub lvwEPGEvents_SelectedIndexChanged(sender As Object, e As EventArgs) Handles lvwEPGEvents.SelectedIndexChanged
-        cmdAddEpgEventToCompilation.Enabled = True
-        cmdGoToEpgEvent.Enabled = True
+        cmdAddEpgEventToCompilation.Enabled = lvwEPGEvents.SelectedItems.Count > 0
+        cmdGoToEpgEvent.Enabled = lvwEPGEvents.SelectedItems.Count > 0
 
     End Sub
 End Class
