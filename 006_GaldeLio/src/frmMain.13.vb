@@ -184,7 +184,7 @@ Partial Public Class frmMain
 
             'Dragged event is a DataRow from an Event Search query.
             Try
-                ' An exception on any row ends the loop silently. Rows handled before it stay
+                ' An exception on any row ends the loop and is reported. Rows handled before it stay
                 ' queued.
                 Dim oEventRows As List(Of DataRow) = CType(e.Data.GetData(GetType(List(Of DataRow))), List(Of DataRow))
                 For Each oEventRow In oEventRows
@@ -202,7 +202,7 @@ Partial Public Class frmMain
                     AddQuickExportItem(oEvent, tPrePostRoll)
                 Next
             Catch ex As Exception
-
+                ReportError("adding the dropped search events to the Quick Export list", ex, False)
             End Try
 
         ElseIf e.Data.GetDataPresent(GetType(CompilationTimeRange)) Then
@@ -230,6 +230,7 @@ Partial Public Class frmMain
                     ' A single dropped event without an end time is refused with a message. For a
                     ' dropped list these are collected and reported together.
                     MsgBox("You cannot add this event to the Compilation as it does not have an end time.", MsgBoxStyle.Exclamation)
+                    ctlTimeView.EndSelectionDragDrop()
                     Exit Sub
                 End If
                 Dim tPrePostRoll As TimeSpan = GetPrePostRollTime(CInt(oEvent.Type), CInt(oEvent.SubType))
