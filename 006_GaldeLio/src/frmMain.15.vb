@@ -159,7 +159,9 @@ Partial Public Class frmMain
 
                 If mView.AvailableLogs.Count = 0 Then
                     ' need to do this so this message appears on top of the ribbon form
-                    MessageBox.Show(New Form With {.TopMost = True}, "There are no Logs available in this Catalogue File.", My.Application.Info.Title, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                    Using vOwner As New Form With {.TopMost = True}
+                        MessageBox.Show(vOwner, "There are no Logs available in this Catalogue File.", My.Application.Info.Title, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                    End Using
                 End If
 
                 mRibbon.DtCurrentDate.IsEnabled = mView.HasLogs
