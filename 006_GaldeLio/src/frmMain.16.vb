@@ -14,7 +14,9 @@ Partial Public Class frmMain
 
             ' A new topmost form is used as the owner so that the message box appears above other
             ' windows.
-            MessageBox.Show(New Form With {.TopMost = True}, "There is no Log currently open.", My.Application.Info.Title, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+            Using ownerForm As New Form With {.TopMost = True}
+                MessageBox.Show(ownerForm, "There is no Log currently open.", My.Application.Info.Title, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+            End Using
             Exit Sub
 
         End If
@@ -25,7 +27,9 @@ Partial Public Class frmMain
         ' having no selection at all.
         If info Is Nothing OrElse info.Item1 < 0 Then
 
-            MessageBox.Show(New Form With {.TopMost = True}, "Please select a Date Range within which to search.", My.Application.Info.Title, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+            Using ownerForm As New Form With {.TopMost = True}
+                MessageBox.Show(ownerForm, "Please select a Date Range within which to search.", My.Application.Info.Title, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+            End Using
             Exit Sub
 
         End If
@@ -121,7 +125,9 @@ Partial Public Class frmMain
 
             Else
 
-                MessageBox.Show(New Form With {.TopMost = True}, "The time entered into ""Between"" is not a valid time.", My.Application.Info.Title, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                Using ownerForm As New Form With {.TopMost = True}
+                    MessageBox.Show(ownerForm, "The time entered into ""Between"" is not a valid time.", My.Application.Info.Title, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                End Using
                 Exit Sub
 
             End If
@@ -138,7 +144,9 @@ Partial Public Class frmMain
 
             Else
 
-                MessageBox.Show(New Form With {.TopMost = True}, "The time entered into ""And"" is not a valid time.", My.Application.Info.Title, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                Using ownerForm As New Form With {.TopMost = True}
+                    MessageBox.Show(ownerForm, "The time entered into ""And"" is not a valid time.", My.Application.Info.Title, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                End Using
                 Exit Sub
 
             End If
@@ -212,6 +220,9 @@ Partial Public Class frmMain
                            Next
 
                        End Sub)
+
+        Me.lvwEvents.Items.AddRange(eventsTemp.ToArray())
+        Me.lvwEvents.EndUpdate()
 
         ' No results?
         If additions = 0 Then
@@ -402,11 +413,13 @@ Partial Public Class frmMain
             Case WpfRibbon.RibbonEventEnum.ExitApplication
 
                 ' No is the default button, so pressing Enter does not close the form.
-                If MessageBox.Show(New Form With {.TopMost = True, .Owner = Me, .Left = Me.Left}, "Exit ?", My.Application.Info.Title, MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button2) = DialogResult.Yes Then
+                Using ownerForm As New Form With {.TopMost = True, .Owner = Me, .Left = Me.Left}
+                    If MessageBox.Show(ownerForm, "Exit ?", My.Application.Info.Title, MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button2) = DialogResult.Yes Then
 
-                    Me.Close()
+                        Me.Close()
 
-                End If
+                    End If
+                End Using
 
             Case WpfRibbon.RibbonEventEnum.Options
 
