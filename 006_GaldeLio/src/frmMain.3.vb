@@ -185,7 +185,9 @@ Partial Public Class frmMain
         End Try
         If String.IsNullOrWhiteSpace(My.Settings.PlaybackDeviceId) Then
             ' A TopMost owner keeps the warning above other windows during startup.
-            MessageBox.Show(New Form() With {.TopMost = True}, String.Format("No default audio playback device was detected, so audio playback will be unavailable.{0}{0}A playback device can be selected in Options.", Environment.NewLine), My.Application.Info.Title, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+            Using owner As New Form() With {.TopMost = True}
+                MessageBox.Show(owner, String.Format("No default audio playback device was detected, so audio playback will be unavailable.{0}{0}A playback device can be selected in Options.", Environment.NewLine), My.Application.Info.Title, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+            End Using
         End If
         ' This form now sees messages for the whole UI thread before they are dispatched.
         Application.AddMessageFilter(Me)
@@ -308,7 +310,7 @@ Partial Public Class frmMain
                 gfx.DrawImage(notLocked, 0, 0, notLocked.Width, notLocked.Height)
                 gfx.Dispose()
                 notLocked.Dispose()
-                Return newBitmap
+                NonLockedImageFromFile = newBitmap
             End Using
         Catch ex As Exception
             NonLockedImageFromFile = Nothing
