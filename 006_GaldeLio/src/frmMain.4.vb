@@ -218,7 +218,11 @@ Partial Public Class frmMain
         Me.Cursor = Cursors.WaitCursor
         For Each item As ListViewItem In lvwEvents.SelectedItems
             Dim evt As PlaybackEvent = TryCast(item.Tag, PlaybackEvent)
-            If evt IsNot Nothing Then
+            If evt IsNot Nothing AndAlso Not evt.EndTime.HasValue Then
+                ' As for the other ways of adding, an event with no end time is refused with a
+                ' message and the rest of the selection is still added.
+                MsgBox($"You cannot add '{evt.DisplayText}' to the compilation as it does not have an end time.", MsgBoxStyle.Exclamation, My.Application.Info.Title)
+            ElseIf evt IsNot Nothing Then
                 ' Each event is widened by the pre/post-roll for its type and subtype, once before
                 ' the start and once after the end, before any length check.
                 Dim offset As TimeSpan = GetPrePostRollTime(CType(evt.Type, [Event].EventTypeEnum), CType(evt.SubType, [Event].EventSubTypeEnum))
@@ -591,11 +595,13 @@ Partial Public Class frmMain
 
         If newPosition < TimeSpan.Zero Then
             ' A TopMost owner form keeps the message above other windows.
-            MessageBox.Show(New Form With {.TopMost = True},
+            Using owner As New Form With {.TopMost = True}
+                MessageBox.Show(owner,
                                 "Cannot skip backwards by 1 minute within the currently viewed days.  Use the Previous Day button at the top left to move backwards.",
                                 My.Application.Info.Title,
                                 MessageBoxButtons.OK,
                                 MessageBoxIcon.Exclamation)
+            End Using
             Exit Sub
         End If
 
@@ -613,11 +619,13 @@ Partial Public Class frmMain
         ' The view spans two days from CurrentDay, so an offset of two days or more falls outside
         ' it.
         If newPosition >= TimeSpan.FromDays(2) Then
-            MessageBox.Show(New Form With {.TopMost = True},
+            Using owner As New Form With {.TopMost = True}
+                MessageBox.Show(owner,
                                 "Cannot skip forwards by 1 minute within the currently viewed days.  Use the Next Day button at the top right.",
                                 My.Application.Info.Title,
                                 MessageBoxButtons.OK,
                                 MessageBoxIcon.Exclamation)
+            End Using
             Exit Sub
         End If
 
