@@ -310,9 +310,9 @@ Partial Public Class frmMain
                     For Each li As ListViewItem In lvw.SelectedItems
                         dr = TryCast(li.Tag, DataRow)
                         lvi = New PlaybackEvent
-                        lvi.Title = dr("Title")
-                        lvi.Artist = dr("Artist")
-                        lvi.Description = dr("Description")
+                        lvi.Title = dr("Title") & ""
+                        lvi.Artist = dr("Artist") & ""
+                        lvi.Description = dr("Description") & ""
                         lvi.StartTime = dr("StartTime")
                         ' A DBNull end time becomes Nothing so the loop below rejects the event
                         ' instead of failing on the conversion.
@@ -323,9 +323,9 @@ Partial Public Class frmMain
                     For Each li As ListViewItem In lvw.SelectedItems
                         dr = TryCast(li.Tag, DataRow)
                         lvi = New PlaybackEvent
-                        lvi.Title = dr("Title")
-                        lvi.Artist = dr("Artist")
-                        lvi.Description = dr("Description")
+                        lvi.Title = dr("Title") & ""
+                        lvi.Artist = dr("Artist") & ""
+                        lvi.Description = dr("Description") & ""
                         lvi.StartTime = dr("StartTime")
                         lvi.EndTime = If(IsDBNull(dr("EndTime")), Nothing, CType(dr("EndTime"), Date?))
                         LoggingEvents.Add(lvi)
