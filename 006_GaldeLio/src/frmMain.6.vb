@@ -244,28 +244,29 @@ Partial Public Class frmMain
             If lvw Is lvwMetadataViewport Then
                 dr = TryCast(lvwMetadataViewport.SelectedItems(0).Tag, DataRow)
                 pe = New PlaybackEvent
-                pe.Description = CStr(dr.Item("Description"))
-                pe.Title = CStr(dr.Item("Title"))
-                pe.Artist = CStr(dr.Item("Artist"))
+                pe.Description = dr.Item("Description") & ""
+                pe.Title = dr.Item("Title") & ""
+                pe.Artist = dr.Item("Artist") & ""
                 pe.StartTime = CDate(dr.Item("StartTime"))
-                pe.EndTime = dr.Item("EndTime")
+                pe.EndTime = If(IsDBNull(dr.Item("EndTime")), Nothing, CType(dr.Item("EndTime"), Date?))
                 pe.Type = dr.Item("Type")
                 pe.SubType = dr.Item("SubType")
             ElseIf lvw Is lvwMetadata2Days Then
                 dr = TryCast(lvwMetadata2Days.SelectedItems(0).Tag, DataRow)
                 pe = New PlaybackEvent
-                pe.Description = CStr(dr.Item("Description"))
-                pe.Title = CStr(dr.Item("Title"))
-                pe.Artist = CStr(dr.Item("Artist"))
+                pe.Description = dr.Item("Description") & ""
+                pe.Title = dr.Item("Title") & ""
+                pe.Artist = dr.Item("Artist") & ""
                 pe.StartTime = CDate(dr.Item("StartTime"))
-                pe.EndTime = dr.Item("EndTime")
+                pe.EndTime = If(IsDBNull(dr.Item("EndTime")), Nothing, CType(dr.Item("EndTime"), Date?))
                 pe.Type = dr.Item("Type")
                 pe.SubType = dr.Item("SubType")
             ElseIf lvw Is lvwEvents Then
                 pe = TryCast(lvwEvents.SelectedItems(0).Tag, PlaybackEvent)
             End If
         Catch ex As Exception
-
+            ___BRDebug.ReportError("reading the selected metadata item", ex, False)
+            pe = Nothing
         End Try
 
         If pe Is Nothing Then Exit Sub
