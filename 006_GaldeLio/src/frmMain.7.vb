@@ -43,7 +43,7 @@ Partial Public Class frmMain
                     If row("Title") & "" > "" AndAlso row("Artist") & "" > "" Then
                         description = $"{row("Title")} by {row("Artist")}"
                     Else
-                        description = CStr(row("Description"))
+                        description = row("Description") & ""
                     End If
                     Dim newCompilationRange As New CompilationTimeRange(mView.CurrentLog, startTime, endTime, description)
                     Dim prePostRoll = GetPrePostRollTime(CInt(row("Type")), CInt(row("SubType")))
@@ -52,7 +52,8 @@ Partial Public Class frmMain
 
                 AddEventListToCompilation(newList)
             Catch ex As Exception
-
+                ___BRDebug.AppendException(DebugMode.Normal, ex)
+                MsgBox("The dropped items could not be added to the Compilation.", MsgBoxStyle.Exclamation, My.Application.Info.Title)
             End Try
 
         ElseIf e.Data.GetDataPresent(GetType(CompilationTimeRange)) Then
@@ -214,7 +215,7 @@ Partial Public Class frmMain
                 dateStart = dateStart - itm.Item2
                 dateEnd = dateEnd + itm.Item2
 
-                Dim length = ModGeneral.RoundUpToSecond(dateEnd - dateStart)
+                Dim length = dateEnd - dateStart
 
                 If length < TimeSpan.FromSeconds(1) Then
                     ' Items under one second are widened evenly to one second around their
@@ -324,6 +325,7 @@ Partial Public Class frmMain
         Dim length As TimeSpan = Nothing
         For Each lvi As ListViewItem In Me.lvwCompilation.Items
             Dim dbRecord As CompilationTimeRange = CType(lvi.Tag, CompilationTimeRange)
+            If dbRecord Is Nothing Then Continue For
             ' Each item is rounded separately, so the total is the sum of the rounded lengths.
             length += ModGeneral.RoundUpToSecond(dbRecord.EndTime - dbRecord.StartTime)
         Next
