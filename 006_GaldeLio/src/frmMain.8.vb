@@ -375,8 +375,9 @@ Partial Public Class frmMain
                 If Not mView.CanAccessCurrentLogDirectory() Then
                     ' The message box gets a new TopMost form as its owner, so it appears above
                     ' other windows.
-                    Dim form As Form = New Form With {.TopMost = True}
-                    MessageBox.Show(form, String.Format("Myriad Logging Playback could not connect to the Audio folder of the log '{0}':{1}{1}{2}{1}{1}Audio playback will not be available until this folder can be accessed.  The root path may not have been set in Myriad Logging Recorder Options, or the Log Directory may not have been shared.", mView.CurrentLog.LogName, Environment.NewLine, mView.CurrentLog.LogRootDirectory), My.Application.Info.Title, MessageBoxButtons.OK, MessageBoxIcon.Warning)
+                    Using form As Form = New Form With {.TopMost = True}
+                        MessageBox.Show(form, String.Format("Myriad Logging Playback could not connect to the Audio folder of the log '{0}':{1}{1}{2}{1}{1}Audio playback will not be available until this folder can be accessed.  The root path may not have been set in Myriad Logging Recorder Options, or the Log Directory may not have been shared.", mView.CurrentLog.LogName, Environment.NewLine, mView.CurrentLog.LogRootDirectory), My.Application.Info.Title, MessageBoxButtons.OK, MessageBoxIcon.Warning)
+                    End Using
                 End If
                 ClearCompilation(False)
                 lblCursorDate.Visible = True
@@ -485,8 +486,9 @@ Partial Public Class frmMain
         v = mView.CursorPosition.Add(TimeSpan.FromSeconds(5)) - mView.CurrentDay
 
         If v >= TimeSpan.FromDays(2) Then
-            Dim form As Form = New Form With {.TopMost = True}
-            MessageBox.Show(form, "Cannot skip forwards by 5 seconds within the currently viewed days.  Use the Next Day button at the top right.", My.Application.Info.Title, MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            Using form As Form = New Form With {.TopMost = True}
+                MessageBox.Show(form, "Cannot skip forwards by 5 seconds within the currently viewed days.  Use the Next Day button at the top right.", My.Application.Info.Title, MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            End Using
             Exit Sub
         End If
 
@@ -508,8 +510,9 @@ Partial Public Class frmMain
 
         ' A negative offset would fall before the first day shown.
         If v < TimeSpan.Zero Then
-            Dim form As Form = New Form With {.TopMost = True}
-            MessageBox.Show(form, "Cannot skip backwards by 5 seconds within the currently viewed days.  Use the Previous Day button at the top left to move backwards.", My.Application.Info.Title, MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            Using form As Form = New Form With {.TopMost = True}
+                MessageBox.Show(form, "Cannot skip backwards by 5 seconds within the currently viewed days.  Use the Previous Day button at the top left to move backwards.", My.Application.Info.Title, MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            End Using
             Exit Sub
         End If
         mView.SetCursorPosition(v)
