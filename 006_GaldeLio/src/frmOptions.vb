@@ -10,6 +10,7 @@ Imports GaldeLio.MLCore5
 Public Class frmOptions
     Public ConnectionString As String
     Public ViewModel As UIViewModel
+    Private rollTimesLoaded As Boolean
 
     Private Sub frmOptions_KeyUp(sender As Object, e As KeyEventArgs) Handles Me.KeyUp
         If e.KeyCode = Keys.Escape Then
@@ -92,6 +93,7 @@ Public Class frmOptions
                     End Using
                 End Using
             End Using
+            rollTimesLoaded = True
             Try
                 Dim settings As New List(Of PrePostRollTime)
                 Dim serializer As New XmlSerializer(settings.GetType())
@@ -129,7 +131,12 @@ Public Class frmOptions
                 Next
             End Try
         Catch ex As Exception
-
+            ' With no log open there is no connection string and nothing to report; the stored
+            ' roll times are kept either way, since rollTimesLoaded stays False.
+            If Not String.IsNullOrEmpty(ConnectionString) Then
+                MessageBox.Show(Me, "Unable to load the pre- and post-roll times: " & ex.Message, My.Application.Info.Title,
+                   MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            End If
         End Try
         DebugMode.Normal.ExitMethod(methodName)
     End Sub
@@ -183,9 +190,9 @@ Public Class frmOptions
             ListDevices()
             If selectedDevice IsNot Nothing Then
                 Try
-                    ' The restored object may not be in the new list, and any error is ignored.
-                    ' The selection then stays on the saved device.
-                    cboDevice.SelectedItem = selectedDevice
+                    ' The choice is restored by device ID, since the rebuilt list holds new
+                    ' objects. Any error is ignored.
+                    cboDevice.SelectedValue = selectedDevice.ID
                 Catch ex As Exception
 
                 End Try
@@ -218,8 +225,10 @@ Public Class frmOptions
         ' stays open.
         If currentDevice Is Nothing Then
             ' A new TopMost form is used as owner so the message box shows above other windows.
-            MessageBox.Show(New Form() With {.TopMost = True}, "No playback device selected.", My.Application.Info.Title,
-               MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            Using owner As New Form() With {.TopMost = True}
+                MessageBox.Show(owner, "No playback device selected.", My.Application.Info.Title,
+                   MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            End Using
             DebugMode.Normal.ExitMethod(methodName)
             Return
         End If
@@ -250,7 +259,7 @@ Public Class frmOptions
                 ' the whole stream was read back.
                 Dim ret(CInt(memStream.Length - 1)) As Byte
                 memStream.Seek(0, SeekOrigin.Begin)
-                If memStream.Read(ret, 0, ret.Length) = memStream.Length Then
+                If rollTimesLoaded AndAlso memStream.Read(ret, 0, ret.Length) = memStream.Length Then
                     My.Settings.PrePostRollTimes = System.Text.Encoding.Default.GetString(ret)
                 End If
             End Using
@@ -319,8 +328,10 @@ Public Class frmOptions
         Catch ex As Exception
 
         End Try
-        MessageBox.Show(New Form() With {.TopMost = True}, sb.ToString, My.Application.Info.Title,
-            MessageBoxButtons.OK, MessageBoxIcon.Information)
+        Using owner As New Form() With {.TopMost = True}
+            MessageBox.Show(owner, sb.ToString, My.Application.Info.Title,
+                MessageBoxButtons.OK, MessageBoxIcon.Information)
+        End Using
     End Sub
 
     Private Sub cmdChangeDefExportDirectory_Click(sender As Object, e As EventArgs) Handles cmdChangeDefExportDirectory.Click
