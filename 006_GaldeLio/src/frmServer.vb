@@ -501,8 +501,10 @@ Public Class frmServer
         If Messages.Count Then
             ' A new TopMost form is passed as the owner so the message box appears above other
             ' windows.
-            MessageBox.Show(New System.Windows.Forms.Form With {.TopMost = True}, Join(Messages.ToArray, Environment.NewLine), My.Application.Info.Title,
-                            MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+            Using owner As New System.Windows.Forms.Form With {.TopMost = True}
+                MessageBox.Show(owner, Join(Messages.ToArray, Environment.NewLine), My.Application.Info.Title,
+                                MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+            End Using
         End If
 
         cmdRefresh.Enabled = True
@@ -547,8 +549,10 @@ Public Class frmServer
                 message &= "• Check the SQL Server Instance name is correct." & Environment.NewLine
                 message &= "• Check the username and password are correct." & Environment.NewLine
                 message &= "• Check that the SQL Server Instance is set to use Mixed Mode Authentication, or connect using Windows Authentication." & Environment.NewLine
-                MessageBox.Show(New System.Windows.Forms.Form With {.TopMost = True}, message, My.Application.Info.Title,
-                                MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                Using owner As New System.Windows.Forms.Form With {.TopMost = True}
+                    MessageBox.Show(owner, message, My.Application.Info.Title,
+                                    MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                End Using
 
                 Fail = True
                 AppendException(CType(5, DebugMode), ex)
@@ -586,7 +590,7 @@ Public Class frmServer
                     lblBannerText.Text = "Select Database or Catalogue"
                     cmdNext.Text = "Next"
                     cmdBack.Enabled = False
-                    cmdNext.Enabled = True
+                    cmdNext.Enabled = Not optOpenCatalogue.Checked OrElse CheckFileExists(txtCatalogueFile.Text)
 
                 Case StageEnum.SelectLog
                     ' Select Log to Play from
@@ -613,8 +617,10 @@ Public Class frmServer
                     If optOpenCatalogue.Checked Then
                         ' Check the File exists
                         If Not CheckFileExists(txtCatalogueFile.Text) Then
-                            MessageBox.Show(New System.Windows.Forms.Form With {.TopMost = True}, "The Catalogue File could not be found.", My.Application.Info.Title,
-                                            MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                            Using owner As New System.Windows.Forms.Form With {.TopMost = True}
+                                MessageBox.Show(owner, "The Catalogue File could not be found.", My.Application.Info.Title,
+                                                MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                            End Using
                             Exit Sub
                         End If
                     Else
@@ -632,6 +638,10 @@ Public Class frmServer
                     End If
                     ' Setting DialogResult on the modal dialog closes it, so this is the last step
                     ' of the wizard.
+                    mLogConnections = New List(Of LogConnectionInfo)
+                    For Each item As ListViewItem In lvwAvailableLogs.SelectedItems
+                        mLogConnections.Add(CType(item.Tag, LogConnectionInfo))
+                    Next
                     My.Settings.Save()
                     Me.DialogResult = Windows.Forms.DialogResult.OK
             End Select
