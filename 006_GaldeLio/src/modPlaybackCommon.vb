@@ -327,7 +327,7 @@ Public Structure TimeRange
                                 'Truncate at the end if necessary
                                 If row("EndTime") > i.EndTime.ToUniversalTime Then
                                     'Modfiy the length of the end time
-                                    .AudioLength = i.EndTime.ToUniversalTime - CDate(row("StartTime"))
+                                    .AudioLength = i.EndTime.ToUniversalTime - .StartTimeUTC
                                     ' Example: a segment from 10:02:00 to 10:05:00, with the range
                                     ' ending at 10:03:00, gets a length of 1:00 and an end of
                                     ' 10:03:00.
