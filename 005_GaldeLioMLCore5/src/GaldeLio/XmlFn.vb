@@ -102,6 +102,8 @@ Public Module XmlFn
                 Return DirectCast(TypeDescriptor.GetConverter(GetType(T)).ConvertFromString(el.Value), T)
             ElseIf GetType(T) Is GetType(Guid) Then
                 Return DirectCast(TypeDescriptor.GetConverter(GetType(T)).ConvertFromString(el.Value), T)
+            ElseIf GetType(T) Is GetType(Decimal) OrElse GetType(T) Is GetType(Double) OrElse GetType(T) Is GetType(Single) Then
+                Return DirectCast(Convert.ChangeType(el.Value, GetType(T), System.Globalization.CultureInfo.InvariantCulture), T)
             Else
                 ' Unlike the XElement overload, blank integer text is not mapped to 0. The
                 ' conversion of "" fails, so the default is returned.
@@ -139,6 +141,8 @@ Public Module XmlFn
                 If String.IsNullOrWhiteSpace(el.Value) Then el.Value = "0"
                 Return CTypeDynamic(Of T)(el.Value)
 
+            ElseIf GetType(T) Is GetType(Decimal) OrElse GetType(T) Is GetType(Double) OrElse GetType(T) Is GetType(Single) Then
+                Return DirectCast(Convert.ChangeType(el.Value, GetType(T), System.Globalization.CultureInfo.InvariantCulture), T)
             Else
                 Return CTypeDynamic(Of T)(el.Value)
             End If
