@@ -164,4 +164,12 @@ Public Class EventWriteTests
         Assert.Equal(CObj(start.AddSeconds(5)), Row(longOne.EventId)(4))
         Assert.Equal(DBNull.Value, Row(open9.EventId)(4))
     End Sub
+
+    <Fact>
+    Public Sub InsertOfAnOngoingEventWritesItsRowWithNoEndTime()
+        Dim start = New Date(2026, 12, 15, 10, 0, 0)
+        Dim ev As New [Event](LoggingDb.ConnectionString()) With {.LogId = 7, .Description = "ongoing", .StartTimeUTC = start}
+        Assert.True(ev.Insert())
+        Assert.Equal({"ongoing", CObj(start), DBNull.Value}, {Row(ev.EventId)(0), Row(ev.EventId)(3), Row(ev.EventId)(4)})
+    End Sub
 End Class
