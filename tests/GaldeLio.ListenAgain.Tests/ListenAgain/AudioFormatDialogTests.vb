@@ -31,4 +31,16 @@ Public Class AudioFormatDialogTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub TheChosenBitrateStaysWhenTheFrequencyChanges()
+        Using dlg As New frmAudioFormat
+            dlg.Format = New LoggingAudioFormat(LoggingAudioFormat.FileFormat.MP3, LoggingAudioFormat.AudioChannels.Stereo, LoggingAudioFormat.AudioFrequency.Hz48000, LoggingAudioFormat.AudioBitsPerSample.br16Bit, LoggingAudioFormat.AudioBitRate.Kbps_192)
+
+            Combo(dlg, "cboFrequency").SelectedValue = 44100
+
+            Assert.Equal(LoggingAudioFormat.AudioFrequency.Hz44100, dlg.Format.Frequency)
+            Assert.Equal(LoggingAudioFormat.AudioBitRate.Kbps_192, dlg.Format.BitRate)
+        End Using
+    End Sub
+
 End Class
