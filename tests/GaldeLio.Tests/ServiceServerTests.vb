@@ -18,6 +18,10 @@ Friend Class DabClient
     Public Function Send(command As String) As String
         Dim bytes = Encoding.ASCII.GetBytes(command & vbCr)
         mStream.Write(bytes, 0, bytes.Length)
+        Return ReadReply()
+    End Function
+
+    Public Function ReadReply() As String
         Dim reply As New StringBuilder
         Do
             Dim b = mStream.ReadByte()
@@ -91,6 +95,17 @@ Public Class DabServerTests
             Assert.Equal("FAIL", client.Send("SET_DLS still not allowed"))
             Assert.Equal("FAIL", client.Send("HELLO"))
             Assert.Equal(0, texts.Count)
+            server.StopServer()
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CommandsArrivingInOneReadAreEachAnsweredOnTheirOwn()
+        Using server = StartServer("Radio One", "secret", New BlockingCollection(Of String)), client As New DabClient(PortOf(server))
+            Assert.Equal("RS_DLS_SERVER", client.Send("RS_DLS_CLIENT" & vbCr & "RS_DLS_VERSION 2" & vbCr & "RS_DLS_VERSION 1"))
+            Assert.Equal("FAIL", client.ReadReply())
+            Assert.Equal("OK", client.ReadReply())
+            Assert.Equal("OK", client.Send("SERVICE Radio One"))
             server.StopServer()
         End Using
     End Sub
@@ -211,6 +226,40 @@ Public Class NowPlayingAndEpgTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub NowPlayingItemWithNonAsciiTextArrives()
+        Dim items As New BlockingCollection(Of NowPlayingServer.DataReceivedEventArgs)
+        Using server As New NowPlayingServer With {.Port = CUShort(SmtpSink.FreePort())}
+            AddHandler server.DataReceived, Sub(s, e) items.Add(e)
+            server.Start()
+            Using client As New TcpClient("127.0.0.1", server.Port)
+                Dim bytes = Encoding.Default.GetBytes("<nowPlaying><description>Café Müller – Señora</description><startTime>2026-12-15T10:00:00Z</startTime><endTime>2026-12-15T10:03:30Z</endTime></nowPlaying>")
+                client.GetStream().Write(bytes, 0, bytes.Length)
+                Dim item As NowPlayingServer.DataReceivedEventArgs = Nothing
+                Assert.True(items.TryTake(item, 5000))
+                Assert.Equal("Café Müller – Señora", item.Description)
+            End Using
+            server.Stop()
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub NowPlayingServesAClientWhileAnotherHasSentNothingYet()
+        Dim items As New BlockingCollection(Of NowPlayingServer.DataReceivedEventArgs)
+        Using server As New NowPlayingServer With {.Port = CUShort(SmtpSink.FreePort())}
+            AddHandler server.DataReceived, Sub(s, e) items.Add(e)
+            server.Start()
+            Using quiet As New TcpClient("127.0.0.1", server.Port)
+                Threading.Thread.Sleep(200)
+                SendTo(server.Port, "Station ident" & Environment.NewLine & Environment.NewLine)
+                Dim item As NowPlayingServer.DataReceivedEventArgs = Nothing
+                Assert.True(items.TryTake(item, 5000))
+                Assert.Equal("Station ident", item.Description)
+            End Using
+            server.Stop()
+        End Using
+    End Sub
+
     Private Const EpgDocument As String = "<epg>" &
         "<item><ref>p1</ref><startTime>2026-12-15T09:00:00Z</startTime><endTime>2026-12-15T10:00:00Z</endTime><programmeTitle>Breakfast</programmeTitle><programmeSubtitle>News</programmeSubtitle><programmeDescription>Wake up</programmeDescription></item>" &
         "<item><ref>p2</ref><startTime>2026-12-15T10:00:00Z</startTime><endTime>2026-12-15T12:00:00Z</endTime><programmeTitle>Mid-morning</programmeTitle></item>" &
@@ -235,6 +284,47 @@ Public Class NowPlayingAndEpgTests
                 Assert.Equal("News", batch.Programmes(0).ProgrammeSubtitle)
                 Assert.Equal("Wake up", batch.Programmes(0).ProgrammeDescription)
                 Assert.Equal(New Date(2026, 12, 15, 12, 0, 0), batch.Programmes(1).EndTime)
+            End Using
+            receiver.Stop()
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub EpgDocumentSentAfterAPauseArrives()
+        Dim batches As New BlockingCollection(Of EpgReceiver.EPGReceiverEventArgs)
+        Using receiver As New EpgReceiver With {.Port = CUShort(SmtpSink.FreePort())}
+            AddHandler receiver.DataReceived, Sub(s, e) batches.Add(e)
+            receiver.Start()
+            Using client As New TcpClient("127.0.0.1", receiver.Port)
+                Dim bytes = Encoding.UTF8.GetBytes(EpgDocument)
+                Threading.Thread.Sleep(300)
+                client.GetStream().Write(bytes, 0, 100)
+                Threading.Thread.Sleep(300)
+                client.GetStream().Write(bytes, 100, bytes.Length - 100)
+                Dim batch As EpgReceiver.EPGReceiverEventArgs = Nothing
+                Assert.True(batches.TryTake(batch, 5000))
+                Assert.Equal({"p1", "p2"}, batch.Programmes.Select(Function(p) p.Reference))
+            End Using
+            receiver.Stop()
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub EpgReceiverStartsOnceItsPortIsFreeAfterAFailedStart()
+        Dim port = SmtpSink.FreePort()
+        Dim batches As New BlockingCollection(Of EpgReceiver.EPGReceiverEventArgs)
+        Dim other As New TcpListener(IPAddress.Any, port)
+        other.Start()
+        Using receiver As New EpgReceiver With {.Port = CUShort(port)}
+            AddHandler receiver.DataReceived, Sub(s, e) batches.Add(e)
+            Assert.ThrowsAny(Of SocketException)(Sub() receiver.Start())
+            other.Stop()
+            receiver.Start()
+            Using client As New TcpClient("127.0.0.1", port)
+                Dim bytes = Encoding.UTF8.GetBytes(EpgDocument)
+                client.GetStream().Write(bytes, 0, bytes.Length)
+                Dim batch As EpgReceiver.EPGReceiverEventArgs = Nothing
+                Assert.True(batches.TryTake(batch, 5000))
             End Using
             receiver.Stop()
         End Using
