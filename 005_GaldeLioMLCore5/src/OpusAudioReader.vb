@@ -158,6 +158,7 @@ Public Class OpusAudioReader
 
                 'The file stays as 2 channels wide
                 actualOutputLength *= 2
+                channelsOut = CInt(PSqAUDIOCOMPRESS2Lib.ChannelsConstants.STEREO)
 
             End If
 
