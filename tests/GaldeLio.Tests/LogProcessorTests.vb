@@ -103,6 +103,18 @@ Public Class LogProcessorTests
         End Try
     End Sub
 
+    ''' <summary>A log marked deleted, or one whose row is gone, keeps the default hours: the run ends without an error.</summary>
+    <Fact>
+    Public Sub ADeletedOrMissingLogRunsWithoutAnError()
+        Dim deleted = NewLog(1, 24, 48)
+        LoggingDb.Exec("UPDATE [Log] SET RequestedState=2 WHERE ID=@Id", "@Id", deleted)
+        Dim missing = CInt(LoggingDb.Exec("SELECT MAX(ID) FROM [Log]")) + 1000
+        For Each logId In {deleted, missing}
+            Assert.Equal("", Run(logId).LastError)
+        Next
+        Assert.DoesNotContain(mMessages, Function(m) m.StartsWith("Failed"))
+    End Sub
+
     <Fact>
     Public Sub AFailedConversionLeavesTheSegmentAndIsDescribedByTheRecorderAndEmailed()
         SmtpSink.Start()
