@@ -111,6 +111,22 @@ Public Class ServiceDatabaseTests
             Registry.CurrentUser.DeleteSubKeyTree(key, False)
         End Try
     End Sub
+
+    <Fact>
+    Public Sub OldStyleConnectionSettingsWithoutTheSubkeyAreRead()
+        Dim key = "SOFTWARE\GaldeLioTests\" & Guid.NewGuid().ToString("N")
+        Try
+            Using reg = Registry.CurrentUser.CreateSubKey(key)
+                reg.SetValue("SQLServerConnection", "Data Source=oldserver;User ID=service;Password=secret")
+            End Using
+            Dim read As New SQLConnSettings()
+            Assert.True(read.ReadSettings(RegistryHive.CurrentUser, key))
+            Assert.True(read.SQLEnabled)
+            Assert.Equal({"oldserver", "service"}, {read.ServerNameInstance, read.LoginName})
+        Finally
+            Registry.CurrentUser.DeleteSubKeyTree(key, False)
+        End Try
+    End Sub
 End Class
 
 Public Class LoggingMessageTests
@@ -123,6 +139,11 @@ Public Class LoggingMessageTests
         Assert.Equal(LoggingMessage.MessageType.TextMessage, back.MessageID)
         Assert.Equal(12, back.LogReference)
         Assert.Equal(sent.Timestamp, back.Timestamp)
+    End Sub
+
+    <Fact>
+    Public Sub ARecorderMessageTooShortOnceItsNullPaddingIsTrimmedGivesNothing()
+        Assert.Null(LoggingMessage.ParseRecorderMessage("BRML5 102" & New String(vbNullChar, 8)))
     End Sub
 
     <Fact>
