@@ -48,6 +48,20 @@ Public Class SilenceDetectorTests
     End Sub
 
     <Fact>
+    Public Sub SilenceIsDetectedAgainAfterStopAndStart()
+        Dim events As New BlockingCollection(Of String)
+        Using detector = NewDetector(events)
+            detector.Stop()
+            detector.Start()
+            Feed(detector, 0.6F, 0.5F, 400)
+            Feed(detector, 0.02F, 0.01F, 800)
+            Dim item As String = Nothing
+            Assert.True(events.TryTake(item, 5000))
+            Assert.Equal("start", item)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ShortDipsAndTheIgnoredChannelRaiseNothing()
         Dim events As New BlockingCollection(Of String)
         Using detector = NewDetector(events)
