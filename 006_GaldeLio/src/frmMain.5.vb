@@ -176,16 +176,22 @@ Partial Public Class frmMain
             ' Only the start is checked against both ends of the available audio; a selection that
             ' starts in range may run past the last audio.
             If mView.Selection.StartDate < mView.FirstAvailableTime Then
-                MessageBox.Show(New Form With {.TopMost = True}, "The current selection cannot be played as it is before the first available audio for this Log.", My.Application.Info.Title, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                Using owner As New Form With {.TopMost = True}
+                    MessageBox.Show(owner, "The current selection cannot be played as it is before the first available audio for this Log.", My.Application.Info.Title, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                End Using
                 Exit Sub
             End If
             If mView.Selection.StartDate > mView.LastAvailableTime Then
-                MessageBox.Show(New Form With {.TopMost = True}, "The current selection cannot be played as it is after the last available audio for this Log.", My.Application.Info.Title, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                Using owner As New Form With {.TopMost = True}
+                    MessageBox.Show(owner, "The current selection cannot be played as it is after the last available audio for this Log.", My.Application.Info.Title, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                End Using
                 Exit Sub
             End If
             Dim result As IPlaybackEngine.EngineReturnCodeEnum = mView.PlaySelection()
             If result <> IPlaybackEngine.EngineReturnCodeEnum.Success Then
-                MessageBox.Show(New Form With {.TopMost = True}, $"Could not start playback from the selection Start Time due to the following error:{Environment.NewLine}{Environment.NewLine}{result.ToString}", My.Application.Info.Title, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                Using owner As New Form With {.TopMost = True}
+                    MessageBox.Show(owner, $"Could not start playback from the selection Start Time due to the following error:{Environment.NewLine}{Environment.NewLine}{result.ToString}", My.Application.Info.Title, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                End Using
             End If
         End If
     End Sub
@@ -278,18 +284,24 @@ Partial Public Class frmMain
     Private Sub cmdPlaySelectionEnd_Click(sender As Object, e As EventArgs)
         If mView.Selection.HasSelection Then
             If mView.Selection.EndDate < mView.FirstAvailableTime Then
-                MessageBox.Show(New Form With {.TopMost = True}, "The end of the current selection cannot be played as it is before the first available audio for this Log.", My.Application.Info.Title, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                Using owner As New Form With {.TopMost = True}
+                    MessageBox.Show(owner, "The end of the current selection cannot be played as it is before the first available audio for this Log.", My.Application.Info.Title, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                End Using
                 Exit Sub
             End If
             ' The check uses the end minus PlaySelectionEndOffset seconds. With an end of
             ' 10:00:30, an offset of 10 and last audio at 10:00:25, 10:00:20 passes.
             If mView.Selection.EndDate.Subtract(TimeSpan.FromSeconds(My.Settings.PlaySelectionEndOffset)) > mView.LastAvailableTime Then
-                MessageBox.Show(New Form With {.TopMost = True}, "The end of the current selection cannot be played as it is after the last available audio for this Log.", My.Application.Info.Title, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                Using owner As New Form With {.TopMost = True}
+                    MessageBox.Show(owner, "The end of the current selection cannot be played as it is after the last available audio for this Log.", My.Application.Info.Title, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                End Using
                 Exit Sub
             End If
             Dim result As IPlaybackEngine.EngineReturnCodeEnum = mView.PlaySelectionEnd
             If result <> IPlaybackEngine.EngineReturnCodeEnum.Success Then
-                MessageBox.Show(New Form With {.TopMost = True}, $"Could not start playback from the end of the current selection End Time due to the following error:{Environment.NewLine}{Environment.NewLine}{result.ToString}", My.Application.Info.Title, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                Using owner As New Form With {.TopMost = True}
+                    MessageBox.Show(owner, $"Could not start playback from the end of the current selection End Time due to the following error:{Environment.NewLine}{Environment.NewLine}{result.ToString}", My.Application.Info.Title, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                End Using
             End If
         End If
     End Sub
