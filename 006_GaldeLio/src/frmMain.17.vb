@@ -142,7 +142,9 @@ Partial Public Class frmMain
         If CInt(result) <> 0 Then
             If Not String.IsNullOrWhiteSpace(errorMessage) Then
                 ' A error message was raised, show the user what's gone wrong.
-                MessageBox.Show(New Form With {.TopMost = True}, errorMessage, My.Application.Info.Title, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                Using owner As New Form With {.TopMost = True}
+                    MessageBox.Show(owner, errorMessage, My.Application.Info.Title, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                End Using
             End If
 
             ' With a fixed logging server, a failed load ends here, with no chooser and no
