@@ -33,6 +33,31 @@ Public Class OutputTests
         Assert.Equal(device.ID, MySettings.Default.PlaybackDeviceId)
     End Function
 
+    <Fact>
+    Public Async Function OptionsWithNoLogOpenKeepTheStoredRollTimes() As Task
+        ' Options lists the roll times from the open log's database. With no log open it lists none,
+        ' and OK must not replace the saved times with that empty list.
+        Dim saved As String = "<?xml version=""1.0""?><ArrayOfPrePostRollTime><PrePostRollTime><EventType>1</EventType><EventSubType>2</EventSubType><TimeTicks>50000000</TimeTicks></PrePostRollTime></ArrayOfPrePostRollTime>"
+        Dim before As String = MySettings.Default.PrePostRollTimes
+        MySettings.Default.PrePostRollTimes = saved
+        Try
+            Await PlaybackLog.OnUi(Function()
+                                       MyProject.Application.AppMetrics = New ObjectWatcher(MyProject.Application)
+                                       Using options As New frmOptions
+                                           options.Show()
+                                           options.cboDevice.SelectedIndex = 0
+                                           options.cmdOK.PerformClick()
+                                           Assert.Equal(DialogResult.OK, options.DialogResult)
+                                       End Using
+                                       Return Task.CompletedTask
+                                   End Function)
+            Assert.Equal(saved, MySettings.Default.PrePostRollTimes)
+        Finally
+            MySettings.Default.PrePostRollTimes = before
+            MySettings.Default.Save()
+        End Try
+    End Function
+
     <Theory>
     <InlineData("")>
     <InlineData("{0.0.0.00000000}.{a device since unplugged}")>
