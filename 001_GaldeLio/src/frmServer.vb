@@ -619,7 +619,9 @@ Public Class frmServer
         ' Show any problems encountered
         If Messages.Count <> 0 Then
             ' All messages are joined into a single warning box.
-            MessageBox.Show(New Form With {.TopMost = True}, Join(Messages.ToArray, Environment.NewLine), My.Application.Info.Title, MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            Using owner As New Form With {.TopMost = True}
+                MessageBox.Show(owner, Join(Messages.ToArray, Environment.NewLine), My.Application.Info.Title, MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            End Using
         End If
 
         cmdRefresh.Enabled = True
@@ -677,7 +679,9 @@ Public Class frmServer
                 msg = msg & "• Check the SQL Server Instance name is correct." & Environment.NewLine
                 msg = msg & "• Check the username and password are correct." & Environment.NewLine
                 msg = msg & "• Check that the SQL Server Instance is set to use Mixed Mode Authentication, or connect using Windows Authentication." & Environment.NewLine
-                MessageBox.Show(New Form With {.TopMost = True}, msg, My.Application.Info.Title, MessageBoxButtons.OK, MessageBoxIcon.Warning)
+                Using owner As New Form With {.TopMost = True}
+                    MessageBox.Show(owner, msg, My.Application.Info.Title, MessageBoxButtons.OK, MessageBoxIcon.Warning)
+                End Using
 
                 hasError = True
 
@@ -735,7 +739,7 @@ Public Class frmServer
                     Me.lblBannerText.Text = "Select Database or Catalogue"
                     cmdNext.Text = "Next"
                     cmdBack.Enabled = False
-                    cmdNext.Enabled = True
+                    cmdNext.Enabled = Not optOpenCatalogue.Checked OrElse CheckFileExists(txtCatalogueFile.Text)
 
                 Case StageEnum.SelectLog
 
@@ -764,7 +768,9 @@ Public Class frmServer
 
                         ' Open Catalogue File
                         If Not CheckFileExists(Me.txtCatalogueFile.Text) Then
-                            MessageBox.Show(New Form With {.TopMost = True}, "The Catalogue File could not be found.", My.Application.Info.Title, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                            Using owner As New Form With {.TopMost = True}
+                                MessageBox.Show(owner, "The Catalogue File could not be found.", My.Application.Info.Title, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                            End Using
                             Exit Sub
                         End If
 
