@@ -512,12 +512,12 @@ Public Class frmServer
                 Else
 
                     ' Make base command
-                    Using cmdDiscover As New SqlClient.SqlCommand("SELECT [Log].[ID],[Log].[Name],[LogSettings].[Value] AS [Description] FROM [Log] LEFT JOIN [LogSettings] ON [Log].[ID]  = [logSettings].[LogID] WHERE [LogSettings].[Name] = 'General.Description' AND [RequestedState] <> " & LogDbState.TrimArchiveAndSelfDestruct & " ORDER BY [Name]", visdataConn)
+                    Using cmdDiscover As New SqlClient.SqlCommand("SELECT [Log].[ID],[Log].[Name],[LogSettings].[Value] AS [Description] FROM [Log] LEFT JOIN [LogSettings] ON [Log].[ID]  = [logSettings].[LogID] AND [LogSettings].[Name] = 'General.Description' WHERE [RequestedState] <> " & LogDbState.TrimArchiveAndSelfDestruct & " ORDER BY [Name]", visdataConn)
 
                         ' List Logs
                         Using rsOptions As SqlClient.SqlDataReader = cmdDiscover.ExecuteReader()
-                            ' The WHERE on LogSettings.Name keeps only logs that have a
-                            ' General.Description row. Logs without one are not listed.
+                            ' Logs without a General.Description row are listed with an
+                            ' empty description.
                             Do While rsOptions.Read
                                 ' Make a new entry
                                 newLogConnection = New LogConnectionInfo()

@@ -424,9 +424,9 @@ Public Class frmServer
                     ' because a message is already present.
                     Exit Try
                 End If
-                ' The WHERE on LogSettings.Name keeps only logs that have a General.Description
-                ' row, the same rule the catalogue path applies.
-                Using cmd As New SqlCommand("SELECT [Log].[ID],[Log].[Name],[LogSettings].[Value] AS [Description] FROM [Log] LEFT JOIN [LogSettings] ON [Log].[ID]  = [logSettings].[LogID] WHERE [LogSettings].[Name] = 'General.Description' AND [RequestedState] <> " & 2 & " ORDER BY [Name]", cn)
+                ' Logs without a General.Description row are listed with an empty description,
+                ' as on the catalogue path.
+                Using cmd As New SqlCommand("SELECT [Log].[ID],[Log].[Name],[LogSettings].[Value] AS [Description] FROM [Log] LEFT JOIN [LogSettings] ON [Log].[ID]  = [logSettings].[LogID] AND [LogSettings].[Name] = 'General.Description' WHERE [RequestedState] <> " & 2 & " ORDER BY [Name]", cn)
                     Using reader As SqlDataReader = cmd.ExecuteReader
                         While reader.Read
                             logConnection = New LogConnectionInfo
