@@ -2153,7 +2153,7 @@ Public Class TimeView
 
             ' The wheel delta is the high word of WParam, masked to 16 bits and so unsigned. One
             ' forward notch gives 120. One backward notch gives 0xFF88 (65416), not -120.
-            del = m.WParam.ToInt32 >> 16 And &HFFFF
+            del = CInt(m.WParam.ToInt64 >> 16 And &HFFFF)
             Dim time As TimeSpan = GetTimeSpanFromXCoord(pt.X)
             ' Only a delta of exactly +120 passes True. Backward notches and high-resolution
             ' deltas that are not 120 all pass False.
