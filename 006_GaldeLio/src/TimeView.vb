@@ -2169,4 +2169,8 @@ Public Class TimeView
         ' The wheel filter is registered once the window handle exists.
         Application.AddMessageFilter(Me)
     End Sub
+
+    Private Sub TimeView_HandleDestroyed(sender As Object, e As EventArgs) Handles MyClass.HandleDestroyed
+        Application.RemoveMessageFilter(Me)
+    End Sub
 End Class
