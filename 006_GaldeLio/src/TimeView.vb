@@ -1611,7 +1611,7 @@ Public Class TimeView
                 x2 = GetXCoordFromTimeSpan(er.End)
                 g.FillRectangle(mEmptyLogBrush, x1, ry, x2 - x1, ylwidth)
             Next
-            g = Nothing
+            g.Dispose()
         Catch ex As Exception
 
         End Try
@@ -1808,6 +1808,7 @@ Public Class TimeView
                     g.DrawLine(mEventLinePen, 0, mMetadataLines(idx).BottomLineY, ClientSize.Width, mMetadataLines(idx).BottomLineY)
                 End If
             Next
+            g.Dispose()
 
         Catch ex As Exception
 
@@ -2043,6 +2044,7 @@ Public Class TimeView
             ___BRDebug.AppendException(___BRDebug.DebugMode, ex)
 
         End Try
+        g?.Dispose()
         If mEventsBitmap IsNot Nothing Then mEventsBitmap.Dispose()
         mEventsBitmap = bm
     End Sub
