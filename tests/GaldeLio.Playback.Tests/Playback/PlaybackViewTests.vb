@@ -146,6 +146,25 @@ Public Class PlaybackViewTests
         End Function)
     End Function
 
+    ''' <summary>The Recurrent dialog with no sources chosen, for a time window that ends at or runs past midnight.</summary>
+    <Fact>
+    Public Async Function FindsTheRecurrentRangesOfAWindowToOrPastMidnight() As Task
+        Await mLog.OnUi(Async Function()
+            Dim view = mLog.NewView()
+            Await mLog.OpenAsync(view)
+            Dim start = mLog.At(11, 30)
+            Dim today = New List(Of DayOfWeek) From {start.DayOfWeek}
+            ' From 11:30 to midnight: the hour from 11:00.
+            Dim toMidnight = Assert.Single(view.GetRecurrentRanges(DateSearchTypeEnum.Custom, mLog.At(0, 0), mLog.At(23, 59), start.TimeOfDay, TimeSpan.FromDays(1) - start.TimeOfDay, today, Nothing))
+            Assert.Equal(mLog.At(11, 0), toMidnight.StartUTC)
+            Assert.Equal(mLog.At(12, 0), toMidnight.EndUTC)
+            ' From 11:30 for 22 hours, to 09:30 the next morning: both of the day's hours.
+            Dim pastMidnight = Assert.Single(view.GetRecurrentRanges(DateSearchTypeEnum.Custom, mLog.At(0, 0), mLog.At(23, 59), start.TimeOfDay, TimeSpan.FromHours(22), today, Nothing))
+            Assert.Equal(mLog.At(9, 0), pastMidnight.StartUTC)
+            Assert.Equal(mLog.At(12, 0), pastMidnight.EndUTC)
+        End Function)
+    End Function
+
     <Fact>
     Public Async Function TheRecentLogsAreSavedAndReadBackByTheNextView() As Task
         Await mLog.OnUi(Async Function()
