@@ -166,6 +166,21 @@ Public Class PlaybackViewTests
     End Function
 
     <Fact>
+    Public Async Function ALogWithNoDescriptionIsListedFromTheDatabase() As Task
+        Dim name = "Undescribed " & Guid.NewGuid.ToString("N").Substring(0, 6)
+        Using conn As New SqlClient.SqlConnection(mLog.ConnectionString)
+            conn.Open()
+            PlaybackLog.Exec(conn, "INSERT INTO [Log] (Name, GUID, StreamType, SharePath, RequestedState) VALUES (@Name, @Guid, 1, 'Logs\Other', 1)",
+                             "@Name", name, "@Guid", Guid.NewGuid.ToString)
+        End Using
+        Await mLog.OnUi(Async Function()
+            Dim view = mLog.NewView()
+            Assert.True(Await view.LoadLogsFromDatabase(mLog.ConnectionString))
+            Assert.Equal("", Assert.Single(view.AvailableLogs, Function(l) l.LogName = name).Description)
+        End Function)
+    End Function
+
+    <Fact>
     Public Async Function TheRecentLogsAreSavedAndReadBackByTheNextView() As Task
         Await mLog.OnUi(Async Function()
             Dim view = mLog.NewView()
