@@ -180,6 +180,15 @@ Public Class PlaybackViewTests
         End Function)
     End Function
 
+    ''' <summary>The selection's start set well after its end (Ctrl+- after Ctrl+=): the selection stays within the longest length.</summary>
+    <Fact>
+    Public Sub AStartSetFarAfterTheEndKeepsTheSelectionWithinTheLongestLength()
+        Dim selection As New PlaybackSelection
+        selection.SetSelection(TimeSpan.FromHours(4), TimeSpan.FromHours(5))
+        selection.StartTimeSpan = TimeSpan.FromHours(20)
+        Assert.Equal(PlaybackSelection.MaxLength, selection.Length)
+    End Sub
+
     <Fact>
     Public Async Function TheRecentLogsAreSavedAndReadBackByTheNextView() As Task
         Await mLog.OnUi(Async Function()
