@@ -217,7 +217,7 @@ Public Class ListenAgainCreator
             Me.Configuration.AddToLogFile(sMsg, True)
         End Try
 
-        ___BRDebug.ExitMethod(CType(5, DebugMode), "mCompiler_ExportCompleted")
+        ___BRDebug.ExitMethod(DebugMode.Normal, "mCompiler_ExportCompleted")
     End Sub
 
     Private Function GetConverterPath() As String

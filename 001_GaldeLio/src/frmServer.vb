@@ -685,7 +685,7 @@ Public Class frmServer
 
                 hasError = True
 
-                ___BRDebug.AppendException(5, SqlEx)
+                ___BRDebug.AppendException(DebugMode.Normal, SqlEx)
 
             Catch ex As Exception
                 ___BRDebug.ReportError("connecting to the database", ex, False)

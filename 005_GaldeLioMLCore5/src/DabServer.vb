@@ -685,12 +685,12 @@ Public Class DabServer
         ' Only a literal IP address is accepted here. A host name makes the method return without
         ' forwarding.
         If IPAddress.TryParse(Me.PassThroughIP, pptIP) = False Then
-            ExitMethod(5, "Pass-through IP address is invalid")
+            ExitMethod(DebugMode.Normal, "Pass-through IP address is invalid")
             Return
         End If
 
         If Me.PassThroughPort < 0 Or Me.PassThroughPort > 65535 Then
-            ExitMethod(5, $"Pass-through port of {Me.PassThroughPort} is invalid")
+            ExitMethod(DebugMode.Normal, $"Pass-through port of {Me.PassThroughPort} is invalid")
             Return
         End If
 
@@ -699,7 +699,7 @@ Public Class DabServer
                 passClient.Connect(Me.PassThroughIP, Me.PassThroughPort)
 
             Catch ex As Exception
-                ExitMethod(5, "Failed to connect to Pass-through DAB server: " & ex.Message)
+                ExitMethod(DebugMode.Normal, "Failed to connect to Pass-through DAB server: " & ex.Message)
                 Return
 
             End Try

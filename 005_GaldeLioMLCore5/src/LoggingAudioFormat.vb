@@ -441,7 +441,7 @@ Public Class LoggingAudioFormat
             Case Else
                 result = "<unsupported format>"
         End Select
-        ___BRDebug.ExitMethod(5, "Format is " & result)
+        ___BRDebug.ExitMethod(DebugMode.Normal, "Format is " & result)
         Return result
     End Function
     Public Shared Function AACBitrateToString(ByRef AACBitRate As AACBitRate)
@@ -461,7 +461,7 @@ Public Class LoggingAudioFormat
             Case Else
                 result = "<unknown bitrate>"
         End Select
-        ___BRDebug.ExitMethod(5, "Format is " & result)
+        ___BRDebug.ExitMethod(DebugMode.Normal, "Format is " & result)
         Return result
     End Function
 
@@ -534,7 +534,7 @@ Public Class LoggingAudioFormat
         ' MP3. A number outside the enum still parses, but it then finds an empty catalog and
         ' yields Nothing.
         If Not [Enum].TryParse(Of FileFormat)(ModCommon.GetStringSection3(strFormat, "Format"), tmpFormat) Then
-            ___BRDebug.ExitMethod(5, "Format not specified or not supported")
+            ___BRDebug.ExitMethod(DebugMode.Normal, "Format not specified or not supported")
             Return new_format
         End If
         new_channels = Val(ModCommon.GetStringSection3(strFormat, "Channels"))
@@ -553,7 +553,7 @@ Public Class LoggingAudioFormat
         ' runs on: the extra MP3 bitrates exist only on version 6.2 and above, so a stored string
         ' using one of them is rejected on older systems.
         If new_format_object Is Nothing Then
-            ___BRDebug.ExitMethod(10, _
+            ___BRDebug.ExitMethod(DebugMode.Maximum, _
                                   "Audio Format configuration is not supported")
             Return new_format
         Else
@@ -662,7 +662,7 @@ Public Class LoggingAudioFormat
         End Select
         result = stb.ToString
 
-        ___BRDebug.ExitMethod(5, "Format is " & result)
+        ___BRDebug.ExitMethod(DebugMode.Normal, "Format is " & result)
         Return result
     End Function
 

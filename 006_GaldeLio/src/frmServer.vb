@@ -555,7 +555,7 @@ Public Class frmServer
                 End Using
 
                 Fail = True
-                AppendException(CType(5, DebugMode), ex)
+                AppendException(DebugMode.Normal, ex)
             Catch ex As Exception
                 ReportError("connecting to the database", ex, False)
                 AppendException(DebugMode.Normal, ex)
