@@ -24,7 +24,7 @@ Partial Public Class frmMain
     End Class
 
 #Region "Variable Declarations"
-    Private ea As Boolean
+    Private mbRefreshingMetadataFilters As Boolean
 
     ''' <summary>
     ''' String properties default to "" rather than Nothing.
@@ -92,7 +92,7 @@ Partial Public Class frmMain
     ''' are updated in place and only the rest are added or removed.
     ''' </summary>
     Private Sub RefreshMetadataFilters()
-        ea = True
+        mbRefreshingMetadataFilters = True
         Me.Cursor = Cursors.WaitCursor
         Dim viewportSelectedNodes As New List(Of TreeNode)
         Dim days2SelectedNodes As New List(Of TreeNode)
@@ -234,7 +234,7 @@ Partial Public Class frmMain
         lblEventCount2Days.Text = FormatNumber(audioEvents2, 0, , , TriState.True) & If(audioEvents2 = 1, " event", " events")
 
         Me.Cursor = Cursors.Default
-        ea = False
+        mbRefreshingMetadataFilters = False
     End Sub
 
     Private Sub cmdAbout_Click(parameter As Object)

@@ -562,11 +562,11 @@ Partial Public Class frmMain
 
 #Region "Events Methods"
     ''' <summary>
-    ''' Returns without work while ea is set or while either filter tree is still empty. The refresh
+    ''' Returns without work while mbRefreshingMetadataFilters is set or while either filter tree is still empty. The refresh
     ''' is posted to the sync context, so this returns before the list is rebuilt.
     ''' </summary>
     Private Sub ListEvents()
-        If ea Then
+        If mbRefreshingMetadataFilters Then
             Exit Sub
         End If
 

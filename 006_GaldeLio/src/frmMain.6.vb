@@ -45,8 +45,8 @@ Partial Public Class frmMain
 
         ' The menu's Tag identifies which of the three lists it was opened from. Any other value
         ' leaves only the log-name header to copy.
-        Dim t As ListView = TryCast(cmsMetadataItem.Tag, ListView)
-        If t Is Nothing OrElse t.SelectedItems Is Nothing OrElse t.SelectedItems.Count = 0 Then Exit Sub
+        Dim lvw As ListView = TryCast(cmsMetadataItem.Tag, ListView)
+        If lvw Is Nothing OrElse lvw.SelectedItems Is Nothing OrElse lvw.SelectedItems.Count = 0 Then Exit Sub
 
         ' The wait cursor is reset once the clipboard step has finished.
         Cursor = Cursors.WaitCursor
@@ -55,40 +55,40 @@ Partial Public Class frmMain
         Dim titles As New List(Of String)
 
         Dim pe As PlaybackEvent = Nothing
-        Dim lo As DataRow
+        Dim dr As DataRow
         Dim theEvents As New List(Of PlaybackEvent)
         ' A failure part-way through keeps the events gathered so far, and the copy goes ahead
         ' with them.
         Try
-            If t Is lvwMetadataViewport Then
+            If lvw Is lvwMetadataViewport Then
                 ' collect the data rows from the selected items ...
-                For Each item As ListViewItem In t.SelectedItems
-                    lo = TryCast(item.Tag, DataRow)
+                For Each item As ListViewItem In lvw.SelectedItems
+                    dr = TryCast(item.Tag, DataRow)
                     pe = New PlaybackEvent
-                    pe.Description = CStr(lo.Item("Description"))
-                    pe.Title = CStr(lo.Item("Title"))
-                    pe.Artist = CStr(lo.Item("Artist"))
-                    pe.StartTime = CDate(lo.Item("StartTime"))
-                    pe.EndTime = lo.Item("EndTime")
-                    pe.Type = lo.Item("Type")
-                    pe.SubType = lo.Item("SubType")
+                    pe.Description = CStr(dr.Item("Description"))
+                    pe.Title = CStr(dr.Item("Title"))
+                    pe.Artist = CStr(dr.Item("Artist"))
+                    pe.StartTime = CDate(dr.Item("StartTime"))
+                    pe.EndTime = dr.Item("EndTime")
+                    pe.Type = dr.Item("Type")
+                    pe.SubType = dr.Item("SubType")
                     theEvents.Add(pe)
                 Next
-            ElseIf t Is lvwMetadata2Days Then
-                For Each item As ListViewItem In t.SelectedItems
-                    lo = TryCast(item.Tag, DataRow)
+            ElseIf lvw Is lvwMetadata2Days Then
+                For Each item As ListViewItem In lvw.SelectedItems
+                    dr = TryCast(item.Tag, DataRow)
                     pe = New PlaybackEvent
-                    pe.Description = CStr(lo.Item("Description"))
-                    pe.Title = CStr(lo.Item("Title"))
-                    pe.Artist = CStr(lo.Item("Artist"))
-                    pe.StartTime = CDate(lo.Item("StartTime"))
-                    pe.EndTime = lo.Item("EndTime")
-                    pe.Type = lo.Item("Type")
-                    pe.SubType = lo.Item("SubType")
+                    pe.Description = CStr(dr.Item("Description"))
+                    pe.Title = CStr(dr.Item("Title"))
+                    pe.Artist = CStr(dr.Item("Artist"))
+                    pe.StartTime = CDate(dr.Item("StartTime"))
+                    pe.EndTime = dr.Item("EndTime")
+                    pe.Type = dr.Item("Type")
+                    pe.SubType = dr.Item("SubType")
                     theEvents.Add(pe)
                 Next
-            ElseIf t Is lvwEvents Then
-                For Each item As ListViewItem In t.SelectedItems
+            ElseIf lvw Is lvwEvents Then
+                For Each item As ListViewItem In lvw.SelectedItems
                     ' This list already holds PlaybackEvent objects, so no DataRow conversion is
                     ' needed.
                     pe = TryCast(item.Tag, PlaybackEvent)
