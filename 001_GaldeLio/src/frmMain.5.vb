@@ -181,16 +181,16 @@ Partial Public Class frmMain
 
     Private Async Sub cmdLoginMixcloud_Click(sender As Object, e As EventArgs) Handles cmdLoginMixcloud.Click
 
-        Dim lNeedsAuthorisation As Boolean
+        Dim lIsAuthorised As Boolean
 
         Try
             _mixCloudPublisher.ParentRect = New Rect(Me.Left, Me.Top, Me.Width, Me.Height)
             DirectCast(_mixCloudPublisher.Settings, MixcloudSettings).AccessToken = "" ' Clear the access token to force a new log-in
 
-            lNeedsAuthorisation = Await _mixCloudPublisher.CheckIsAuthorisedAsync(False)
+            lIsAuthorised = Await _mixCloudPublisher.CheckIsAuthorisedAsync(False)
 
             ' The new token is copied into the configuration only when the check returns True.
-            If lNeedsAuthorisation Then
+            If lIsAuthorised Then
                 Configuration.MixcloudAuthToken = DirectCast(_mixCloudPublisher.Settings, MixcloudSettings).AccessToken
             End If
 

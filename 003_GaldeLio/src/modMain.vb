@@ -627,22 +627,22 @@ ExitConverter:
     Private Function EncodeToOpus() As ConverterReturnCodeEnum
         EnterMethod()
         Dim encoder As New Multimedia5.OpusAudio.OpusFileEncoder
-        Dim os As ConverterReturnCodeEnum = ConverterReturnCodeEnum.Ok
+        Dim ret As ConverterReturnCodeEnum = ConverterReturnCodeEnum.Ok
         Try
-            If Not encoder.EncodeFile(mParams.SourceFile, mParams.TempFile, mParams.Channels, 10, mParams.Kbps) Then os = ConverterReturnCodeEnum.ConverterError
+            If Not encoder.EncodeFile(mParams.SourceFile, mParams.TempFile, mParams.Channels, 10, mParams.Kbps) Then ret = ConverterReturnCodeEnum.ConverterError
         Catch ex As Exception
             AppendException(___BRDebug.DebugMode, ex)
-            os = CType(ex.HResult, ConverterReturnCodeEnum)
+            ret = CType(ex.HResult, ConverterReturnCodeEnum)
         End Try
         ExitMethod()
 
-        Return os
+        Return ret
     End Function
 
     Private Function DecodeFromOpus() As Integer
         EnterMethod()
         Dim decoder As New Multimedia5.OpusAudio.OpusFileDecoder
-        Dim os As ConverterReturnCodeEnum = ConverterReturnCodeEnum.Ok
+        Dim ret As ConverterReturnCodeEnum = ConverterReturnCodeEnum.Ok
         Try
             Dim dstFormat As AudioFormat.FormatTypeEnum = AudioFormat.FormatTypeEnum.Wfx
             Dim wavFmtTag As AudioFormat.WavFormatTagsEnum = AudioFormat.WavFormatTagsEnum.WAVE_FORMAT_PCM
@@ -659,13 +659,13 @@ ExitConverter:
             End Select
             ' OUTFREQUENCY and OUTKBPS are cast to the enums by number, with no check that the
             ' enum defines that value.
-            If Not decoder.DecodeFile(mParams.SourceFile, mParams.TempFile, dstFormat, CType(mParams.Frequency, AudioFormat.SamplerateEnum), mParams.Channels, CType(mParams.Kbps, AudioFormat.BitRateEnum), wavFmtTag) Then os = ConverterReturnCodeEnum.OpenSourceFileFail
+            If Not decoder.DecodeFile(mParams.SourceFile, mParams.TempFile, dstFormat, CType(mParams.Frequency, AudioFormat.SamplerateEnum), mParams.Channels, CType(mParams.Kbps, AudioFormat.BitRateEnum), wavFmtTag) Then ret = ConverterReturnCodeEnum.OpenSourceFileFail
         Catch ex As Exception
             AppendException(___BRDebug.DebugMode, ex)
-            os = CType(ex.HResult, ConverterReturnCodeEnum)
+            ret = CType(ex.HResult, ConverterReturnCodeEnum)
         End Try
         ExitMethod()
-        Return CType(os, ConverterReturnCodeEnum)
+        Return ret
     End Function
 
 End Module
