@@ -106,7 +106,7 @@ Public Class SQLConnSettings
             ' A missing or non-numeric PreferPrinoVikSQL value gives 0, selecting the 2008
             ' default.
             If Val(My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\GaldeLio\PreferPrinoVikSQL", "", 0)) > 0 Then
-                'Once phase 2 is ready then prefer PrinoVikSQL
+                'Prefer PrinoVikSQL
                 ServerVersion = CInt(objSQLKey.GetValue("ServerVersion", SQLVersion.v2012))
             Else
                 'Otherwise use version that's in the reg key

@@ -2050,7 +2050,7 @@ EXEC sp_addsrvrolemember 'NT AUTHORITY\SYSTEM', 'sysadmin';
                 cmdQuery.ExecuteNonQuery()
             End Using
 
-            'Running a query to ensure NON nullity of the UI column #9229
+            'Running a query to ensure NON nullity of the UI column
             cmd = <Command>
                       UPDATE HardwareSubs SET CaptureEnabled = 1 WHERE CaptureEnabled IS NULL
                       UPDATE HardwareSubs SET DisplayEnabled = 1 WHERE DisplayEnabled IS NULL
