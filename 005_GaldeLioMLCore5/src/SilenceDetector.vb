@@ -268,7 +268,7 @@ Public Class SilenceDetector
                     ' with silence starting 10 s in gives 10 + 500 × 10 / 12 ≈ 427. With one
                     ' sample the tick span is zero and CInt throws, so the catch leaves the base
                     ' image unmarked.
-                    Dim starXPos As Integer = CInt(10 + ((ImageWidth - GRAPH_LEFT_MARGIN - GRAPH_RIGHT_MARGIN) * ((mCacheLastSilenceStartUtc - ptsNdxStart).Ticks / (ptsNdxEnd - ptsNdxStart).Ticks)))
+                    Dim starXPos As Integer = CInt(GRAPH_LEFT_MARGIN + ((ImageWidth - GRAPH_LEFT_MARGIN - GRAPH_RIGHT_MARGIN) * ((mCacheLastSilenceStartUtc - ptsNdxStart).Ticks / (ptsNdxEnd - ptsNdxStart).Ticks)))
 
                     newGraphic.DrawLine(Pens.LightGray, starXPos, GRAPH_TOP_MARGIN, starXPos, 129)
 

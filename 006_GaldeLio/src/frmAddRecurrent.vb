@@ -48,7 +48,7 @@ Public Class frmAddRecurrent
         Next
 
         ' 195 minutes shows in the warning as 03:15:00.
-        Dim MAXLENGTH As TimeSpan = TimeSpan.FromMinutes(195)
+        Dim MAXLENGTH As TimeSpan = TimeSpan.FromMinutes(MaximumExportTimeMinutes)
 
         ' Exactly one second is rejected as well, and an empty list totals zero, so it also lands
         ' here.

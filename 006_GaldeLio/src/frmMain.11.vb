@@ -416,9 +416,9 @@ Partial Public Class frmMain
         For index As Integer = 0 To nodeTree.Nodes.Keys.Count - 1
             key = nodeTree.Nodes.Keys.ElementAtOrDefault(index)
             If nodeTree.Nodes(key).Tag IsNot Nothing Then
-                imageIndex = 6
+                imageIndex = EPG_IMG_INDEX_ITEM
             Else
-                imageIndex = 9
+                imageIndex = EPG_IMG_INDEX_FOLDER_CLOSED
             End If
             Dim node As New TreeNode(nodeTree.Nodes(key).Title, imageIndex, imageIndex)
             node.Tag = nodeTree.Nodes(key).Item

@@ -213,7 +213,7 @@ Partial Public Class frmMain
 
         mEpgSortIndex = e.Column
 
-        lvwEPGEvents.Columns(mEpgSortIndex).ImageIndex = If(mEpgSortAscending, 7, 8)
+        lvwEPGEvents.Columns(mEpgSortIndex).ImageIndex = If(mEpgSortAscending, ImgSortAscending, ImgSortDescending)
         ' Assigning a sorter makes the ListView sort at once.
         lvwEPGEvents.ListViewItemSorter = New ListViewItemComparer(mEpgSortIndex, mEpgSortAscending)
     End Sub
@@ -265,7 +265,7 @@ Partial Public Class frmMain
         ' Get the selected item
         Dim pEvent = TryCast(lvwEPGEvents.SelectedItems(0).Tag, PlaybackEvent)
         ' 195 minutes shows in the message as "03:15:00".
-        Dim maxSelectionLength = TimeSpan.FromMinutes(195)
+        Dim maxSelectionLength = TimeSpan.FromMinutes(MaximumExportTimeMinutes)
         If pEvent.EndTime - pEvent.StartTime > maxSelectionLength Then
             MsgBox($"You cannot select this item as it longer than the maximum allowed length of {maxSelectionLength.ToString}", vbOKOnly + vbExclamation, My.Application.Info.Title)
             Return
@@ -346,8 +346,8 @@ Partial Public Class frmMain
     End Sub
 
     Private Sub tvwEpgItems_AfterCollapse(sender As Object, e As TreeViewEventArgs) Handles tvwEpgItems.AfterCollapse
-        e.Node.ImageIndex = 9
-        e.Node.SelectedImageIndex = 9
+        e.Node.ImageIndex = EPG_IMG_INDEX_FOLDER_CLOSED
+        e.Node.SelectedImageIndex = EPG_IMG_INDEX_FOLDER_CLOSED
     End Sub
 
     Private Sub tvwEpgItems_KeyUp(ByVal sender As Object, ByVal e As KeyEventArgs) Handles tvwEpgItems.KeyUp
@@ -430,7 +430,7 @@ Partial Public Class frmMain
         ' Get the selected item
         Dim programme = TryCast(tvwEpgItems.SelectedNode.Tag, EPGProgramme)
         If programme Is Nothing Then Exit Sub
-        Dim maxSelectionLength = TimeSpan.FromMinutes(195)
+        Dim maxSelectionLength = TimeSpan.FromMinutes(MaximumExportTimeMinutes)
         If programme.EndTime - programme.StartTime > maxSelectionLength Then
             MsgBox($"You cannot select this item as it longer than the maximum allowed length of {maxSelectionLength.ToString}", vbOKOnly + vbExclamation, My.Application.Info.Title)
             Return

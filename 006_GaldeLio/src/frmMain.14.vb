@@ -433,8 +433,8 @@ Partial Public Class frmMain
             Dim rootNode As New TreeNode
             rootNode.Tag = "EPGROOT"
             rootNode.Text = "Programmes"
-            rootNode.ImageIndex = 9
-            rootNode.SelectedImageIndex = 9
+            rootNode.ImageIndex = EPG_IMG_INDEX_FOLDER_CLOSED
+            rootNode.SelectedImageIndex = EPG_IMG_INDEX_FOLDER_CLOSED
             tvwEpgItems.Nodes.Add(rootNode)
             FillTreeviewFromNodeTree(tree, rootNode)
             rootNode.Expand()

@@ -200,7 +200,7 @@ Partial Public Class frmMain
         ' The description column takes the space left over: a client width of 800 gives 800 - 450
         ' - 5 = 345.
         colEpgDesc.Width = lvwEPGEvents.ClientRectangle.Width - 150 - 150 - 150 - 5
-        lvwEPGEvents.Columns(mEpgSortIndex).ImageIndex = If(mEpgSortAscending, 7, 8)
+        lvwEPGEvents.Columns(mEpgSortIndex).ImageIndex = If(mEpgSortAscending, ImgSortAscending, ImgSortDescending)
 
         My.Application.Disposables.Add(mCustomLogo)
         My.Application.Disposables.Add(mEpgTreeFontNormal)

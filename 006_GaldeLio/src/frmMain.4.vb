@@ -234,10 +234,10 @@ Partial Public Class frmMain
                 Dim length As TimeSpan = endTime - startTime
                 ' Duration takes the absolute value, so the 195-minute cap is tested on the size
                 ' of the span whatever its sign. The padded span is checked, not the raw event.
-                If length.Duration.TotalMinutes > 195 Then
+                If length.Duration.TotalMinutes > MaximumExportTimeMinutes Then
                     MsgBox(String.Format("This event's length of {2} exceeds the maximum supported length of {1}.{0}{0}Only the first {1} has been added to the compilation.",
                                          Environment.NewLine,
-                                         TimeSpan.FromMinutes(195).ToString,
+                                         TimeSpan.FromMinutes(MaximumExportTimeMinutes).ToString,
                                          length.ToString),
                            MsgBoxStyle.Exclamation,
                            My.Application.Info.Title)
@@ -245,7 +245,7 @@ Partial Public Class frmMain
                     ' The capped range is exactly 03:15:00 from the padded start. The new end is
                     ' written back onto the event and its list item, so later adds of the same
                     ' item start from the capped end.
-                    endTime = startTime.Add(TimeSpan.FromMinutes(195))
+                    endTime = startTime.Add(TimeSpan.FromMinutes(MaximumExportTimeMinutes))
                     evt.EndTime = endTime
                     item.Tag = evt
                 End If

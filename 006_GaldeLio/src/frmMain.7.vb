@@ -222,12 +222,12 @@ Partial Public Class frmMain
                     ' centre. For example, a 0.4 s range gets 0.3 s added at each end.
                     dateStart -= TimeSpan.FromTicks(CLng((TimeSpan.FromSeconds(1).Ticks - length.Ticks) / 2))
                     dateEnd += TimeSpan.FromTicks(CLng((TimeSpan.FromSeconds(1).Ticks - length.Ticks) / 2))
-                ElseIf length > TimeSpan.FromMinutes(195) Then
-                    MsgBox(String.Format("The length of this event including pre- and post-roll exceeds the maximum supported length of {1}.{0}{0}Only the first {1} has been added to the compilation.", Environment.NewLine, TimeSpan.FromMinutes(195).ToString), MsgBoxStyle.Exclamation, My.Application.Info.Title)
+                ElseIf length > TimeSpan.FromMinutes(MaximumExportTimeMinutes) Then
+                    MsgBox(String.Format("The length of this event including pre- and post-roll exceeds the maximum supported length of {1}.{0}{0}Only the first {1} has been added to the compilation.", Environment.NewLine, TimeSpan.FromMinutes(MaximumExportTimeMinutes).ToString), MsgBoxStyle.Exclamation, My.Application.Info.Title)
                     ' The cap keeps the start, including the pre-roll, and cuts the tail. A
                     ' 200-minute event with 2 s roll keeps only its first 195 minutes from the
                     ' padded start.
-                    dateEnd = dateStart + TimeSpan.FromMinutes(195)
+                    dateEnd = dateStart + TimeSpan.FromMinutes(MaximumExportTimeMinutes)
                 End If
 
                 ' The length is recomputed after padding or capping, so the displayed length
@@ -288,9 +288,9 @@ Partial Public Class frmMain
             If length < TimeSpan.FromSeconds(1) Then
                 dateStart -= TimeSpan.FromTicks(CLng((TimeSpan.FromSeconds(1).Ticks - length.Ticks) / 2))
                 dateEnd += TimeSpan.FromTicks(CLng((TimeSpan.FromSeconds(1).Ticks - length.Ticks) / 2))
-            ElseIf length > TimeSpan.FromMinutes(195) Then
-                MsgBox(String.Format("The length of this event including pre- and post-roll exceeds the maximum supported length of {1}.{0}{0}Only the first {1} has been added to the compilation.", Environment.NewLine, TimeSpan.FromMinutes(195).ToString), MsgBoxStyle.Exclamation, My.Application.Info.Title)
-                dateEnd = dateStart + TimeSpan.FromMinutes(195)
+            ElseIf length > TimeSpan.FromMinutes(MaximumExportTimeMinutes) Then
+                MsgBox(String.Format("The length of this event including pre- and post-roll exceeds the maximum supported length of {1}.{0}{0}Only the first {1} has been added to the compilation.", Environment.NewLine, TimeSpan.FromMinutes(MaximumExportTimeMinutes).ToString), MsgBoxStyle.Exclamation, My.Application.Info.Title)
+                dateEnd = dateStart + TimeSpan.FromMinutes(MaximumExportTimeMinutes)
             End If
             Dim lvItem As ListViewItem = Me.lvwCompilation.Items.Add(dateStart.ToShortDateString & " " & dateStart.ToString("HH\:mm\:ss"))
 
@@ -422,8 +422,8 @@ Partial Public Class frmMain
             End If
 
             ' This is the same 195-minute limit used for compilation items.
-            If nextStart - e.Item.StartTime > TimeSpan.FromMinutes(195) Then
-                MsgBox($"The next event of this type occurs {TimeSpan.FromMinutes(195)} or more hours after this event.", MsgBoxStyle.Information, My.Application.Info.Title)
+            If nextStart - e.Item.StartTime > TimeSpan.FromMinutes(MaximumExportTimeMinutes) Then
+                MsgBox($"The next event of this type occurs {TimeSpan.FromMinutes(MaximumExportTimeMinutes)} or more hours after this event.", MsgBoxStyle.Information, My.Application.Info.Title)
                 Exit Sub
             End If
 
