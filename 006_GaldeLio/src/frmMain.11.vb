@@ -379,7 +379,7 @@ Partial Public Class frmMain
         Next
 
         If errors.Count Then
-            If errors.Count > EPG_IMG_INDEX_FOLDER_OPEN Then
+            If errors.Count > 10 Then
                 MsgBox($"You cannot export {errors.Count} of the selected items.", MsgBoxStyle.Exclamation, My.Application.Info.Title)
             Else
                 MsgBox($"You cannot export the following {errors.Count} items:{Environment.NewLine}{Environment.NewLine}{Join(errors.ToArray, Environment.NewLine)}", MsgBoxStyle.Exclamation, My.Application.Info.Title)

@@ -44,9 +44,9 @@ Partial Public Class frmMain
                     Dim lvItem As ListViewItem = lvHit.Item
                     Dim plEvent As PlaybackEvent = TryCast(lvItem.Tag, PlaybackEvent)
                     If plEvent IsNot Nothing Then
-                        ' The event text in the export caption is cut to SPLITTER_BOTTOM_LIMIT
+                        ' The event text in the export caption is cut to EXPORT_CAPTION_MAX_LENGTH
                         ' characters.
-                        mnuMetadataExport.Text = "Export " & Strings.Left(plEvent.DisplayText, SPLITTER_BOTTOM_LIMIT) & "..."
+                        mnuMetadataExport.Text = "Export " & Strings.Left(plEvent.DisplayText, EXPORT_CAPTION_MAX_LENGTH) & "..."
                         mnuMetadataExport.Enabled = True
                     Else
                         mnuMetadataExport.Enabled = False

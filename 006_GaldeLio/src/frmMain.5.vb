@@ -494,11 +494,11 @@ Partial Public Class frmMain
                         ' Concatenating with an empty string turns DBNull into empty text; the
                         ' comparison then tests for non-empty text.
                         If dr("Title") & "" > "" AndAlso dr("Artist") & "" > "" Then
-                            ' The label is cut to SPLITTER_BOTTOM_LIMIT characters before the
+                            ' The label is cut to EXPORT_CAPTION_MAX_LENGTH characters before the
                             ' ellipsis.
-                            mnuMetadataExport.Text = "Export " & Strings.Left(dr("Title") & " by " & dr("Artist") & "", SPLITTER_BOTTOM_LIMIT) & "..."
+                            mnuMetadataExport.Text = "Export " & Strings.Left(dr("Title") & " by " & dr("Artist") & "", EXPORT_CAPTION_MAX_LENGTH) & "..."
                         Else
-                            mnuMetadataExport.Text = "Export " & Strings.Left(dr("Description") & "", SPLITTER_BOTTOM_LIMIT) & "..."
+                            mnuMetadataExport.Text = "Export " & Strings.Left(dr("Description") & "", EXPORT_CAPTION_MAX_LENGTH) & "..."
                         End If
                         mnuMetadataExport.Enabled = True
                     Else

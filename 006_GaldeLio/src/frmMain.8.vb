@@ -9,7 +9,7 @@ Partial Public Class frmMain
 
 #Region "Properties"
     Private Const TWITTER_TAG_ID As Integer = 20000
-    Private Const SPLITTER_BOTTOM_LIMIT As Integer = 50
+    Private Const EXPORT_CAPTION_MAX_LENGTH As Integer = 50
 #End Region
 
     Private Sub tvwMetadataFilter2Days_AfterCheck(ByVal sender As Object, ByVal e As System.Windows.Forms.TreeViewEventArgs) Handles tvwMetadataFilter2Days.AfterCheck
@@ -299,11 +299,11 @@ Partial Public Class frmMain
                 Dim record As DataRow = TryCast(hit.Item.Tag, DataRow)
                 If Not record Is Nothing Then
                     If (record("Title") & "") > "" AndAlso (record("Artist") & "") > "" Then
-                        ' The title text is cut to SPLITTER_BOTTOM_LIMIT (50) characters before
+                        ' The title text is cut to EXPORT_CAPTION_MAX_LENGTH (50) characters before
                         ' "..." is added.
-                        mnuMetadataExport.Text = "Export " & Strings.Left(record("Title") & " by " & record("Artist") & "", SPLITTER_BOTTOM_LIMIT) & "..."
+                        mnuMetadataExport.Text = "Export " & Strings.Left(record("Title") & " by " & record("Artist") & "", EXPORT_CAPTION_MAX_LENGTH) & "..."
                     Else
-                        mnuMetadataExport.Text = "Export " & Strings.Left(record("Description") & "", SPLITTER_BOTTOM_LIMIT) & "..."
+                        mnuMetadataExport.Text = "Export " & Strings.Left(record("Description") & "", EXPORT_CAPTION_MAX_LENGTH) & "..."
                     End If
                     mnuMetadataExport.Enabled = True
                 Else
