@@ -124,7 +124,7 @@ Friend Module XmlFn
             Dim settingElement As XElement = settingsXml.XPathSelectElement(settingPath)
             If settingElement Is Nothing Then Return defaultValue
 
-            Return CTypeDynamic(Of String)(settingElement.Value)
+            Return settingElement.Value
         Catch ex As Exception
             Return defaultValue
         End Try
@@ -182,7 +182,7 @@ Friend Module XmlFn
             Dim settingElement As XElement = settingsXml.Root.XPathSelectElement(settingPath)
             If settingElement Is Nothing Then Return defaultValue
 
-            Return CTypeDynamic(Of String)(settingElement.Value)
+            Return settingElement.Value
         Catch ex As Exception
             Return defaultValue
         End Try

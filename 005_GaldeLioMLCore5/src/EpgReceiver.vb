@@ -232,7 +232,7 @@ Public Class EpgReceiver
                         If Not tcp.Connected Then
                             Exit While
                         End If
-                        If Not tcp.Client.Poll(MaxBufferSize, SelectMode.SelectRead) Then
+                        If Not tcp.Client.Poll(50000, SelectMode.SelectRead) Then
                             If (Now - LastDataTime).TotalMilliseconds > ClientIdleTimeout Then
                                 Exit While
                             End If

@@ -61,9 +61,7 @@ Partial Public Class frmMain
     Private Function AddRowHtml(imageDataUrl As String, caption As String, description As String, tooltip As String) As String
 
         'Start a table row
-        Dim html As String = "<tr style='height:18px;width:10px'><td style='width:18px'><img src='" & imageDataUrl & "'/></td><td style='width:180px;font-size:9pt;text-overflow:ellipsis'>" & caption & "</td><td style='font-size:9pt'><span title='" & tooltip & "'>" & WebUtility.HtmlEncode(description) & "</span></td></tr>"
-
-        Return html
+        Return "<tr style='height:18px;width:10px'><td style='width:18px'><img src='" & imageDataUrl & "'/></td><td style='width:180px;font-size:9pt;text-overflow:ellipsis'>" & caption & "</td><td style='font-size:9pt'><span title='" & tooltip & "'>" & WebUtility.HtmlEncode(description) & "</span></td></tr>"
 
     End Function
 

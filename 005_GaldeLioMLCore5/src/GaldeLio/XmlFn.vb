@@ -163,7 +163,7 @@ Public Module XmlFn
             Dim el As XElement = settingsXml.Root.XPathSelectElement(settingPath)
             If el Is Nothing Then Return defaultValue
 
-            Return CTypeDynamic(Of String)(el.Value)
+            Return el.Value
         Catch ex As Exception
             Return defaultValue
         End Try
@@ -181,7 +181,7 @@ Public Module XmlFn
             Dim el As XElement = settingsXml.XPathSelectElement(settingPath)
             If el Is Nothing Then Return defaultValue
 
-            Return CTypeDynamic(Of String)(el.Value)
+            Return el.Value
         Catch ex As Exception
             Return defaultValue
         End Try
