@@ -235,8 +235,8 @@ Public Module modPlaybackCommon
                             col.ReadOnly = False
                         Next
                         Dim thisStartTime As Date = item.StartTime.ToUniversalTime
-                        For non = 0 To audioData.Rows.Count - 1
-                            Dim row As DataRow = audioData.Rows(non)
+                        For rowIndex As Integer = 0 To audioData.Rows.Count - 1
+                            Dim row As DataRow = audioData.Rows(rowIndex)
                             Dim engineItem As New EngineItem() ' The logger item's audio information (media file name) matches an item on the source list of the audio database
                             With engineItem
                                 ' The stored file names are appended directly to LogRootDirectory,
