@@ -26,7 +26,7 @@ Public Class PlaybackSelection
     ''' <summary>
     ''' 195 minutes is 3 h 15 min.
     ''' </summary>
-    Public Shared ReadOnly Property MaxLength As TimeSpan = TimeSpan.FromMinutes(195)
+    Public Shared ReadOnly Property MaxLength As TimeSpan = TimeSpan.FromMinutes(MaximumExportTimeMinutes)
 
     Public Property EnableRaisingEvents As Boolean = True
     Public Event SelectionChanged(sender As Object, e As EventArgs)

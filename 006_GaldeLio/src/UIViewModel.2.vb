@@ -73,7 +73,7 @@ Partial Public Class UIViewModel
     Public Sub SaveMruList()
         Dim sc As New Specialized.StringCollection
         ' At most the first eight entries are kept. An empty list stores an empty collection.
-        For i As Integer = 0 To Min(Me.mruLogs.Count, 8) - 1
+        For i As Integer = 0 To Min(Me.mruLogs.Count, MaxMruItems) - 1
             sc.Add(Me.mruLogs(i).ToString)
         Next
         My.Settings.MruLogs = sc
@@ -328,11 +328,11 @@ Partial Public Class UIViewModel
 
     Private Function CanZoomIn() As Boolean
         ' The zoom index runs from 0 to 6, and zooming in lowers it.
-        Return Me._ZoomIndex > 0
+        Return Me._ZoomIndex > MIN_ZOOM_INDEX
     End Function
 
     Private Function CanZoomOut() As Boolean
-        Return Me._ZoomIndex < 6
+        Return Me._ZoomIndex < MAX_ZOOM_INDEX
     End Function
 
     Private Function CanLoadLog() As Boolean

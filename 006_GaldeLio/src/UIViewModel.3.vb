@@ -166,7 +166,7 @@ Partial Public Class UIViewModel
         ' reported.
         Task.WaitAll(New Task() {Task.Factory.StartNew(
                                  Sub()
-                                     bRet = CanAccessCurrentLogDirectory1()
+                                     bRet = CanListCurrentLogDirectory()
                                  End Sub)},
                      3000)
 
@@ -179,7 +179,7 @@ Partial Public Class UIViewModel
     ''' <summary>
     ''' The log's audio folder exists and its files can be listed.
     ''' </summary>
-    Private Function CanAccessCurrentLogDirectory1() As Boolean
+    Private Function CanListCurrentLogDirectory() As Boolean
         Try
             Dim dir = mCurrentLog.LogRootDirectory
             Return IO.Directory.Exists(dir) AndAlso IO.Directory.GetFiles(dir) IsNot Nothing
@@ -298,13 +298,13 @@ Partial Public Class UIViewModel
 
     Public Sub ZoomMinimum()
         ' Must stay equal to the upper bound of ZoomLevels, the widest view.
-        _ZoomIndex = 6                              ' At the time of writing, the minimum zoom is the last item in the array.
+        _ZoomIndex = MAX_ZOOM_INDEX                 ' At the time of writing, the minimum zoom is the last item in the array.
         Zoom = ZoomLevels(_ZoomIndex)
     End Sub
 
     Public Sub ZoomMaximum()
         ' Index 0 is the narrowest view, 10 percent.
-        _ZoomIndex = 0                              ' At the time of writing, the maximum zoom is the first item in the array.
+        _ZoomIndex = MIN_ZOOM_INDEX                 ' At the time of writing, the maximum zoom is the first item in the array.
         Zoom = ZoomLevels(_ZoomIndex)
     End Sub
 

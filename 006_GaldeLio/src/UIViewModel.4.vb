@@ -251,7 +251,7 @@ Partial Public Class UIViewModel
         Catch ex As Exception
         End Try
 
-        If mruLogs.Count < 8 Then mruLogs.Add(item)
+        If mruLogs.Count < MaxMruItems Then mruLogs.Add(item)
 
         Me.OnPropertyChanged("MostRecentLogs")
         Me.OnPropertyChanged("HasMostRecentLogs")

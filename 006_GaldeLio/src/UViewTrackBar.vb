@@ -178,13 +178,12 @@ Partial Public Class UViewTrackBar
             ' Each hour cell is width / 48 wide. At 960 px that is 20 px per label.
             For hr As Integer = 0 To 47
                 If hr > 23 Then
-                    ' Hours 24 to 47 belong to the second day and are relabelled 00 to 23. This
-                    ' only works while SegmentsHeight is 24.
-                    idx = hr - (SegmentsHeight)
+                    ' Hours 24 to 47 belong to the second day and are relabelled 00 to 23.
+                    idx = hr - 24
                 Else
                     idx = hr
                 End If
-                gr.DrawLine(Pens.Black, CSng(hourWidth * hr), mDayTextHeight, CSng(hourWidth * hr), mDayTextHeight + 24)
+                gr.DrawLine(Pens.Black, CSng(hourWidth * hr), mDayTextHeight, CSng(hourWidth * hr), mDayTextHeight + SegmentsHeight)
                 Dim sz As SizeF = gr.MeasureString(idx.ToString("D2"), mHourFont)
                 Dim rct As New Rectangle(hourWidth * hr, mDayTextHeight, hourWidth, SegmentsHeight)
                 gr.DrawString(idx.ToString("D2"), mHourFont, Brushes.Black, rct, mStringFormat)
