@@ -52,7 +52,7 @@ Public Class LoggingDatabaseTests
         Assert.Equal(types, Count("SELECT COUNT(*) FROM [EventType]"))
         Assert.Equal(1, Count("SELECT COUNT(*) FROM [DescriptionV5] WHERE [Version] > 5.6"))
         Assert.Equal(1, Count("SELECT COUNT(*) FROM sys.indexes WHERE name = 'ML5_New_Segment_Index'"))
-        ' The columns and table the programs read beside it (004 Log.vb, 006 UIViewModel.8.vb).
+        ' The columns and table the programs read beside it (004 Log.vb, 006 UIViewModel.DayAndSearch.vb).
         Assert.Equal(0, Count("SELECT COUNT(*) FROM (SELECT TOP 1 [Description],[Title],[Artist] FROM [Events] WHERE [Title] LIKE '%x%' OR [Artist] = 'x') AS e"))
         Assert.True(SQLDatabase.InsertNotification(mLog, SQLDatabase.NotificationType.LowDiskSpace, sLogId, "disk"))
         Assert.Equal(1, Count("SELECT COUNT(*) FROM [Notification] WHERE [Data] = 'disk'"))
@@ -86,7 +86,7 @@ Public Class LoggingDatabaseTests
         Assert.True(second.Insert())
         Assert.True(first.EventId > 0)
         Assert.True(second.EventId > first.EventId)
-        ' The playback program's next-event query (UIViewModel.4.vb), with a datetime parameter.
+        ' The playback program's next-event query (UIViewModel.BoundProperties.vb), with a datetime parameter.
         Using conn As New SqlConnection(mLog)
             conn.Open()
             Using cmd As New SqlCommand("SELECT TOP 1 [StartTime] FROM [Events] WHERE [Type] = @EventType AND [SubType] = @EventSubType AND [StartTime] > @StartTime AND [LogId]=@LogId AND ID > @EventId ORDER BY [StartTime]", conn)
