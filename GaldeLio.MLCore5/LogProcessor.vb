@@ -207,11 +207,20 @@ Public Class LogProcessor
         Return True
     End Function
 
+    ''' <summary>
+    ''' A period longer than the whole calendar range leaves nothing expired, neither files nor
+    ''' segments.
+    ''' </summary>
+    Private ReadOnly Property ExpiryBeforeCalendarStart As Boolean
+        Get
+            Return _LogInfo.DeleteAfterHours >= (DateTime.UtcNow - DateTime.MinValue).TotalHours
+        End Get
+    End Property
+
     Private Sub DeleteExpiredFiles()
         ' Zero or less disables deletion of audio directories.
         If _LogInfo.DeleteAfterHours <= 0 Then Exit Sub
-        ' A period longer than the whole calendar range leaves nothing expired.
-        If _LogInfo.DeleteAfterHours >= (DateTime.UtcNow - DateTime.MinValue).TotalHours Then Exit Sub
+        If ExpiryBeforeCalendarStart Then Exit Sub
         EnterMethod2(DebugMode.Normal, "")
         ' The cutoff is in UTC, so directory names are compared as UTC times.
         Dim expiredDate As DateTime = DateTime.UtcNow - TimeSpan.FromHours(_LogInfo.DeleteAfterHours)
@@ -277,8 +286,7 @@ Public Class LogProcessor
             End Using
             Dim transaction As SqlTransaction = Nothing
             Try
-                ' A period longer than the whole calendar range leaves no segment expired.
-                If _LogInfo.DeleteAfterHours >= (DateTime.UtcNow - DateTime.MinValue).TotalHours Then Exit Try
+                If ExpiryBeforeCalendarStart Then Exit Try
                 Using cmd As SqlCommand = conn.CreateCommand()
                     transaction = conn.BeginTransaction()
                     cmd.Connection = conn
