@@ -420,6 +420,10 @@ Partial Public Class UIViewModel
             ' 23:00 plus 2h gives 25:00, so it wraps; 22:00 plus 2h ends exactly at 24:00 and
             ' wraps too.
             Dim spansMidnight As Boolean = (startTime + length) >= TimeSpan.FromHours(24.0#)
+            ' Such a window keeps what overlaps its part before midnight or its part after it.
+            Dim wrappedWindowFilter As String =
+                " AND (CAST([StartTime] AS TIME) <= CAST('23:59:59.9999999' AS TIME) AND CAST([EndTime] AS TIME) >= CAST('" & startTime.ToString("hh\:mm\:ss") & "' AS TIME)" &
+                " OR CAST([StartTime] AS TIME) <= CAST('" & startTime.Add(length).ToString("hh\:mm\:ss") & "' AS TIME) AND CAST([EndTime] AS TIME) >= CAST('00:00:00' AS TIME))"
 
             Using cn As New SqlClient.SqlConnection(Me.CurrentLog.SQLConnection)
                 cn.Open()
@@ -459,11 +463,9 @@ Partial Public Class UIViewModel
                     sql = Left(sql, sql.Length - 1) & ")"
                     'And we need to limit to the Now Playing events within the time-of-day window
                     If spansMidnight Then
-                        ' Both alternatives share one parenthesis, opened here and closed at the
-                        ' end of the next line, so the OR cannot bypass the date, log, type and
-                        ' source filters.
-                        sql &= " AND (CAST([StartTime] AS TIME) <= CAST('23:59:59.9999999' AS TIME) AND CAST([EndTime] AS TIME) >= CAST('" & startTime.ToString("hh\:mm\:ss") & "' AS TIME)"
-                        sql &= " OR CAST([StartTime] AS TIME) <= CAST('" & startTime.Add(length).ToString("hh\:mm\:ss") & "' AS TIME) AND CAST([EndTime] AS TIME) >= CAST('00:00:00' AS TIME))"
+                        ' Both alternatives share one parenthesis, so the OR cannot bypass the
+                        ' date, log, type and source filters.
+                        sql &= wrappedWindowFilter
                     Else
                         ' The "hh" format gives only the hours part of a TimeSpan, excluding days.
                         ' A 25:00 end would be written as 01:00:00, which is why a wrapping window
@@ -493,8 +495,7 @@ Partial Public Class UIViewModel
                                           "') 
                                   AND LogId = ", CurrentLog.DatabaseID).Value
                     If spansMidnight Then
-                        sql &= " AND (CAST([StartTime] AS TIME) <= CAST('23:59:59.9999999' AS TIME) AND CAST([EndTime] AS TIME) >= CAST('" & startTime.ToString("hh\:mm\:ss") & "' AS TIME)"
-                        sql &= " OR CAST([StartTime] AS TIME) <= CAST('" & startTime.Add(length).ToString("hh\:mm\:ss") & "' AS TIME) AND CAST([EndTime] AS TIME) >= CAST('00:00:00' AS TIME))"
+                        sql &= wrappedWindowFilter
                     Else
                         sql &= " AND (CAST([StartTime] AS TIME) <= CAST('" & startTime.Add(length).ToString("hh\:mm\:ss") & "' AS TIME) AND CAST([EndTime] AS TIME) >= CAST('" & startTime.ToString("hh\:mm\:ss") & "' AS TIME))"
                     End If
