@@ -246,6 +246,8 @@ Public Class LoggingCompiler
         ' this run.
         mbCancelled = False
         mEvent.Reset()
+        Dim lar As ILoggingAudioReader = Nothing
+        Try
 
         CompletedItems = 0
         RaiseEvent ExportStarted(Me, EventArgs.Empty)
@@ -281,7 +283,6 @@ Public Class LoggingCompiler
 
             Dim audioFileName As String = ""
             Dim format As Integer = -1
-            Dim lar As ILoggingAudioReader
             If UsePreviewAudio AndAlso CheckFileExists(item.CompileEngineItem.PreviewFilename) Then
                 If item.CompileEngineItem.PreviewFilename.ToLower.EndsWith(".opus") Then
                     lar = New OpusAudioReader
@@ -293,6 +294,7 @@ Public Class LoggingCompiler
                 If format <> 0 Then
                     'For some reason we couldn't open the Preview file.  We'll just continue with the fullres file for now.
                     audioFileName = item.CompileEngineItem.Filename
+                    If audioFileName.ToLower.EndsWith(".opus") Then lar = New OpusAudioReader Else lar = New NctAudioReader
                     format = lar.OpenFile(audioFileName)
                 End If
             Else
@@ -423,9 +425,14 @@ Public Class LoggingCompiler
         ' The report is built after ExportCompleted is raised, so its handlers still see the
         ' previous CompilationReport.
         CompilationReport = GenerateCompilationReport()
-        ' Releases any StopAsync waiting for this run.
-        mEvent.Set()
         Return True
+        Catch
+            lar?.CloseFile()
+            Throw
+        Finally
+            ' Releases any StopAsync waiting for this run, also when the run fails.
+            mEvent.Set()
+        End Try
     End Function
 
     Private Function GetDateForReport(tr As CompilationTimeRange) As String
@@ -461,7 +468,7 @@ Public Class LoggingCompiler
             For Each c In items
                 ' Items that compiled fully have empty Information, so only failed, skipped or
                 ' truncated items get a red row.
-                If c.Information.Trim.Length > 0 Then
+                If If(c.Information, "").Trim.Length > 0 Then
                     extra = extra & "<tr style="" margin:1px;""><td colspan="" 7"" style="" color:red;text-align:center;border:red 1px solid"">" & c.Information & "</td></tr>"
                 End If
             Next

@@ -10,6 +10,54 @@ Public Class LoggingCompilerTests
       .TimeRange = New CompilationTimeRange With {.StartTime = start, .EndTime = start.AddSeconds(length)}}
   End Function
 
+  Private Shared Function NewCompiler(start As Date, seconds As Double, outputFrequency As Integer) As LoggingCompiler
+    Dim compiler As New LoggingCompiler With {.LogInfo = New LogConnectionInfo With {.LogName = "studio"}, .StartTimeUtc = start, .EndTimeUtc = start.AddSeconds(seconds),
+      .TempFilename = Path.Combine(Path.GetTempPath(), Guid.NewGuid.ToString & ".wav")}
+    Assert.True(compiler.Initialise(outputFrequency, 2))
+    Return compiler
+  End Function
+
+  <Fact>
+  Public Sub ACancelledRunStillReportsAndReleasesStopAsync()
+    Dim start = New Date(2026, 1, 1, 10, 0, 0, DateTimeKind.Utc)
+    Using compiler = NewCompiler(start, 4, 44100)
+      Try
+        compiler.Items.Add(Item("pcm48s.wav", start, 0, 2))
+        compiler.Items.Add(Item("mp3_44m.mp3", start.AddSeconds(2), 0, 2))
+        Dim stopping As Task(Of Boolean) = Nothing
+        AddHandler compiler.ProgressUpdate, Sub(sender, e) If stopping Is Nothing Then stopping = compiler.StopAsync()
+        Dim ran As Boolean
+        Dim failure = Record.Exception(Sub() ran = compiler.Run())
+        ' Released also when the run fails.
+        Assert.True(stopping.Wait(5000))
+        Assert.Null(failure)
+        Assert.True(ran)
+        Assert.Equal({True, False}, compiler.Items.Select(Function(i) i.DidCompile))
+        Assert.Contains("of audio missing", compiler.CompilationReport)
+      Finally
+        compiler.Terminate()
+      End Try
+    End Using
+  End Sub
+
+  <Fact>
+  Public Sub AnUnreadablePreviewFallsBackToTheFullFileInItsOwnFormat()
+    Dim start = New Date(2026, 1, 1, 10, 0, 0, DateTimeKind.Utc)
+    Using compiler = NewCompiler(start, 2, 48000)
+      Try
+        compiler.UsePreviewAudio = True
+        compiler.Items.Add(Item("pcm48s.wav", start, 0, 2))
+        compiler.Items(0).CompileEngineItem.PreviewFilename = AudioFile("corrupt.opus")
+        Assert.True(compiler.Run())
+
+        Assert.True(compiler.Items(0).DidCompile)
+        Assert.Equal(2, compiler.Items(0).SecondsCompiled, 1)
+      Finally
+        compiler.Terminate()
+      End Try
+    End Using
+  End Sub
+
   <Fact>
   Public Sub CompilesOpusMp3AndSkipsAMissingSegment()
     Dim start = New Date(2026, 1, 1, 10, 0, 0, DateTimeKind.Utc)
