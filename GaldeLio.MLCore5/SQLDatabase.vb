@@ -189,7 +189,7 @@ Public Class SQLDatabase
 
     Public Shared Function GetHardwareSubId(ByRef connStr As String, ByRef ServerId As Integer, ByRef LogId As Integer, ByRef DeviceIndex As Integer, ByRef LineIndex As Integer) As Integer
         Call ___BRDebug.EnterMethod(DebugMode.Normal)
-        ' Returns 0 when no subscription matches the server, device and line, or on error.
+        ' Returns 0 when no subscription of the log matches the server, device and line, or on error.
         Dim functionReturnValue As Integer = 0
 
         Try
@@ -197,10 +197,11 @@ Public Class SQLDatabase
                 connDatabase.Open()
 
                 Dim sql As String = "USE MyriadLogging;SELECT [ID] FROM [HardwareSubs] WHERE [ServerId] = @ServerId " &
-                                    "AND [RemoteDeviceIndex]= @RemoteDeviceIndex AND [RemoteLineIndex] = @RemoteLineIndex"
+                                    "AND [RemoteDeviceIndex]= @RemoteDeviceIndex AND [RemoteLineIndex] = @RemoteLineIndex AND [LogId] = @LogId"
                 Using sqlCmd As New SqlCommand(sql, connDatabase)
                     With sqlCmd.Parameters
                         .AddWithValue("@ServerId", ServerId)
+                        .AddWithValue("@LogId", LogId)
                         .AddWithValue("@RemoteDeviceIndex", DeviceIndex)
                         .AddWithValue("@RemoteLineIndex", LineIndex)
                     End With
@@ -1503,7 +1504,7 @@ EXEC sp_addsrvrolemember 'NT AUTHORITY\SYSTEM', 'sysadmin';
                                 'Database version lower than the current handled version
                                 'This is not enough information ideally since the database could have errors that is not tested for.
                                 'still keeping it in order to quickly return if database is fine
-                                If Val(sqlOutput("Version") & "") < 5.63F Then
+                                If CSng(sqlOutput("Version")) < 5.63F Then
                                     createDb = True
                                 End If
                             End If
@@ -1606,7 +1607,7 @@ EXEC sp_addsrvrolemember 'NT AUTHORITY\SYSTEM', 'sysadmin';
                 ' DescriptionV5. The version row is written last, after every table step has
                 ' passed. A run that stops part way therefore leaves the old version in place, and
                 ' the next Validate repeats the whole upgrade.
-                sql = String.Format("USE {0};
+                sql = String.Format(Globalization.CultureInfo.InvariantCulture, "USE {0};
                                   IF NOT EXISTS(SELECT TOP 1 * FROM [DescriptionV5])
                                    INSERT INTO [DescriptionV5] ([Type],[SubType],[Description],[Version],[LastAccessedDateUtc],[LastAccessedSoftware]) VALUES ({1},0,'{2} {3}',{4}, SYSUTCDATETIME(),'{5}')
                                   ELSE
@@ -3052,10 +3053,10 @@ EXEC sp_addsrvrolemember 'NT AUTHORITY\SYSTEM', 'sysadmin';
         Call ___BRDebug.EnterMethod(DebugMode.Normal)
         Dim functionReturnValue As Boolean
 
-        Dim bEscapeType As Boolean = True
-        Dim bWildcards As Boolean = False
-        ' The stored value is what ModCommon.EscapeSqlText returns, not the raw argument.
+        ' The value is bound as a parameter, so it is stored as given (Nothing as ""), and
         ' GetLogSetting hands back that stored text unchanged.
+        Dim bEscapeType As Boolean = False
+        Dim bWildcards As Boolean = False
         Value = ModCommon.EscapeSqlText(Value, bEscapeType, bWildcards)
 
         Dim msg As String
@@ -3118,10 +3119,10 @@ EXEC sp_addsrvrolemember 'NT AUTHORITY\SYSTEM', 'sysadmin';
         Call ___BRDebug.EnterMethod(DebugMode.Normal)
         Dim functionReturnValue As Boolean
 
-        Dim bEscapeType As Boolean = True
+        Dim bEscapeType As Boolean = False
         Dim bWildcards As Boolean = False
-        ' As in SetLogSetting, the value passes through ModCommon.EscapeSqlText before it is
-        ' bound. The write is an update-or-insert on LogInfo keyed on Name and LogId.
+        ' As in SetLogSetting, the value is stored as given (Nothing as "") through a parameter.
+        ' The write is an update-or-insert on LogInfo keyed on Name and LogId.
         Value = ModCommon.EscapeSqlText(Value, bEscapeType, bWildcards)
 
         Dim msg As String

@@ -152,4 +152,32 @@ DROP INDEX [IX_Old] ON [dbo].[ScriptTable]"
             Assert.False(DatabaseFn.CheckTableExists(conn, "DescriptionV5", Nothing, True))
         End Using
     End Sub
+    <Fact>
+    Public Sub ValidateUnderACommaCultureWritesTheVersionThatTheNextValidateAccepts()
+        Dim data = Path.Combine(Path.GetTempPath(), "standin-" & Guid.NewGuid().ToString("N"))
+        Dim server As New SqlServer.TdsServer(data, 0)
+        server.Start(False)
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Try
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+            Dim master = $"Data Source=127.0.0.1,{server.Port};User ID=LogUser;Password=secret;Connect Timeout=5;ConnectRetryCount=0"
+            Dim db As New SQLDatabase(master)
+            Assert.True(db.Create(), db.LastError)
+            Assert.True(db.Validate(), db.LastError)
+            Dim accessed = Function()
+                               Using conn As New SqlConnection(master & ";Initial Catalog=" & sDatabase), cmd As New SqlCommand("SELECT [LastAccessedDateUtc] FROM [DescriptionV5]", conn)
+                                   conn.Open()
+                                   Return cmd.ExecuteScalar()
+                               End Using
+                           End Function
+            Dim upgraded = accessed()
+            Threading.Thread.Sleep(1100)
+            ' Up to date: the upgrade, which stamps the access time, doesn't run again.
+            Assert.True(db.Validate(), db.LastError)
+            Assert.Equal(upgraded, accessed())
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+            server.Stop()
+        End Try
+    End Sub
 End Class

@@ -52,6 +52,12 @@ Public Class ServiceDatabaseTests
         Assert.Equal({"Mic live", CObj(CInt([Event].EventTypeEnum.Network)), CObj(ids.Item3), CObj(at), CObj(at)}, row)
         Assert.Equal(1, SQLDatabase.HardwareLineHasEvents(LoggingDb.ConnectionString(), ids.Item1, ids.Item3))
         Assert.Equal(1, SQLDatabase.HardwareServerHasSubscriptions(LoggingDb.ConnectionString(), ids.Item2))
+        ' Another log on the same server, device and line has a line of its own.
+        Dim other = LoggingDb.NewLog("Studio C2", "/tmp/")
+        Dim otherLine = CInt(LoggingDb.Exec("INSERT INTO [HardwareSubs] (LogID, RemoteDeviceName, RemoteDeviceIndex, RemoteLineName, RemoteLineIndex, ServerID) VALUES (@Log, 'Desk', 1, 'Input 4', 3, @Server); SELECT CAST(SCOPE_IDENTITY() AS INT)",
+                                              "@Log", other, "@Server", ids.Item2))
+        Assert.Equal(otherLine, SQLDatabase.GetHardwareSubId(LoggingDb.ConnectionString(), ids.Item2, other, 1, 3))
+        Assert.Equal(ids.Item3, SQLDatabase.GetHardwareSubId(LoggingDb.ConnectionString(), ids.Item2, ids.Item1, 1, 3))
     End Sub
 
     <Fact>
@@ -77,6 +83,10 @@ Public Class ServiceDatabaseTests
         Assert.Equal("none", db.GetLogSetting(b, "DAB.Port", "none"))
         Assert.True(db.SetLogInfoSetting(a, "LastRun", "today"))
         Assert.Equal("today", db.GetLogInfoSetting(a, "LastRun", ""))
+        Assert.True(db.SetLogSetting(a, "Email.Subject", "Ann's log"))
+        Assert.Equal("Ann's log", db.GetLogSetting(a, "Email.Subject", ""))
+        Assert.True(db.SetLogInfoSetting(a, "LastRun", "Ann's day"))
+        Assert.Equal("Ann's day", db.GetLogInfoSetting(a, "LastRun", ""))
     End Sub
 
     <Fact>
