@@ -384,13 +384,15 @@ Module modMain
         Dim dstInfo As FileInfo
         Try
             dstInfo = My.Computer.FileSystem.GetFileInfo(mParams.TempFile)
-            ' A zero-length output leaves the destination untouched and keeps the source.
+            ' A zero-length output leaves the destination untouched, keeps the source and fails.
             If dstInfo.Length = 0 Then
                 mParams.DeleteSource = False
+                converterRet = ConverterReturnCodeEnum.ConverterError
                 GoTo ExitConverter
             End If
         Catch ex As Exception
             mParams.DeleteSource = False
+            converterRet = ConverterReturnCodeEnum.NoTempFile
             GoTo ExitConverter
         End Try
 
