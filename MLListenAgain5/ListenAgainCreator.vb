@@ -367,7 +367,7 @@ Public Class ListenAgainCreator
                         End If
                     End Using
                 End Using
-                If Not bLogFound Then
+                If Not bResult Then
                     ' Next, if there is a Sharepath in the Log tbl, use it. (Original servers)
                     ' Set up our SQL command & execute...
                     Using sqlCmd As New SqlCommand("SELECT [SharePath] AS SP,[Name] FROM [Log] WHERE [ID] = @ID", sqlcon)

@@ -318,8 +318,8 @@ Public Class frmServer
 
     ''' <summary>
     ''' UserID and Password are added only under SQL authentication. In that case the returned
-    ''' string carries both; it is saved to My.Settings and copied into every LogConnectionInfo from
-    ''' GetDatabaseLogs.
+    ''' string carries both; it is saved to My.Settings without the password and copied into every
+    ''' LogConnectionInfo from GetDatabaseLogs.
     ''' </summary>
     Public Function BuildConnectionString() As String
 
@@ -780,13 +780,13 @@ Public Class frmServer
                         Dim connStr As String = BuildConnectionString()
                         With My.Settings
                             .LastSourceType = SourceTypeEnum.Database
-                            'Save these for Next time
-                            .SqlConnection = connStr
+                            'Save these for Next time, the password only encrypted
+                            .SqlConnection = New SqlClient.SqlConnectionStringBuilder(connStr) With {.Password = ""}.ConnectionString
                             ' IIf returns Object, which is converted on assignment to the setting.
                             .SqlAuthMode = IIf(optWindowsAuth.Checked, SqlServerAuthModeEnum.Windows, SqlServerAuthModeEnum.SqlServer)
                             .SqlInstance = txtSQLInstanceName.Text
                             .SqlUsername = txtUsername.Text
-                            .SqlPassword = txtPassword.Text
+                            .SqlPassword = CryptoAES.Encrypt(txtPassword.Text, "YOUR_PASSPHRASE", "YOUR_SALT", "YOUR_INIT_VECTOR")
                         End With
 
                     End If

@@ -113,6 +113,23 @@ Public Class ListenAgainCreatorTests
         Assert.Contains("written to " & made, File.ReadAllText(config.LogFile))
     End Function
 
+    <Fact>
+    Public Async Function CreatesFromACatalogueEntryThroughTheLogsSharePath() As Task
+        Dim catalogue As New Catalogue()
+        catalogue.Items.Add(New Catalogue.CatalogueEntry(1, "Studio A", mLog.ConnectionString))
+        Dim config = mLog.Configuration(mOut)
+        config.LogSourceType = ListenAgainConfiguration.LogSourceTypeEnum.Catalogue
+        config.LogSource = Path.Combine(mOut, "logs.cat")
+        Assert.True(catalogue.Write(config.LogSource))
+        config.FileDestination = Path.Combine(mOut, "catalogue.wav")
+        Dim creator As New ListenAgainCreator With {.Configuration = config}
+
+        Await creator.CreateListenAgainAsync()
+        creator.Close()
+
+        Assert.InRange(ListenAgainLog.DurationMs(config.FileDestination), 5950, 6050)
+    End Function
+
     ''' <summary>Runs the program where the README starts it (bin/Debug/ListenAgain); True when it exits by itself.</summary>
     Private Shared Function RunProgram(arguments As String) As Boolean
         Dim testFolder = AppDomain.CurrentDomain.BaseDirectory.TrimEnd(Path.DirectorySeparatorChar)
