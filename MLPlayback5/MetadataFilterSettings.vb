@@ -120,7 +120,7 @@ Public Class MetadataFilterSettings
   End Function
 
   'Not serialized
-  Public Function [Get](ServerName As String, LogId As String, Scope As Integer, EventType As Integer, EventSubType As Integer, Value As Boolean) As MetadataFilter
+  Public Function [Get](ServerName As String, LogId As String, Scope As Integer, EventType As Integer, EventSubType As String, Value As Boolean) As MetadataFilter
     ' Returns Nothing when no filter matches.
     Dim key = String.Format("{1}{0}{2}{0}{3}{0}{4}{0}{5}", KEY_SEPERATOR, ServerName.ToUpper, LogId, Scope, EventType, EventSubType)
     If Settings.ContainsKey(key) Then

@@ -604,11 +604,13 @@ Public Class TimeView
                 ' exception while reading the row returns Nothing.
                 If ER.Contains(screenCoord) Then
                     GetEventFromCoord = New PlaybackEvent
-                    GetEventFromCoord.Description = theEvent("Description")
-                    GetEventFromCoord.Title = theEvent("Title")
-                    GetEventFromCoord.Artist = theEvent("Artist")
+                    ' Null texts read as "" and a null end time as no end time, as the tooltip
+                    ' shows them.
+                    GetEventFromCoord.Description = theEvent("Description") & ""
+                    GetEventFromCoord.Title = theEvent("Title") & ""
+                    GetEventFromCoord.Artist = theEvent("Artist") & ""
                     GetEventFromCoord.StartTime = theEvent("StartTime")
-                    GetEventFromCoord.EndTime = theEvent("EndTime")
+                    GetEventFromCoord.EndTime = If(IsDBNull(theEvent("EndTime")), Nothing, CType(theEvent("EndTime"), Date?))
                     GetEventFromCoord.Type = theEvent("Type")
                     GetEventFromCoord.SubType = theEvent("SubType")
                     GetEventFromCoord.DatabaseID = theEvent("ID")
@@ -1450,6 +1452,12 @@ Public Class TimeView
     ''' UI so we don't need to use databinding where data changes correct UI.
     ''' </summary>
     Private Sub mView_StatusChange(sender As Object, e As UIViewModel.EngineEventArgs) Handles mView.StatusChange
+        ' The tables and bitmaps replaced below are painted and hit-tested on the UI thread, so a
+        ' change raised on another thread is handled there.
+        If Me.InvokeRequired Then
+            Me.Invoke(Sub() mView_StatusChange(sender, e))
+            Return
+        End If
         Select Case e.EventType
             Case UIViewModel.PlaybackEngineStatusEnum.LogOpened
                 ' The order matters for the same reason: lanes are laid out before blocks.
@@ -1484,7 +1492,7 @@ Public Class TimeView
             Case Else
                 Exit Sub
         End Select
-        ' Status changes can arrive off the UI thread, so Redraw is marshalled with Invoke.
+        ' Handled on the UI thread (see the top), so Redraw runs there.
         Dim UIUpdate As New Action _
                     (Sub()
                          Redraw()

@@ -15,6 +15,13 @@ Public Class PlaybackViewTests
     End Sub
 
     <Fact>
+    Public Sub AMetadataFilterIsFoundByTheSubtypeItWasSavedWith()
+        Dim filters As New MetadataFilterSettings
+        filters.Set("studio", "3", 2, 5, "Twitter", True)
+        Assert.True(MetadataFilterSettings.FromXml(filters.ToXml()).Get("STUDIO", "3", 2, 5, "Twitter", False).Value)
+    End Sub
+
+    <Fact>
     Public Async Function LoadsTheCataloguesLogsThatTheDatabaseHolds() As Task
         Await mLog.OnUi(Async Function()
             Dim view = mLog.NewView()
