@@ -334,10 +334,16 @@ Namespace Publishing5.Mixcloud
                 Dim request As HttpWebRequest = WebRequest.Create($"{My.Settings.MixcloudOAuthAddress}access_token?client_id={MIXCLOUD_BRAPP_OAUTH_KEY}&redirect_uri={AUTH_REDIRECT_URL}&client_secret={MIXCLOUD_BRAPP_OAUTH_SECRET}&code={code}")
                 Using response As HttpWebResponse = Await request.GetResponseAsync()
                     Using dataStream As IO.Stream = response.GetResponseStream()
-                        ' The response is read with a single Read into a 1025-byte buffer. Unused
-                        ' zero bytes are stripped before the JSON is parsed.
+                        ' The response is read into a 1025-byte buffer until the body ends, as it may
+                        ' come in several packets. Unused zero bytes are stripped before the JSON is
+                        ' parsed.
                         Dim bytes As Byte() = New Byte(1024) {}
-                        dataStream.Read(bytes, 0, bytes.Length)
+                        Dim count As Integer = 0
+                        Dim read As Integer
+                        Do
+                            read = dataStream.Read(bytes, count, bytes.Length - count)
+                            count += read
+                        Loop While read > 0 AndAlso count < bytes.Length
 
                         Dim result As Object = JsonConvert.DeserializeObject(Encoding.Default.GetString(bytes, 0, bytes.Length).Replace(Chr(0), "").Trim)
 
